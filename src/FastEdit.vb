@@ -208,7 +208,7 @@ Partial Public Class FastEdit
                             ' collIntestazioni.Add throws on a repeated key, so each field code
                             ' must appear only once in the catalogue structure.
                             collIntestazioni.Add(.DataField, .Caption)
-                            objCampo = New GenericListClass With {.Key = .DataField, .Descrizione = .Caption}
+                            objCampo = New GenericListClass With {.Key = gridEdit_colTMP.DataField, .Descrizione = gridEdit_colTMP.Caption}
                             collCampi.Add(objCampo)
                         End With
                         gridEdit.Columns.Add(gridEdit_colTMP)
@@ -240,7 +240,7 @@ Partial Public Class FastEdit
                             ElseIf .Width < 80 * MyObjDefinition.MyGlobalScreen_Width_FattoreMoltiplicativo Then
                                 .Width = 80 * MyObjDefinition.MyGlobalScreen_Width_FattoreMoltiplicativo
                             End If
-                            objCampo = New GenericListClass With {.Key = .DataField, .Descrizione = .Caption}
+                            objCampo = New GenericListClass With {.Key = gridEdit_colTMP.DataField, .Descrizione = gridEdit_colTMP.Caption}
                             collCampi.Add(objCampo)
                         End With
                         gridEdit.Columns.Add(gridEdit_colTMP)
@@ -264,7 +264,7 @@ Partial Public Class FastEdit
                         ElseIf .Width < 80 * MyObjDefinition.MyGlobalScreen_Width_FattoreMoltiplicativo Then
                             .Width = 80 * MyObjDefinition.MyGlobalScreen_Width_FattoreMoltiplicativo
                         End If
-                        objCampo = New GenericListClass With {.Key = .DataField, .Descrizione = .Caption}
+                        objCampo = New GenericListClass With {.Key = gridEdit_colTMP.DataField, .Descrizione = gridEdit_colTMP.Caption}
                         collCampi.Add(objCampo)
                     End With
                     gridEdit.Columns.Add(gridEdit_colTMP)
@@ -285,7 +285,7 @@ Partial Public Class FastEdit
                         collIntestazioni.Add(.DataField, .Caption)
                         .ValueItems.Values.Add(vi)
                         .ValueItems.Values.Add(vi2)
-                        objCampo = New GenericListClass With {.Key = .DataField, .Descrizione = .Caption}
+                        objCampo = New GenericListClass With {.Key = gridEdit_colTMP.DataField, .Descrizione = gridEdit_colTMP.Caption}
                         collCampi.Add(objCampo)
                     End With
                     gridEdit.Columns.Add(gridEdit_colTMP)
@@ -299,7 +299,7 @@ Partial Public Class FastEdit
                         .Allineamento = MyDataGridTextColumn.valAllineamento.SinistraAllineato
                         .MaxLength = Campo.DefinizioneCampo.CaratteriMax
                         collIntestazioni.Add(.DataField, .Caption)
-                        objCampo = New GenericListClass With {.Key = .DataField, .Descrizione = .Caption}
+                        objCampo = New GenericListClass With {.Key = gridEdit_colTMP.DataField, .Descrizione = gridEdit_colTMP.Caption}
                         collCampi.Add(objCampo)
                     End With
                     gridEdit.Columns.Add(gridEdit_colTMP)
@@ -325,7 +325,7 @@ Partial Public Class FastEdit
                         .MaxLength = Campo.DefinizioneCampo.CaratteriMax
                         .Tag = "NO EDIT"
                         collIntestazioni.Add(.DataField, .Caption)
-                        objCampo = New GenericListClass With {.Key = .DataField, .Descrizione = .Caption}
+                        objCampo = New GenericListClass With {.Key = gridEdit_colTMP.DataField, .Descrizione = gridEdit_colTMP.Caption}
                         collCampi.Add(objCampo)
                     End With
                     gridEdit.Columns.Add(gridEdit_colTMP)

@@ -1,8 +1,6 @@
 Partial Public Class Gestione
     Inherits Configurazioni.MyUserControl
 
-    Public Property ConfigurazioniSoftware As Configurazioni.ConfigurazioniSoftware
-
     ''' <summary>
     ''' A missing panel is skipped silently.
     ''' </summary>

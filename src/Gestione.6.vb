@@ -24,7 +24,7 @@ Partial Public Class Gestione
             ' The Tag of the search box must hold a MyComboBox. Its selected value is the query
             ' parameter name, giving a request of the form search.json?{field}={text}.
             Dim searchField As String = CType(txtISBN.Tag, MyComboBox).SelectedValue.ToString()
-            Dim WebRequest As HttpWebRequest = DirectCast(System.Net.WebRequest.Create(String.Format("https://openlibrary.org/search.json?{0}={1}", searchField, txtISBN.Text.ToString())), System.Net.HttpWebRequest)
+            Dim WebRequest As HttpWebRequest = DirectCast(System.Net.WebRequest.Create(String.Format("{0}search.json?{1}={2}", System.Configuration.ConfigurationManager.AppSettings("OpenLibraryUrl"), searchField, txtISBN.Text.ToString())), System.Net.HttpWebRequest)
             WebRequest.ContentType = "application/json"
             WebRequest.Method = "GET"
             WebRequest.UserAgent = "CollezioniApp (info@collezioni.example)"
@@ -85,7 +85,7 @@ Partial Public Class Gestione
                 If GestioneFoto AndAlso ContentJSON("docs")(0)("cover_i") IsNot Nothing Then
                     Dim NomeFile As String = String.Format("{0}{1}.jpg", ConfigurazioniSoftware.PercorsoFilesTemp, FunzioniFiles.File.GetValidName(ContentJSON("docs")(0)("title").ToString()).Replace("'", ""))
                     Using _wC As New System.Net.WebClient
-                        _wC.DownloadFile(String.Format("https://covers.openlibrary.org/b/id/{0}-L.jpg", ContentJSON("docs")(0)("cover_i").ToString()), NomeFile)
+                        _wC.DownloadFile(String.Format("{0}b/id/{1}-L.jpg", System.Configuration.ConfigurationManager.AppSettings("OpenLibraryCoversUrl"), ContentJSON("docs")(0)("cover_i").ToString()), NomeFile)
                     End Using
                     ' The preview is built from a second temp copy, and txtFoto.Text keeps the
                     ' name of the downloaded file.
@@ -289,6 +289,43 @@ Partial Public Class Gestione
     Public Sub DefinisciItemInModifica()
         bModifica = True
     End Sub
+
+    Private Sub Zoom_Plus(sender As Object, e As EventArgs)
+        picFoto.ZoomProperties.ZoomIn()
+    End Sub
+
+    Private Sub Zoom_Minus(sender As Object, e As EventArgs)
+        picFoto.ZoomProperties.ZoomOut()
+    End Sub
+
+    Private Sub Zoom_Plus2(sender As Object, e As EventArgs)
+        picFoto2.ZoomProperties.ZoomIn()
+    End Sub
+
+    Private Sub Zoom_Minus2(sender As Object, e As EventArgs)
+        picFoto2.ZoomProperties.ZoomOut()
+    End Sub
+
+    ' Tipo di ricerca, testo e pulsante della ricerca su Open Library di un campo.
+    Private Class class_OpenLibrary
+        Private ReadOnly FormChiamante As Gestione
+        Public cmbFindInternet As MyComboBox
+        Public txtFindInternet As MyTextBox
+        Public btnFindInternet As MyButton
+
+        Public Sub New(ByVal chiamante As Gestione)
+            FormChiamante = chiamante
+        End Sub
+
+        ' Cambiando il tipo di ricerca il testo cercato non vale più.
+        Public Sub cmbFindInternet_SelectedIndexChanged(sender As Object, e As EventArgs)
+            txtFindInternet.Text = String.Empty
+        End Sub
+
+        Public Sub btnFindInternet_Click(sender As Object, e As EventArgs)
+            FormChiamante.SearcBookFrom_OpenLibrary(btnFindInternet)
+        End Sub
+    End Class
 
     Public Delegate Sub ImageChangeEventHandler(ItemID As Integer, FileName As String, ImageID As Integer)
     Public Delegate Sub ItemSaveEventHandler(ItemID As Integer)

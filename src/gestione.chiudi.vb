@@ -31,12 +31,12 @@ Partial Public Class Gestione
         Me.Visible = False
 
         'Determino l'ultimo ID disponibile per la nuova nota
-        If dtGestioneGlobale.Rows.Count = 0 Then
+        If GestioneArchivi.dtGestioneGlobale.Rows.Count = 0 Then
             ' An empty table starts codes at 1. Otherwise the next free code is one above what
             ' GetLastCode returns, so a last code of 41 gives 42.
             CodiceLibero = 1
         Else
-            CodiceLibero = GestioneArchivi.GetLastCode(dtGestioneGlobale) + 1
+            CodiceLibero = GestioneArchivi.GetLastCode(GestioneArchivi.dtGestioneGlobale) + 1
         End If
 
         With txtCodice
@@ -587,8 +587,8 @@ Partial Public Class Gestione
                         .ValueMember = "Valore"
                         .DisplayMember = "Valore"
                         'Se ho valori definiti sulla tabella esterna li inserisco
-                        If Valori_List.ContainsKey(objCampo.Codice.ToString) Then
-                            .DataSource = Valori_List(objCampo.Codice.ToString).Copy
+                        If GestioneArchivi.Valori_List.ContainsKey(objCampo.Codice.ToString) Then
+                            .DataSource = GestioneArchivi.Valori_List(objCampo.Codice.ToString).Copy
                         End If
                         .DataField = String.Format("C{0}", objCampo.Codice) ' In realta la colonna in tabella si chiama C1 C2 C3...
                         .Tag = objCampo.Ordine.ToString
@@ -686,7 +686,7 @@ Partial Public Class Gestione
                     ' Nothing else in this form keeps this class_OpenLibrary instance; the
                     ' handlers added for its combo box and its search button hold references to
                     ' it, and those are what keep it alive after this Case ends.
-                    Dim FindInternet As New class_OpenLibrary
+                    Dim FindInternet As New class_OpenLibrary(Me)
                     FindInternet.cmbFindInternet = New Configurazioni.MyComboBox(0.8)
                     With FindInternet.cmbFindInternet
                         .PosizioneRiga = lblCampi.PosizioneRiga
@@ -885,8 +885,8 @@ Partial Public Class Gestione
                                     .MaxLength = campo.DefinizioneCampo.CaratteriMax
                                     collTitoli.Add(String.Format("T{0}@{1}", FunzioniStringhe.Stringa_Destra(String.Format("0{0}", objCampo.Codice), 2), .DataField), .Caption)
                                     'collezione dei valori
-                                    If Valori_List.ContainsKey(String.Format("{0}@{1}", objCampo.Codice, campo.Codice)) Then
-                                        For Each dr As System.Data.DataRow In Valori_List(String.Format("{0}@{1}", objCampo.Codice, campo.Codice)).Rows
+                                    If GestioneArchivi.Valori_List.ContainsKey(String.Format("{0}@{1}", objCampo.Codice, campo.Codice)) Then
+                                        For Each dr As System.Data.DataRow In GestioneArchivi.Valori_List(String.Format("{0}@{1}", objCampo.Codice, campo.Codice)).Rows
                                             Dim aItem As New C1.Win.C1TrueDBGrid.ValueItem
                                             aItem.Value = dr.Item("Valore").ToString
                                             aItem.DisplayValue = dr.Item("Valore").ToString
