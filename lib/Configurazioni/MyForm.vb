@@ -1,0 +1,52 @@
+' Form e UserControl di base delle finestre del programma.
+
+Public Class MyForm
+    Inherits Form
+
+    Public Property ConfigurazioniSoftware As ConfigurazioniSoftware
+
+    Public Sub New()
+        KeyPreview = True
+    End Sub
+
+    ' centra la finestra nell'area di lavoro del monitor attivo
+    Public Sub CenterToActiveScreen()
+        Dim area As Rectangle = MyUiScale.ActiveMonitor.WorkingArea
+        StartPosition = FormStartPosition.Manual
+        Location = New Point(area.Left + (area.Width - Width) \ 2, area.Top + Math.Max(0, (area.Height - Height) \ 2))
+    End Sub
+End Class
+
+' i tasti premuti nei controlli contenuti arrivano anche a KeyDown/KeyPress di questo controllo,
+' come in una form con KeyPreview
+Public Class MyUserControl
+    Inherits UserControl
+
+    Private ReadOnly Collegati As New HashSet(Of Control)
+
+    Protected Overrides Sub OnControlAdded(ByVal e As ControlEventArgs)
+        MyBase.OnControlAdded(e)
+        Collega(e.Control)
+    End Sub
+
+    Private Sub Collega(ByVal ctrl As Control)
+        If Not Collegati.Add(ctrl) Then Return
+        AddHandler ctrl.KeyDown, AddressOf Figlio_KeyDown
+        AddHandler ctrl.KeyPress, AddressOf Figlio_KeyPress
+        ' entro i soli contenitori semplici: i figli di un controllo composto non hanno tasti propri
+        If TypeOf ctrl Is Panel OrElse TypeOf ctrl Is GroupBox Then
+            AddHandler ctrl.ControlAdded, Sub(s, ev) Collega(ev.Control)
+            For Each figlio As Control In ctrl.Controls
+                Collega(figlio)
+            Next
+        End If
+    End Sub
+
+    Private Sub Figlio_KeyDown(ByVal sender As Object, ByVal e As KeyEventArgs)
+        OnKeyDown(e)
+    End Sub
+
+    Private Sub Figlio_KeyPress(ByVal sender As Object, ByVal e As KeyPressEventArgs)
+        OnKeyPress(e)
+    End Sub
+End Class
