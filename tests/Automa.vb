@@ -1,0 +1,134 @@
+Imports System.Reflection
+Imports System.Threading
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' Avvia il programma come l'utente (Avvio.Main su una copia di data/) in un thread dell'interfaccia,
+''' e lo guida da un altro thread: attende le finestre, agisce sui controlli, chiude.
+''' </summary>
+Public Class Automa
+    Public ReadOnly Cartella As String
+    Private ReadOnly Errori As New List(Of Exception)
+
+    Public Sub New()
+        Cartella = CopiaDati()
+    End Sub
+
+    ''' <summary>La cartella data/ del progetto copiata in una cartella temporanea.</summary>
+    Public Shared Function CopiaDati() As String
+        Dim radice = AppDomain.CurrentDomain.BaseDirectory
+        Do Until File.Exists(Path.Combine(radice, "data", "Cataloghi.xml"))
+            radice = Path.GetDirectoryName(radice.TrimEnd(Path.DirectorySeparatorChar))
+        Loop
+        Dim destinazione = Path.Combine(Path.GetTempPath(), "collezioni_" & Guid.NewGuid().ToString("N"))
+        For Each origine In Directory.GetFiles(Path.Combine(radice, "data"), "*", SearchOption.AllDirectories)
+            Dim nome = destinazione & origine.Substring(Path.Combine(radice, "data").Length)
+            Directory.CreateDirectory(Path.GetDirectoryName(nome))
+            File.Copy(origine, nome)
+        Next
+        Return destinazione & Path.DirectorySeparatorChar
+    End Function
+
+    ''' <summary>Esegue Avvio.Main e, mentre gira, lo script; alla fine il programma deve essere chiuso.</summary>
+    Public Sub Esegui(script As Action)
+        Dim programma As New Thread(Sub()
+                                        Try
+                                            Avvio.Main({Cartella})
+                                        Catch ex As Exception
+                                            Registra(ex)
+                                        End Try
+                                    End Sub)
+        programma.SetApartmentState(ApartmentState.STA)
+        AddHandler Application.ThreadException, Sub(s, e) Registra(e.Exception)
+        programma.Start()
+        Try
+            script()
+        Finally
+            For Each f In Finestre()
+                Interfaccia(Sub() f.Close())
+            Next
+            programma.Join(20000)
+        End Try
+        If Errori.Count > 0 Then Throw New Exception("Errore nel programma", Errori(0))
+    End Sub
+
+    Private Sub Registra(ex As Exception)
+        SyncLock Errori
+            Errori.Add(ex)
+        End SyncLock
+    End Sub
+
+    Private Function Finestre() As List(Of Form)
+        Dim elenco As New List(Of Form)
+        Try
+            For Each f As Form In Application.OpenForms : elenco.Add(f) : Next
+        Catch ex As InvalidOperationException
+        End Try
+        elenco.Reverse()
+        Return elenco
+    End Function
+
+    ''' <summary>Attende la finestra aperta più recente del tipo dato.</summary>
+    Public Function Attendi(Of T As Form)(Optional secondi As Integer = 30) As T
+        Dim limite = Date.Now.AddSeconds(secondi)
+        Do
+            If Errori.Count > 0 Then Throw New Exception("Errore nel programma", Errori(0))
+            Dim trovata = Finestre().OfType(Of T)().FirstOrDefault(Function(f) f.IsHandleCreated AndAlso f.Visible)
+            If trovata IsNot Nothing Then Return trovata
+            Thread.Sleep(100)
+        Loop While Date.Now < limite
+        Throw New TimeoutException("Finestra non aperta: " & GetType(T).Name)
+    End Function
+
+    ''' <summary>Attende una finestra di messaggio e ne restituisce il testo dopo averla chiusa con il pulsante dato.</summary>
+    Public Function Messaggio(Optional risposta As DialogResult = DialogResult.OK) As String
+        Dim f = Attendi(Of Form)()
+        Dim limite = Date.Now.AddSeconds(30)
+        Do Until f.GetType().Name = "MessageBoxForm" OrElse Date.Now > limite
+            Thread.Sleep(100)
+            f = Attendi(Of Form)()
+        Loop
+        Dim testo As String = Nothing
+        Interfaccia(Sub()
+                        testo = String.Join(" ", Discendenti(f).Select(Function(c) c.Text).Concat({CStr(f.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)?.GetValue(f))}))
+                        f.DialogResult = risposta
+                    End Sub)
+        Return testo
+    End Function
+
+    ''' <summary>Esegue l'azione nel thread dell'interfaccia e ne attende la fine.</summary>
+    Public Sub Interfaccia(azione As Action)
+        Dim f = Finestre().FirstOrDefault()
+        If f Is Nothing Then Exit Sub
+        f.Invoke(azione)
+    End Sub
+
+    ''' <summary>Avvia l'azione nel thread dell'interfaccia senza attenderla (apre finestre modali).</summary>
+    Public Sub Avvia(azione As Action)
+        Finestre().First().BeginInvoke(azione)
+        Thread.Sleep(300)
+    End Sub
+
+    Public Shared Function Discendenti(c As Control) As IEnumerable(Of Control)
+        Return c.Controls.Cast(Of Control)().SelectMany(Function(x) {x}.Concat(Discendenti(x)))
+    End Function
+
+    ''' <summary>Un campo privato di un oggetto.</summary>
+    Public Shared Function Campo(oggetto As Object, nome As String) As Object
+        Dim t = oggetto.GetType()
+        Do Until t Is Nothing
+            Dim f = t.GetField(nome, BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance)
+            If f IsNot Nothing Then Return f.GetValue(oggetto)
+            Dim p = t.GetProperty(nome, BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance)
+            If p IsNot Nothing Then Return p.GetValue(oggetto)
+            t = t.BaseType
+        Loop
+        Throw New MissingMemberException(nome)
+    End Function
+
+    ''' <summary>Chiama un metodo privato.</summary>
+    Public Shared Function Chiama(oggetto As Object, nome As String, ParamArray argomenti As Object()) As Object
+        Return oggetto.GetType().GetMethod(nome, BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance).Invoke(oggetto, argomenti)
+    End Function
+End Class
