@@ -74,8 +74,15 @@ Public Class Automa
         Dim limite = Date.Now.AddSeconds(secondi)
         Do
             If Errori.Count > 0 Then Throw New Exception("Errore nel programma", Errori(0))
-            Dim trovata = Finestre().OfType(Of T)().FirstOrDefault(Function(f) f.IsHandleCreated AndAlso f.Visible)
-            If trovata IsNot Nothing Then Return trovata
+            ' Il controllo gira nel thread dell'interfaccia, quindi mai a metà di un Load.
+            For Each f In Finestre().OfType(Of T)().Where(Function(x) x.IsHandleCreated)
+                Dim visibile As Boolean
+                Try
+                    visibile = CBool(f.Invoke(Function() f.Visible))
+                Catch ex As Exception When TypeOf ex Is ObjectDisposedException OrElse TypeOf ex Is InvalidOperationException
+                End Try
+                If visibile Then Return f
+            Next
             Thread.Sleep(100)
         Loop While Date.Now < limite
         Throw New TimeoutException("Finestra non aperta: " & GetType(T).Name)
