@@ -138,4 +138,9 @@ Public Class Automa
     Public Shared Function Chiama(oggetto As Object, nome As String, ParamArray argomenti As Object()) As Object
         Return oggetto.GetType().GetMethod(nome, BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance).Invoke(oggetto, argomenti)
     End Function
+
+    ''' <summary>Riusa la cartella di un avvio precedente (riavvio sugli stessi dati).</summary>
+    Public Sub New(cartella As String)
+        Me.Cartella = cartella
+    End Sub
 End Class
