@@ -22,6 +22,18 @@ Namespace Telerik.WinControls.UI
             End Set
         End Property
 
+        ' con DropDown un testo digitato resta quando la lista viene sostituita (la ComboBox mostrerebbe la prima voce)
+        Public Shadows Property DataSource As Object
+            Get
+                Return MyBase.DataSource
+            End Get
+            Set(value As Object)
+                Dim testo As String = Text
+                MyBase.DataSource = value
+                If DropDownStyle = RadDropDownStyle.DropDown AndAlso testo.Length > 0 Then Text = testo
+            End Set
+        End Property
+
         ' in lettura e' il valore della voce mostrata (con DropDown quella il cui testo e' uguale al
         ' testo digitato, altrimenti Nothing); in scrittura seleziona la prima voce il cui valore e'
         ' uguale (come l'operatore = di VB, quindi un Enum trova l'Integer corrispondente) e nessuna
