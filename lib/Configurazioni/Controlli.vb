@@ -14,6 +14,16 @@ Friend Module MisureControlli
         Dim k As Integer = Math.Max(4, Math.Min(60, n))
         Return TextRenderer.MeasureText(New String("n"c, k), ctrl.Font).Width + 12
     End Function
+
+    ' apre un documento o un indirizzo con il programma del sistema; il runtime Mono trova
+    ' xdg-open ma non lo avvia, quindi sotto Mono lo si chiama direttamente
+    Friend Sub ApriConSistema(ByVal destinazione As String)
+        If Type.GetType("Mono.Runtime") IsNot Nothing AndAlso Environment.OSVersion.Platform = PlatformID.Unix Then
+            Process.Start(New ProcessStartInfo("xdg-open", """" & destinazione & """") With {.UseShellExecute = False})
+        Else
+            Process.Start(New ProcessStartInfo(destinazione) With {.UseShellExecute = True})
+        End If
+    End Sub
 End Module
 
 Public Class MyButton
@@ -266,7 +276,7 @@ Public Class MyLinkLabel
     Protected Overrides Sub OnLinkClicked(ByVal e As LinkLabelLinkClickedEventArgs)
         MyBase.OnLinkClicked(e)
         If objTextLink Is Nothing OrElse objTextLink.Text.Trim.Length = 0 Then Return
-        Process.Start(New ProcessStartInfo(objTextLink.Text.Trim) With {.UseShellExecute = True})
+        ApriConSistema(objTextLink.Text.Trim)
     End Sub
 End Class
 

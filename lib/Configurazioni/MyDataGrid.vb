@@ -232,7 +232,7 @@ Public Class MyDataGridFileOpenColumn
         Dim nome = griglia(riga, MyColFile.DataField)
         If nome Is Nothing OrElse TypeOf nome Is DBNull OrElse CStr(nome).Trim.Length = 0 Then Return
         Dim percorso As String = Path.Combine(FilesPath.Replace("\"c, Path.DirectorySeparatorChar), CStr(nome))
-        If File.Exists(percorso) Then Process.Start(percorso)
+        If File.Exists(percorso) Then ApriConSistema(percorso)
     End Sub
 End Class
 
