@@ -66,6 +66,51 @@ Public Class CampiTest
                  End Sub)
     End Sub
 
+    ' Lavoro 12: la data scelta si salva; "Nessuna data" la toglie: salvata come DBNull, ricaricata senza data.
+    <Fact>
+    Public Sub Data_ImpostaEToglie()
+        Dim a As New Automa()
+        a.Esegui(Sub()
+                     Dim g = ApriLibri(a)
+                     Dim nessuna As MyLink_NoData = Nothing
+                     a.Interfaccia(Sub()
+                                       nessuna = Elenco(Of MyLink_NoData)(g, "txtNoData_Collection").Single()
+                                       Elenco(Of MyTextBox)(g, "txtCampi_Collection").First(Function(t) t.DataField = "C2").Text = "Libro"
+                                       nessuna.txtControlData.Value = New Date(2021, 3, 14)
+                                   End Sub)
+                     Premi(a, g, "tlbBtnSalva")
+                     Assert.Equal(New Date(2021, 3, 14), Registrato(a)("C8"))
+                     a.Interfaccia(Sub() Automa.Chiama(nessuna, "OnLinkClicked", New LinkLabelLinkClickedEventArgs(nessuna.Links(0))))
+                     Premi(a, g, "tlbBtnSalva")
+                     Assert.Equal(DBNull.Value, Registrato(a)("C8"))
+                     ' Una data mostrata ma non salvata sparisce ricaricando il record.
+                     a.Interfaccia(Sub() nessuna.txtControlData.Value = New Date(2022, 1, 1))
+                     Premi(a, g, "tlbStandard", "tlbBtnPrimo")
+                     a.Interfaccia(Sub()
+                                       Assert.Equal(DateTimePickerFormat.Custom, nessuna.txtControlData.Format)
+                                       Assert.Equal(nessuna.txtControlData.NoDataValue, nessuna.txtControlData.CustomFormat)
+                                   End Sub)
+                 End Sub)
+    End Sub
+
+    ' Preme un pulsante della barra della finestra, dato il percorso dei campi a partire dalla finestra.
+    Private Shared Sub Premi(a As Automa, g As Gestione, ParamArray percorso As String())
+        a.Interfaccia(Sub()
+                          Dim o As Object = g.FindForm()
+                          For Each nome In percorso
+                              o = Automa.Campo(o, nome)
+                          Next
+                          CType(o, Telerik.WinControls.UI.CommandBarButton).PerformClick()
+                      End Sub)
+    End Sub
+
+    ' Il record 1 come è scritto nel file dell'archivio.
+    Private Shared Function Registrato(a As Automa) As DataRow
+        Dim ds As New DataSet
+        ds.ReadXml(a.Cartella & "Archivi/Libri/Archivio_1.xml")
+        Return ds.Tables(0).Select("Codice = 1").Single()
+    End Function
+
     ' Apre "Libri" nella disposizione proposta e restituisce il pannello di modifica.
     Private Shared Function ApriLibri(a As Automa) As Gestione
         Dim scelta = a.Attendi(Of SceltaCollezione)()
