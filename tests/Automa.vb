@@ -78,7 +78,9 @@ Public Class Automa
             For Each f In Finestre().OfType(Of T)().Where(Function(x) x.IsHandleCreated)
                 Dim visibile As Boolean
                 Try
-                    visibile = CBool(f.Invoke(Function() f.Visible))
+                    ' sotto Mono il Load può non essere finito finché Shown non è stato sollevato
+                    Dim mostrato = GetType(Form).GetField("shown_raised", BindingFlags.NonPublic Or BindingFlags.Instance)
+                    visibile = CBool(f.Invoke(Function() f.Visible AndAlso (mostrato Is Nothing OrElse CBool(mostrato.GetValue(f)))))
                 Catch ex As Exception When TypeOf ex Is ObjectDisposedException OrElse TypeOf ex Is InvalidOperationException
                 End Try
                 If visibile Then Return f
