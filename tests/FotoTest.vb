@@ -1,0 +1,154 @@
+Imports System.Drawing.Imaging
+Imports System.Threading
+
+' Lavori 15 e 16: foto del record e foto aggiuntive, su "Libri" (con foto) nel layout Standard.
+Public Class FotoTest
+    ' Lavoro 15: scelta, rotazione, scansione, salvataggio con miniatura, ingrandimento, rimozione.
+    <Fact>
+    Public Sub Foto_ScegliRuotaScansionaIngrandisciRimuovi()
+        Dim a As New Automa()
+        Dim scansione = Immagine(a, "pagina.png", 40, 90, ImageFormat.Png)
+        Environment.SetEnvironmentVariable("SCANNER_IMAGE", scansione)
+        a.Esegui(Sub()
+                     Dim g = ApriLibri(a)
+                     Dim archivio = a.Cartella & "Archivi/Libri/Foto/"
+                     a.Interfaccia(Sub() Testo(g, "C2").Text = "Il nome della rosa")
+                     ' Scelta della foto 1 dalla finestra di apertura file
+                     a.Avvia(Sub() Bottone(g, "btnFoto").PerformClick())
+                     ScegliFile(a, Immagine(a, "copertina.jpg", 120, 60, ImageFormat.Jpeg))
+                     a.Interfaccia(Sub()
+                                       Assert.Equal("copertina.jpg", Testo(g, "txtFoto").Text)
+                                       Assert.NotNull(Foto(g, "picFoto").Image)
+                                       Bottone(g, "btnFotoRuota").PerformClick()
+                                   End Sub)
+
+                     ' Scansione nella foto 2: lo scanner finto prende SCANNER_IMAGE
+                     a.Avvia(Sub() Bottone(g, "btnScan2").PerformClick())
+                     Dim scan = a.Attendi(Of Scanner.Scan)()
+                     a.Interfaccia(Sub()
+                                       scan.FileName = "retro"
+                                       CType(Automa.Discendenti(scan).First(Function(c) c.Name = "btnOK"), Button).PerformClick()
+                                   End Sub)
+                     Aspetta(a, Function() g.Visible AndAlso Testo(g, "txtFoto2").Text = "retro.jpg")
+                     Salva(a, g)
+                     Using img = Leggi(archivio & "copertina.jpg")
+                         ' Ruotata di 90°: larghezza e altezza scambiate, l'angolo rosso in alto a destra
+                         Assert.Equal(New Size(60, 120), img.Size)
+                         Assert.True(img.GetPixel(55, 4).R > 200 AndAlso img.GetPixel(4, 4).R < 100)
+                     End Using
+                     Using img = Leggi(archivio & "retro.jpg")
+                         Assert.Equal(New Size(40, 90), img.Size)
+                     End Using
+
+                     ' Miniature nell'elenco di ricerca (ImageChange)
+                     Dim riga As DataRow = Nothing
+                     a.Interfaccia(Sub() riga = g.GestioneArchivi.dtGestioneGlobale.Rows(0))
+                     Assert.Equal("copertina.jpg", riga("Foto"))
+                     Assert.IsAssignableFrom(Of Image)(riga("Foto_Image"))
+                     Assert.IsAssignableFrom(Of Image)(riga("Foto_Image2"))
+
+                     ' Ingrandisci apre il visualizzatore con la foto salvata
+                     a.Avvia(Sub() Bottone(g, "btnFotoIngrandisci").PerformClick())
+                     Dim vis = a.Attendi(Of VisualizzatoreImmagini.Visualizza)()
+                     a.Interfaccia(Sub()
+                                       Assert.Equal(New Size(60, 120), CType(Automa.Campo(vis, "picFoto"), PictureBox).Image.Size)
+                                       vis.Close()
+                                   End Sub)
+
+                     ' Rimozione della foto 1: al salvataggio il record perde la foto e la miniatura
+                     a.Interfaccia(Sub()
+                                       Bottone(g, "btnNoFoto").PerformClick()
+                                       Assert.Null(Foto(g, "picFoto").Image)
+                                   End Sub)
+                     Salva(a, g)
+                     Assert.Equal("", riga("Foto").ToString)
+                     Assert.Equal(DBNull.Value, riga("Foto_Image"))
+                 End Sub)
+    End Sub
+
+    ' Avvia il programma su "Libri" (layout Standard) e restituisce il pannello di modifica
+    Private Shared Function ApriLibri(a As Automa) As Gestione
+        Dim scelta = a.Attendi(Of SceltaCollezione)()
+        Aspetta(a, Function() CType(Automa.Campo(scelta, "cmbCollezione"), Configurazioni.MyComboBox).SelectedValue IsNot Nothing)
+        a.Interfaccia(Sub()
+                          CType(Automa.Campo(scelta, "cmbCollezione"), Configurazioni.MyComboBox).SelectedValue = "Libri"
+                          CType(Automa.Campo(scelta, "cmbLayout"), Configurazioni.MyComboBox).SelectedValue = CInt(Configurazioni.Enums.GestioneArchiviLayout.Standard)
+                      End Sub)
+        a.Avvia(Sub() CType(Automa.Campo(scelta, "btnOK"), Configurazioni.MyButton).PerformClick())
+        Dim gf = a.Attendi(Of GestioneForm)()
+        Dim g As Gestione = Nothing
+        a.Interfaccia(Sub() g = CType(Automa.Campo(gf, "EditingForm"), Gestione))
+        ' Fine del Load: OriginalWidth è impostato e il record nuovo iniziale è già caricato
+        Aspetta(a, Function() CInt(Automa.Campo(gf, "OriginalWidth")) > 0 AndAlso Not g.IsFirstArticolo)
+        Return g
+    End Function
+
+    Private Shared Sub Salva(a As Automa, g As Gestione)
+        a.Interfaccia(Sub() CType(Automa.Campo(g.FindForm(), "tlbBtnSalva"), Telerik.WinControls.UI.CommandBarButton).PerformClick())
+
+    End Sub
+
+    ' Attende la finestra di apertura file di Mono, vi scrive il percorso e preme Apri
+    Private Shared Sub ScegliFile(a As Automa, percorso As String)
+        Dim limite = Date.Now.AddSeconds(30)
+        Dim f = a.Attendi(Of Form)()
+        Do Until f.GetType().Name = "DialogForm" OrElse Date.Now > limite
+            Thread.Sleep(100)
+            f = a.Attendi(Of Form)()
+        Loop
+        a.Interfaccia(Sub()
+                          Dim dialogo = Automa.Campo(f, "owner")
+                          CType(Automa.Campo(dialogo, "fileNameComboBox"), ComboBox).Text = percorso
+                          CType(Automa.Campo(dialogo, "openSaveButton"), Button).PerformClick()
+                      End Sub)
+        Thread.Sleep(300)
+    End Sub
+
+    ' Attende che la condizione, letta nel thread dell'interfaccia, diventi vera
+    Private Shared Sub Aspetta(a As Automa, condizione As Func(Of Boolean))
+        Dim limite = Date.Now.AddSeconds(30)
+        Dim ok As Boolean
+        Do
+            a.Interfaccia(Sub() ok = condizione())
+            If ok Then Return
+            Thread.Sleep(100)
+        Loop While Date.Now < limite
+        Throw New TimeoutException("Condizione non verificata")
+    End Sub
+
+    ' Immagine di prova non quadrata, blu con l'angolo in alto a sinistra rosso, scritta tramite stream
+    Private Shared Function Immagine(a As Automa, nome As String, larghezza As Integer, altezza As Integer, formato As ImageFormat) As String
+        Dim percorso = a.Cartella & nome
+        Using bmp As New Bitmap(larghezza, altezza)
+            Using gr = Graphics.FromImage(bmp)
+                gr.Clear(Color.Blue)
+                gr.FillRectangle(Brushes.Red, 0, 0, 12, 12)
+            End Using
+            Using fs As New FileStream(percorso, FileMode.Create)
+                bmp.Save(fs, formato)
+            End Using
+        End Using
+        Return percorso
+    End Function
+
+    Private Shared Function Leggi(percorso As String) As Bitmap
+        Using fs As New FileStream(percorso, FileMode.Open, FileAccess.Read)
+            Return New Bitmap(Image.FromStream(fs))
+        End Using
+    End Function
+
+    Private Shared Function Testo(g As Gestione, nome As String) As Configurazioni.MyTextBox
+        If nome.StartsWith("C") Then
+            Return CType(Automa.Campo(g, "txtCampi_Collection"), List(Of Configurazioni.MyTextBox)).First(Function(t) t.DataField = nome)
+        End If
+        Return CType(Automa.Campo(g, nome), Configurazioni.MyTextBox)
+    End Function
+
+    Private Shared Function Bottone(g As Object, nome As String) As Button
+        Return CType(Automa.Campo(g, nome), Button)
+    End Function
+
+    Private Shared Function Foto(g As Gestione, nome As String) As Telerik.WinControls.UI.RadPictureBox
+        Return CType(Automa.Campo(g, nome), Telerik.WinControls.UI.RadPictureBox)
+    End Function
+End Class
