@@ -49,11 +49,7 @@ Public Class FotoTest
 
                      ' Ingrandisci apre il visualizzatore con la foto salvata
                      a.Avvia(Sub() Bottone(g, "btnFotoIngrandisci").PerformClick())
-                     Dim vis = a.Attendi(Of VisualizzatoreImmagini.Visualizza)()
-                     a.Interfaccia(Sub()
-                                       Assert.Equal(New Size(60, 120), CType(Automa.Campo(vis, "picFoto"), PictureBox).Image.Size)
-                                       vis.Close()
-                                   End Sub)
+                     Visualizzata(a, New Size(60, 120))
 
                      ' Rimozione della foto 1: al salvataggio il record perde la foto e la miniatura
                      a.Interfaccia(Sub()
@@ -63,6 +59,58 @@ Public Class FotoTest
                      Salva(a, g)
                      Assert.Equal("", riga("Foto").ToString)
                      Assert.Equal(DBNull.Value, riga("Foto_Image"))
+                 End Sub)
+    End Sub
+
+    ' Lavoro 16: finestra "Altre foto": aggiungi, ruota, rimuovi, pagine, ingrandisci; OK e salvataggio
+    ' del record scrivono l'elenco, e riaprendo il record il pulsante mostra quante sono.
+    <Fact>
+    Public Sub AltreFoto_PagineAggiungiRuotaRimuoviIngrandisci_ContaSulPulsante()
+        Dim a As New Automa()
+        a.Esegui(Sub()
+                     Dim g = ApriLibri(a)
+                     a.Interfaccia(Sub() Testo(g, "C2").Text = "Baudolino")
+                     a.Avvia(Sub() Bottone(g, "btnFoto_Altre").PerformClick())
+                     Dim f = a.Attendi(Of Foto)()
+                     Aspetta(a, Function() CType(Automa.Campo(f, "btnOK"), Button).Top > 0 AndAlso f.Visible)
+                     Dim scegli = CType(Automa.Campo(f, "btnFoto_Collection"), List(Of MyButton_GestioneFoto))
+                     Dim immagini = CType(Automa.Campo(f, "picFoto_Collection"), List(Of Telerik.WinControls.UI.RadPictureBox))
+                     Dim slot = scegli.Count
+                     ' Pagina 1: due foto, la prima ruotata, la seconda rimossa
+                     a.Avvia(Sub() scegli(0).PerformClick())
+                     ScegliFile(a, Immagine(a, "uno.jpg", 120, 60, ImageFormat.Jpeg))
+                     a.Avvia(Sub() scegli(1).PerformClick())
+                     ScegliFile(a, Immagine(a, "due.png", 50, 80, ImageFormat.Png))
+                     a.Interfaccia(Sub()
+                                       Assert.NotNull(immagini(1).Image)
+                                       CType(Automa.Campo(f, "btnFotoRuota_Collection"), List(Of Configurazioni.MyButton))(0).PerformClick()
+                                       CType(Automa.Campo(f, "btnNoFoto_Collection"), List(Of MyButton_GestioneFoto))(1).PerformClick()
+                                       Assert.Null(immagini(1).Image)
+                                       Bottone(f, "btnNextPage").PerformClick()
+                                       Assert.Equal("Pagina 2", CType(Automa.Campo(f, "lblPage"), Control).Text)
+                                       Assert.Null(immagini(0).Image)
+                                   End Sub)
+                     ' Pagina 2: una foto, poi di nuovo pagina 1 con la foto ruotata
+                     a.Avvia(Sub() scegli(0).PerformClick())
+                     ScegliFile(a, Immagine(a, "tre.png", 30, 20, ImageFormat.Png))
+                     a.Interfaccia(Sub()
+                                       Bottone(f, "btnPreviousPage").PerformClick()
+                                       Assert.Equal(New Size(60, 120), immagini(0).Image.Size)
+                                   End Sub)
+                     a.Avvia(Sub() CType(Automa.Campo(f, "btnFotoIngrandisci_Collection"), List(Of MyButton_FotoIngrandisci))(0).PerformClick())
+                     Visualizzata(a, New Size(60, 120))
+                     a.Interfaccia(Sub() Bottone(f, "btnOK").PerformClick())
+                     ' OK consegna l'elenco della finestra al record
+                     Aspetta(a, Function() g.GestioneArchivi.dtFoto Is f.dtFoto)
+                     Salva(a, g)
+                     ' L'elenco salvato con il record: uno.jpg al posto 1, tre.png al primo posto di pagina 2
+                     Dim elenco As New DataTable
+                     elenco.ReadXml(a.Cartella & "Archivi/Libri/Foto/Foto_1.xml")
+                     Assert.Equal({"1 uno.jpg", (slot + 1) & " tre.png"}, elenco.Select("", "Ordine").Select(Function(r) r("Ordine") & " " & r("Nome").ToString).ToArray())
+                     Assert.True(File.Exists(a.Cartella & "Archivi/Libri/Foto/tre.png"))
+                     ' Riaperto il record dall'elenco, il pulsante mostra il numero
+                     a.Interfaccia(Sub() CType(Automa.Campo(Automa.Campo(g.FindForm(), "tlbStandard"), "tlbBtnPrimo"), Telerik.WinControls.UI.CommandBarButton).PerformClick())
+                     a.Interfaccia(Sub() Assert.Equal("Altre foto (2)", Bottone(g, "btnFoto_Altre").Text))
                  End Sub)
     End Sub
 
@@ -86,6 +134,16 @@ Public Class FotoTest
     Private Shared Sub Salva(a As Automa, g As Gestione)
         a.Interfaccia(Sub() CType(Automa.Campo(g.FindForm(), "tlbBtnSalva"), Telerik.WinControls.UI.CommandBarButton).PerformClick())
 
+    End Sub
+
+    ' Attende il visualizzatore, ne controlla la foto e lo chiude, attendendo che la sua ShowDialog finisca
+    Private Shared Sub Visualizzata(a As Automa, dimensioni As Size)
+        Dim vis = a.Attendi(Of VisualizzatoreImmagini.Visualizza)()
+        a.Interfaccia(Sub()
+                          Assert.Equal(dimensioni, CType(Automa.Campo(vis, "picFoto"), PictureBox).Image.Size)
+                          vis.Close()
+                      End Sub)
+        Aspetta(a, Function() Not Application.OpenForms.Cast(Of Form).Contains(vis))
     End Sub
 
     ' Attende la finestra di apertura file di Mono, vi scrive il percorso e preme Apri
