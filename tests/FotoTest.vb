@@ -114,6 +114,34 @@ Public Class FotoTest
                  End Sub)
     End Sub
 
+    ' Scelta della foto: un file che non è un'immagine dà il messaggio 118; un nome già presente nella
+    ' cartella Foto dell'archivio chiede conferma e No lascia la foto attuale.
+    <Fact>
+    Public Sub SceltaFoto_FileNonImmagine_NomeGiaInArchivio()
+        Dim a As New Automa()
+        a.Esegui(Sub()
+                     Dim g = ApriLibri(a)
+                     Dim rotta = a.Cartella & "rotta.png"
+                     File.WriteAllText(rotta, "non è un'immagine")
+                     a.Avvia(Sub() Bottone(g, "btnFoto").PerformClick())
+                     ScegliFile(a, rotta)
+                     Assert.Contains("Impossibile caricare l'immagine", a.Messaggio())
+                     a.Interfaccia(Sub() Assert.Equal("", Testo(g, "txtFoto").Text))
+                     a.Avvia(Sub() Bottone(g, "btnFoto").PerformClick())
+                     ScegliFile(a, Immagine(a, "prima.png", 30, 40, ImageFormat.Png))
+                     ' Un'altra "copertina.jpg" è già nella cartella Foto
+                     Immagine(a, "Archivi/Libri/Foto/copertina.jpg", 20, 20, ImageFormat.Jpeg)
+                     Directory.CreateDirectory(a.Cartella & "altra")
+                     a.Avvia(Sub() Bottone(g, "btnFoto").PerformClick())
+                     ScegliFile(a, Immagine(a, "altra/copertina.jpg", 50, 20, ImageFormat.Jpeg))
+                     Assert.Contains("esiste già il file", a.Messaggio(DialogResult.No))
+                     a.Interfaccia(Sub()
+                                       Assert.Equal("prima.png", Testo(g, "txtFoto").Text)
+                                       Assert.Equal(New Size(40, 40), Foto(g, "picFoto").Image.Size)
+                                   End Sub)
+                 End Sub)
+    End Sub
+
     ' Avvia il programma su "Libri" (layout Standard) e restituisce il pannello di modifica
     Private Shared Function ApriLibri(a As Automa) As Gestione
         Dim scelta = a.Attendi(Of SceltaCollezione)()
