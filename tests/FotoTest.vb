@@ -32,9 +32,10 @@ Public Class FotoTest
                      Aspetta(a, Function() g.Visible AndAlso Testo(g, "txtFoto2").Text = "retro.jpg")
                      Salva(a, g)
                      Using img = Leggi(archivio & "copertina.jpg")
-                         ' Ruotata di 90°: larghezza e altezza scambiate, l'angolo rosso in alto a destra
+                         ' Ruotata di 90° e specchiata (HorizontalFlip): larghezza e altezza scambiate,
+                         ' l'angolo rosso torna in alto a sinistra
                          Assert.Equal(New Size(60, 120), img.Size)
-                         Assert.True(img.GetPixel(55, 4).R > 200 AndAlso img.GetPixel(4, 4).R < 100)
+                         Assert.True(img.GetPixel(4, 4).R > 200 AndAlso img.GetPixel(55, 4).R < 100)
                      End Using
                      Using img = Leggi(archivio & "retro.jpg")
                          Assert.Equal(New Size(40, 90), img.Size)

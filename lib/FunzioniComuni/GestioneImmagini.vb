@@ -9,12 +9,11 @@ End Enum
 ' Funzioni sulle immagini: lette e scritte sempre tramite stream, senza lasciare file aperti
 Public Class GestioneImmagini
 
-    ' Ruota di 90° in senso orario con entrambi i tipi: i due chiamanti sono pulsanti "ruota 90°"
-    ' e una rotazione unita a un capovolgimento darebbe la foto specchiata;
+    ' Ruota di 90° in senso orario (e specchia in orizzontale con HorizontalFlip);
     ' origine e destinazione possono coincidere perché l'immagine è prima letta in memoria
     Public Sub Rotate(sourceFile As String, type As RotationTypeEnum, destFile As String)
         Using img = LoadImage(sourceFile)
-            img.RotateFlip(RotateFlipType.Rotate90FlipNone)
+            img.RotateFlip(If(type = RotationTypeEnum.HorizontalFlip, RotateFlipType.Rotate90FlipX, RotateFlipType.Rotate90FlipNone))
             SaveImage(img, destFile, FormatoDaEstensione(destFile))
         End Using
     End Sub
