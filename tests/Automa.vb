@@ -115,7 +115,14 @@ Public Class Automa
 
     ''' <summary>Avvia l'azione nel thread dell'interfaccia senza attenderla (apre finestre modali).</summary>
     Public Sub Avvia(azione As Action)
-        Finestre().First().BeginInvoke(azione)
+        ' sotto Mono un'eccezione in BeginInvoke andrebbe persa: la si registra
+        Finestre().First().BeginInvoke(New Action(Sub()
+                                                      Try
+                                                          azione()
+                                                      Catch ex As Exception
+                                                          Registra(ex)
+                                                      End Try
+                                                  End Sub))
         Thread.Sleep(300)
     End Sub
 
