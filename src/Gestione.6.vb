@@ -30,6 +30,7 @@ Partial Public Class Gestione
             WebRequest.UserAgent = "CollezioniApp (info@collezioni.example)"
             Dim ResponseStream As New StreamReader(WebRequest.GetResponse().GetResponseStream())
             Dim ResponseContent As String = ResponseStream.ReadToEnd
+            ResponseStream.Close()
             Dim ContentJSON As JObject = JObject.Parse(ResponseContent)
             ' numFound is the total number of matches. At zero only a warning is shown, and no
             ' field or flag changes.

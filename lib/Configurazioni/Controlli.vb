@@ -52,8 +52,8 @@ Public Class MyTextBox
     Public Property PosizioneColonna As Integer Implements IMyControl.PosizioneColonna
     Public Property IndiceDescrizione As Integer Implements IMyControl.IndiceDescrizione
     Public Property DataField As String
-    ' etichetta del campo
-    Public Property lblControlReference As MyLabel
+    ' etichetta del campo; le caselle senza etichetta (file, link) ne hanno una vuota, senza chiave nel Tag
+    Public Property lblControlReference As New MyLabel
 
     Public Sub New(Optional ByVal fattore As Single = 1)
         Font = FontScalato(fattore)
