@@ -17,9 +17,10 @@ Public Class OpenLibraryTest
             Dim a As New Automa()
             a.Esegui(Sub()
                          Dim scelta = a.Attendi(Of SceltaCollezione)()
+                         Pronta(scelta)
                          a.Avvia(Sub() CType(Automa.Campo(scelta, "btnOK"), MyButton).PerformClick())
                          Dim finestra = a.Attendi(Of GestioneForm)()
-                         Mostrata(a, finestra)
+                         Pronta(finestra)
                          Dim g = CType(Automa.Campo(finestra, "EditingForm"), Gestione)
                          Dim btn As MyButton = Nothing, txt As MyTextBox = Nothing, cmb As MyComboBox = Nothing
                          a.Interfaccia(Sub()
@@ -54,13 +55,11 @@ Public Class OpenLibraryTest
         End Try
     End Sub
 
-    ' Sotto Mono una finestra è visibile prima che giri il suo Load (arriva con un messaggio): si attende che sia stata mostrata.
-    Private Shared Sub Mostrata(a As Automa, f As Form)
-        Dim campo = GetType(Form).GetField("shown_raised", BindingFlags.NonPublic Or BindingFlags.Instance)
-        Dim fatto = campo Is Nothing
-        Do Until fatto
+    ' Sotto Mono il Load gira dentro la creazione della maniglia, prima che la finestra conosca il suo thread: fino ad
+    ' allora InvokeRequired è falso e Invoke eseguirebbe le azioni nel thread del test, a metà del Load.
+    Friend Shared Sub Pronta(f As Form)
+        Do Until f.InvokeRequired
             Threading.Thread.Sleep(100)
-            a.Interfaccia(Sub() fatto = CBool(campo.GetValue(f)))
         Loop
     End Sub
 
