@@ -48,7 +48,8 @@ Public Class Automa
             For Each f In Finestre()
                 Interfaccia(Sub() f.Close())
             Next
-            programma.Join(20000)
+            If Not programma.Join(5000) Then Interfaccia(Sub() Application.ExitThread())
+            programma.Join(15000)
         End Try
         If Errori.Count > 0 Then Throw New Exception("Errore nel programma", Errori(0))
     End Sub
@@ -75,7 +76,8 @@ Public Class Automa
         Do
             If Errori.Count > 0 Then Throw New Exception("Errore nel programma", Errori(0))
             ' Il controllo gira nel thread dell'interfaccia, quindi mai a metà di un Load.
-            For Each f In Finestre().OfType(Of T)().Where(Function(x) x.IsHandleCreated)
+            ' sotto Mono, mentre la finestra si crea, InvokeRequired è False e Invoke girerebbe qui
+            For Each f In Finestre().OfType(Of T)().Where(Function(x) x.IsHandleCreated AndAlso x.InvokeRequired)
                 Dim visibile As Boolean
                 Try
                     ' sotto Mono il Load può non essere finito finché Shown non è stato sollevato
