@@ -304,7 +304,7 @@ Public Class GestioneForm
                 End With
 
                 With EditingForm
-                    .Top = SearchControl.Height + CInt(h * 0.05)
+                    .Top = SearchControl.Top + SearchControl.Height + CInt(h * 0.05)
                     .Width = SearchControl.Width
                     .Height = h - .Top - BottomMargin
                 End With

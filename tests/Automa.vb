@@ -46,9 +46,14 @@ Public Class Automa
             script()
         Finally
             For Each f In Finestre()
+                If Not programma.IsAlive Then Exit For
                 Interfaccia(Sub() f.Close())
             Next
             programma.Join(20000)
+            ' Sotto Mono le finestre di proprietà di una modale chiusa (SearchForm) restano nell'elenco
+            For Each f In Finestre()
+                f.Dispose()
+            Next
         End Try
         If Errori.Count > 0 Then Throw New Exception("Errore nel programma", Errori(0))
     End Sub
@@ -74,11 +79,12 @@ Public Class Automa
         Dim limite = Date.Now.AddSeconds(secondi)
         Do
             If Errori.Count > 0 Then Throw New Exception("Errore nel programma", Errori(0))
-            ' Il controllo gira nel thread dell'interfaccia, quindi mai a metà di un Load.
+            ' Il controllo gira nel thread dell'interfaccia; sotto Mono Visible = True dentro Load
+            ' elabora i messaggi, quindi la finestra conta solo a Load finito (is_loaded).
             For Each f In Finestre().OfType(Of T)().Where(Function(x) x.IsHandleCreated)
                 Dim visibile As Boolean
                 Try
-                    visibile = CBool(f.Invoke(Function() f.Visible))
+                    visibile = CBool(f.Invoke(Function() f.Visible AndAlso CBool(If(GetType(Form).GetField("is_loaded", BindingFlags.NonPublic Or BindingFlags.Instance)?.GetValue(f), True))))
                 Catch ex As Exception When TypeOf ex Is ObjectDisposedException OrElse TypeOf ex Is InvalidOperationException
                 End Try
                 If visibile Then Return f
