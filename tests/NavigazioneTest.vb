@@ -1,0 +1,313 @@
+Imports System.Reflection
+Imports System.Runtime.InteropServices
+Imports System.Threading
+Imports Configurazioni
+Imports Configurazioni.Enums
+Imports Telerik.WinControls.UI
+
+' Lavori 2, 3, 20, 23, 24, 25: apertura nei layout, scorrimento, finestra unica, help, ridimensionamento, tasti.
+Public Class NavigazioneTest
+
+#Region " Aiuti "
+
+    ' Tre monete scritte nella cartella dei dati prima dell'avvio
+    Private Shared Sub ScriviMonete(a As Automa)
+        Dim dt As New DataTable("Archivio")
+        dt.Columns.Add("Codice", GetType(Double))
+        dt.Columns.Add("C1", GetType(String))
+        dt.Columns.Add("C2", GetType(Double))
+        dt.Columns.Add("C3", GetType(String))
+        dt.Columns.Add("C4", GetType(String))
+        dt.Columns.Add("C5", GetType(Boolean))
+        dt.Rows.Add(1, "Asse", 100, "Bronzo", "Roma", True)
+        dt.Rows.Add(2, "Denario", 101, "Argento", "Roma", True)
+        dt.Rows.Add(3, "Sesterzio", 102, "Bronzo", "Lugdunum", False)
+        Directory.CreateDirectory(a.Cartella & "Archivi/Monete_Antiche")
+        dt.WriteXml(a.Cartella & "Archivi/Monete_Antiche/Archivio_1.xml", XmlWriteMode.WriteSchema)
+    End Sub
+
+    ' Nella scelta: collezione, layout, OK
+    Private Shared Sub Scegli(a As Automa, collezione As String, layout As GestioneArchiviLayout)
+        Dim scelta = a.Attendi(Of SceltaCollezione)()
+        a.Interfaccia(Sub()
+                          CType(Automa.Campo(scelta, "cmbCollezione"), MyComboBox).SelectedValue = collezione
+                          CType(Automa.Campo(scelta, "cmbLayout"), MyComboBox).SelectedValue = CInt(layout)
+                      End Sub)
+        a.Avvia(Sub() CType(Automa.Campo(scelta, "btnOK"), MyButton).PerformClick())
+    End Sub
+
+    Private Shared Function Apri(a As Automa, collezione As String, layout As GestioneArchiviLayout) As GestioneForm
+        Scegli(a, collezione, layout)
+        Return a.Attendi(Of GestioneForm)()
+    End Function
+
+    Private Shared Function Modifica(f As GestioneForm) As Gestione
+        Return CType(Automa.Campo(f, "EditingForm"), Gestione)
+    End Function
+
+    Private Shared Function Pulsante(f As Object, nome As String) As CommandBarButton
+        Return CType(Automa.Campo(f, nome), CommandBarButton)
+    End Function
+
+    ' Testo dell'editor del campo (DataField) nel pannello
+    Private Shared Function Valore(a As Automa, g As Gestione, campo As String) As String
+        Dim testo As String = Nothing
+        a.Interfaccia(Sub() testo = Automa.Discendenti(g).First(Function(c) CStr(c.GetType().GetProperty("DataField")?.GetValue(c)) = campo).Text)
+        Return testo
+    End Function
+
+    ' HOME chiude la gestione e con lei il programma
+    Private Shared Sub Chiudi(a As Automa, f As GestioneForm)
+        a.Interfaccia(Sub() Pulsante(f, "tlbBtnHome").PerformClick())
+        Dim limite = Date.Now.AddSeconds(10)
+        Do While Application.OpenForms.OfType(Of SceltaCollezione)().Any() AndAlso Date.Now < limite
+            Thread.Sleep(100)
+        Loop
+    End Sub
+
+    <DllImport("libX11")> Private Shared Function XSetInputFocus(d As IntPtr, w As IntPtr, revert As Integer, tempo As IntPtr) As Integer
+    End Function
+    <DllImport("libX11")> Private Shared Function XFlush(d As IntPtr) As Integer
+    End Function
+    <DllImport("libX11")> Private Shared Function XKeysymToKeycode(d As IntPtr, keysym As IntPtr) As Byte
+    End Function
+    <DllImport("libXtst.so.6")> Private Shared Function XTestFakeKeyEvent(d As IntPtr, codice As UInteger, premuto As Boolean, ritardo As UIntPtr) As Integer
+    End Function
+    <DllImport("libXtst.so.6")> Private Shared Function XTestFakeMotionEvent(d As IntPtr, schermo As Integer, x As Integer, y As Integer, ritardo As UIntPtr) As Integer
+    End Function
+    <DllImport("libXtst.so.6")> Private Shared Function XTestFakeButtonEvent(d As IntPtr, pulsante As UInteger, premuto As Boolean, ritardo As UIntPtr) As Integer
+    End Function
+
+    Private Shared Function Display() As IntPtr
+        Return CType(GetType(Form).Assembly.GetType("System.Windows.Forms.XplatUIX11").GetField("DisplayHandle", BindingFlags.NonPublic Or BindingFlags.Static).GetValue(Nothing), IntPtr)
+    End Function
+
+    ' Tasti veri dal server X alla finestra f (keysym: Invio FF0D, F1 FFBE, F2 FFBF, F5 FFC2; minuscole e
+    ' cifre = ASCII). Xvfb non ha window manager: il fuoco alla finestra lo do io, come lui al clic.
+    Private Shared Sub Premi(a As Automa, f As Form, ParamArray keysym As Integer())
+        For Each k In keysym
+            a.Interfaccia(Sub()
+                              Dim d = Display()
+                              XSetInputFocus(d, f.Handle, 2, IntPtr.Zero)
+                              Dim codice = XKeysymToKeycode(d, New IntPtr(k))
+                              XTestFakeKeyEvent(d, codice, True, UIntPtr.Zero)
+                              XTestFakeKeyEvent(d, codice, False, UIntPtr.Zero)
+                              XFlush(d)
+                          End Sub)
+            Thread.Sleep(300)
+        Next
+        Thread.Sleep(500)
+    End Sub
+
+    ' Clic vero del mouse sulla cella (colonna, riga) della griglia
+    Private Shared Sub Clic(a As Automa, griglia As DataGridView, colonna As Integer, riga As Integer)
+        a.Interfaccia(Sub()
+                          Dim r = griglia.GetCellDisplayRectangle(colonna, riga, True)
+                          Dim p = griglia.PointToScreen(New Point(r.X + r.Width \ 2, r.Y + r.Height \ 2))
+                          Dim d = Display()
+                          XTestFakeMotionEvent(d, -1, p.X, p.Y, UIntPtr.Zero)
+                          XTestFakeButtonEvent(d, 1, True, UIntPtr.Zero)
+                          XTestFakeButtonEvent(d, 1, False, UIntPtr.Zero)
+                          XFlush(d)
+                      End Sub)
+        Thread.Sleep(800)
+    End Sub
+
+    Private Shared Function Griglia(f As GestioneForm) As DataGridView
+        Return CType(Automa.Campo(f, "SearchControl"), Ricerca.Articolo).gridRicerca
+    End Function
+
+#End Region
+
+    ' Lavoro 2: OK apre la collezione nel layout scelto, crea le cartelle e il layout resta per il prossimo avvio.
+    <Theory>
+    <InlineData(GestioneArchiviLayout.TabellaFinestraAffiancato)>
+    <InlineData(GestioneArchiviLayout.FinestraAffiancatoTabella)>
+    <InlineData(GestioneArchiviLayout.TabellaScorrevoleFinestra)>
+    <InlineData(GestioneArchiviLayout.FinestraScorrevoleTabella)>
+    <InlineData(GestioneArchiviLayout.FinestraSchedaStard)>
+    Public Sub Ok_ApreIlLayoutScelto_ERicordato(layout As GestioneArchiviLayout)
+        Dim a As New Automa()
+        ScriviMonete(a)
+        a.Esegui(Sub()
+                     Dim f = Apri(a, "Monete_Antiche", layout)
+                     a.Interfaccia(Sub()
+                                       Assert.Equal("Monete antiche", f.Text)
+                                       Assert.Equal(layout, f.LayoutType)
+                                       Dim ricerca = CType(Automa.Campo(f, "SearchControl"), Control)
+                                       Dim s = ricerca.Bounds, e = Modifica(f).Bounds
+                                       Select Case layout
+                                           Case GestioneArchiviLayout.TabellaFinestraAffiancato : Assert.True(s.Right <= e.Left)
+                                           Case GestioneArchiviLayout.FinestraAffiancatoTabella : Assert.True(e.Right <= s.Left)
+                                           Case GestioneArchiviLayout.TabellaScorrevoleFinestra : Assert.True(s.Bottom <= e.Top)
+                                           Case GestioneArchiviLayout.FinestraScorrevoleTabella : Assert.True(e.Bottom <= s.Top)
+                                           Case Else : Assert.IsType(Of SearchForm)(ricerca.FindForm())
+                                       End Select
+                                   End Sub)
+                     For Each cartella In {"Tabelle", "Valori", "Foto", "Foto_Ricerca", "Files"}
+                         Assert.True(Directory.Exists(a.Cartella & "Archivi/Monete_Antiche/" & cartella), cartella)
+                     Next
+                     Chiudi(a, f)
+                 End Sub)
+        a.Esegui(Sub()
+                     Dim scelta = a.Attendi(Of SceltaCollezione)()
+                     a.Interfaccia(Sub()
+                                       CType(Automa.Campo(scelta, "cmbCollezione"), MyComboBox).SelectedValue = "Monete_Antiche"
+                                       Assert.Equal(CInt(layout), CType(Automa.Campo(scelta, "cmbLayout"), MyComboBox).SelectedValue)
+                                   End Sub)
+                 End Sub)
+    End Sub
+
+    ' Lavoro 2: Custom con dei record apre FastEdit e non diventa il layout ricordato.
+    <Fact>
+    Public Sub Custom_ConRecord_ApreFastEdit_NonRicordato()
+        Dim a As New Automa()
+        ScriviMonete(a)
+        a.Esegui(Sub()
+                     Scegli(a, "Monete_Antiche", GestioneArchiviLayout.Custom)
+                     a.Attendi(Of FastEdit)()
+                 End Sub)
+        Dim catalogo = (New Cataloghi With {.ConfigurazioniSoftware = New ConfigurazioniSoftware(a.Cartella)}).GetCatalogo("Monete_Antiche")
+        Assert.Equal(GestioneArchiviLayout.Standard, catalogo.LastLayout)
+    End Sub
+
+    ' Lavoro 3: primo/precedente/successivo/ultimo e il clic su una riga dell'elenco caricano il record.
+    <Fact>
+    Public Sub Scorrimento_ESceltaDallElenco_CaricanoIlRecord()
+        Dim a As New Automa()
+        ScriviMonete(a)
+        a.Esegui(Sub()
+                     Dim f = Apri(a, "Monete_Antiche", GestioneArchiviLayout.Standard)
+                     Dim g = Modifica(f)
+                     Dim barra = CType(Automa.Campo(f, "tlbStandard"), MyBubbleBar)
+                     Assert.Equal("Asse", Valore(a, g, "C1"))
+                     For Each passo In {(barra.tlbBtnUltimo, "Sesterzio"), (barra.tlbBtnSuccessivo, "Sesterzio"), (barra.tlbBtnPrecedente, "Denario"),
+                                        (barra.tlbBtnPrimo, "Asse"), (barra.tlbBtnPrecedente, "Asse"), (barra.tlbBtnSuccessivo, "Denario")}
+                         a.Interfaccia(Sub() passo.Item1.PerformClick())
+                         Assert.Equal(passo.Item2, Valore(a, g, "C1"))
+                     Next
+                     Assert.Equal("101", Valore(a, g, "C2"))
+                     Clic(a, Griglia(f), 1, 2)
+                     Assert.Equal("Sesterzio", Valore(a, g, "C1"))
+                     Assert.Equal("Lugdunum", Valore(a, g, "C4"))
+                     Chiudi(a, f)
+                 End Sub)
+    End Sub
+
+    ' Lavoro 20: nella finestra unica la ricerca è una finestra a parte; la scelta torna alla scheda, Trova la riapre.
+    <Fact>
+    Public Sub FinestraUnica_SceltaTornaAllaScheda_TrovaRiapre()
+        Dim a As New Automa()
+        ScriviMonete(a)
+        a.Esegui(Sub()
+                     Dim f = Apri(a, "Monete_Antiche", GestioneArchiviLayout.FinestraSchedaStard)
+                     Dim ricerca = a.Attendi(Of SearchForm)()
+                     ' Mono disabilita le finestre aperte nel Load di una finestra modale (Windows no): il clic
+                     ' sulla riga arriva alla griglia come CellClick
+                     a.Interfaccia(Sub() Automa.Chiama(Griglia(f), "OnCellClick", New DataGridViewCellEventArgs(1, 1)))
+                     a.Interfaccia(Sub() Assert.False(ricerca.Visible))
+                     Assert.Equal("Denario", Valore(a, Modifica(f), "C1"))
+                     a.Interfaccia(Sub() Pulsante(f, "tlbBtnTrova").PerformClick())
+                     a.Interfaccia(Sub() Assert.True(ricerca.Visible))
+                     a.Interfaccia(Sub() Automa.Chiama(Griglia(f), "OnCellClick", New DataGridViewCellEventArgs(1, 2)))
+                     Assert.Equal("Sesterzio", Valore(a, Modifica(f), "C1"))
+                     Chiudi(a, f)
+                 End Sub)
+    End Sub
+
+    ' Lavoro 23: F1 e il pulsante HELP aprono la pagina di help da ogni finestra.
+    <Fact>
+    Public Sub Help_DaOgniFinestra_F1EPulsante()
+        Dim a As New Automa()
+        ScriviMonete(a)
+        ' Sotto Mono Process.Start chiama xdg-open (qui uno finto che annota la pagina); se non riesce,
+        ' Help_Avvia annota la pagina nel Trace
+        Dim registro = a.Cartella & "aperti.txt"
+        File.WriteAllText(a.Cartella & "xdg-open", "#!/bin/sh" & vbLf & "echo ""$1"" >> """ & registro & """" & vbLf)
+        Process.Start("chmod", "+x " & a.Cartella & "xdg-open").WaitForExit()
+        Dim percorso = Environment.GetEnvironmentVariable("PATH")
+        Environment.SetEnvironmentVariable("PATH", a.Cartella & ":" & percorso)
+        Dim traccia As New Diagnostics.TextWriterTraceListener(New StringWriter())
+        Trace.Listeners.Add(traccia)
+        Try
+            a.Esegui(Sub()
+                         Dim scelta = a.Attendi(Of SceltaCollezione)()
+                         Premi(a, scelta, &HFFBE)
+                         a.Interfaccia(Sub() CType(Automa.Campo(scelta, "tlbBtnHelp"), CommandBarButton).PerformClick())
+                         Scegli(a, "Monete_Antiche", GestioneArchiviLayout.Standard)
+                         Dim f = a.Attendi(Of GestioneForm)()
+                         Premi(a, f, &HFFBE)
+                         a.Interfaccia(Sub() Pulsante(f, "tlbBtnHelp").PerformClick())
+                         a.Avvia(Sub() Automa.Discendenti(Modifica(f)).OfType(Of MyButton)().First(Function(b) b.Text = "...").PerformClick())
+                         Dim editor = a.Attendi(Of TextBoxEditing)()
+                         Premi(a, editor, &HFFBE)
+                         a.Interfaccia(Sub() CType(Automa.Campo(editor, "tlbBtnHelp"), CommandBarButton).PerformClick())
+                         a.Interfaccia(Sub() editor.Close())
+                         Chiudi(a, f)
+                     End Sub)
+            a.Esegui(Sub()
+                         Scegli(a, "Monete_Antiche", GestioneArchiviLayout.Custom)
+                         Dim veloce = a.Attendi(Of FastEdit)()
+                         Premi(a, veloce, &HFFBE)
+                         a.Interfaccia(Sub() CType(Automa.Campo(veloce, "tlbBtnHelp"), CommandBarButton).PerformClick())
+                     End Sub)
+        Finally
+            Environment.SetEnvironmentVariable("PATH", percorso)
+            Trace.Listeners.Remove(traccia)
+        End Try
+        Thread.Sleep(500)
+        Dim righe = traccia.Writer.ToString().Split({vbLf}, StringSplitOptions.RemoveEmptyEntries).Where(Function(r) r.StartsWith("Help: ")).Select(Function(r) r.Substring(6, r.IndexOf(".html") - 1))
+        If File.Exists(registro) Then righe = righe.Concat(File.ReadAllLines(registro))
+        Dim aperti = righe.Select(Function(r) Path.GetFileName(r)).ToArray()
+        Assert.Equal(Enumerable.Repeat("Gestione_Archivio.html", 6).Concat({"index.html", "index.html"}), aperti)
+    End Sub
+
+    ' Lavoro 24: dopo un ridimensionamento più stretto elenco, scheda e foto stanno nella nuova larghezza.
+    <Fact>
+    Public Sub Ridimensiona_IPannelliStannoNellaNuovaLarghezza()
+        Dim a As New Automa()
+        a.Esegui(Sub()
+                     Dim f = Apri(a, "Libri", GestioneArchiviLayout.Standard)
+                     Dim g = Modifica(f)
+                     Dim prima As Integer
+                     a.Interfaccia(Sub()
+                                       prima = g.Width
+                                       f.Width = 1000
+                                       Automa.Chiama(f, "OnResizeEnd", EventArgs.Empty)
+                                       Dim ricerca = CType(Automa.Campo(f, "SearchControl"), Control)
+                                       Dim foto = CType(Automa.Campo(g, "panelFoto"), Control)
+                                       Assert.True(ricerca.Right <= g.Left)
+                                       Assert.True(g.Width < prima)
+                                       Assert.True(foto.Right <= g.Width)
+                                       Assert.True(g.panelCampi.Right <= foto.Left)
+                                       ' gli editor dei campi (non la riga di Open Library) stanno nel pannello dei campi
+                                       Assert.All(g.panelCampi.Controls.OfType(Of TextBoxBase)(), Sub(c) Assert.True(c.Right <= g.panelCampi.ClientSize.Width))
+                                   End Sub)
+                     Chiudi(a, f)
+                 End Sub)
+    End Sub
+
+    ' Lavoro 25: Invio passa al campo successivo; F2 nuovo, F5 salva.
+    <Fact>
+    Public Sub Tasti_InvioCampoSuccessivo_TastiFunzione()
+        Dim a As New Automa()
+        ScriviMonete(a)
+        a.Esegui(Sub()
+                     Dim f = Apri(a, "Monete_Antiche", GestioneArchiviLayout.Standard)
+                     Dim g = Modifica(f)
+                     a.Interfaccia(Sub() Automa.Discendenti(g).OfType(Of MyNumericBox)().First(Function(c) c.DataField = "C2").Focus())
+                     Premi(a, f, &HFF0D)
+                     a.Interfaccia(Sub() Assert.Equal("C3", CType(g.ActiveControl, MyComboBox).DataField))
+                     Premi(a, f, &HFFBF)
+                     Assert.Equal("", Valore(a, g, "C1"))
+                     a.Interfaccia(Sub() Assert.Equal("C1", CType(g.ActiveControl, MyTextBox).DataField))
+                     Premi(a, f, AscW("q"), AscW("u"), AscW("i"), &HFFC2)
+                     Dim limite = Date.Now.AddSeconds(10)
+                     Do While f.GestioneArchivi.dtGestioneGlobale.Rows.Count < 4 AndAlso Date.Now < limite
+                         Thread.Sleep(100)
+                     Loop
+                     a.Interfaccia(Sub() Assert.Equal("qui", f.GestioneArchivi.dtGestioneGlobale.Rows(3)("C1")))
+                     Chiudi(a, f)
+                 End Sub)
+    End Sub
+End Class
