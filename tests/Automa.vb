@@ -46,10 +46,15 @@ Public Class Automa
             script()
         Finally
             For Each f In Finestre()
+                If Not programma.IsAlive Then Exit For
                 Interfaccia(Sub() f.Close())
             Next
             If Not programma.Join(5000) Then Interfaccia(Sub() Application.ExitThread())
             programma.Join(15000)
+            ' Sotto Mono le finestre di proprietà di una modale chiusa (SearchForm) restano nell'elenco
+            For Each f In Finestre()
+                f.Dispose()
+            Next
         End Try
         If Errori.Count > 0 Then Throw New Exception("Errore nel programma", Errori(0))
     End Sub

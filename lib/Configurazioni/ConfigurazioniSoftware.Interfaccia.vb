@@ -131,18 +131,17 @@ Partial Public Class ConfigurazioniSoftware
 
     ' apre la pagina di help dell'argomento (spazi come "_"; "" = indice) con il visualizzatore del
     ' sistema; restituisce il file aperto
-    Public Function Help_Avvia(ByVal argomento As String) As String
+    Public Sub Help_Avvia(ByVal argomento As String)
         Dim cartella As String = $"{PercorsoDati}Help{Path.DirectorySeparatorChar}"
         Dim pagina As String = $"{cartella}{If(argomento.Trim = "", "index", argomento.Trim.Replace(" ", "_"))}.html"
         If Not File.Exists(pagina) Then pagina = $"{cartella}index.html"
         Try
-            Process.Start(New ProcessStartInfo(pagina) With {.UseShellExecute = True})
+            ApriConSistema(pagina)
         Catch ex As System.ComponentModel.Win32Exception
             ' nessun visualizzatore associato alle pagine html
             Trace.WriteLine($"Help: {pagina}: {ex.Message}")
         End Try
-        Return pagina
-    End Function
+    End Sub
 
 #Region " Aspetto e impaginazione "
 
