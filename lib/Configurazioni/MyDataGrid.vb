@@ -88,7 +88,7 @@ Public Class MyDataGrid
         Dim vista = TryCast(DataSource, DataView)
         If vista Is Nothing OrElse riga < 0 OrElse riga >= vista.Count Then Return
         If IsCurrentCellInEditMode Then CancelEdit()
-        CType(BindingContext(DataSource, DataMember), CurrencyManager).RemoveAt(riga)
+        vista(riga).Delete()
     End Sub
 End Class
 

@@ -1,5 +1,8 @@
 ' Sostituto della griglia dati True DBGrid di ComponentOne, costruito su DataGridView:
 ' colonne dati, split con colonne di visualizzazione, value items, eventi FetchCellStyle, ColResize e ButtonClick.
+' La DataGridView lavora in modo virtuale sulla DataView (sotto Mono la griglia legata non regge la riga nuova):
+' la riga nuova in fondo tiene i valori in una DataRow staccata (e sotto compare un'altra riga nuova), che entra
+' nella tabella quando si lascia la riga.
 
 Public Enum PresentationEnum
     Normal
@@ -238,7 +241,8 @@ Public Class C1TrueDBGrid
     Public Sub New()
         Splits = New SplitCollection(Me)
         AutoGenerateColumns = False
-        AllowUserToAddRows = True
+        AllowUserToAddRows = False
+        VirtualMode = True
         AllowUserToDeleteRows = False
         MultiSelect = False
         RowHeadersWidth = 24
@@ -247,12 +251,14 @@ Public Class C1TrueDBGrid
 
     Public Property AllowAddNew As Boolean
         Get
-            Return AllowUserToAddRows
+            Return _AllowAddNew
         End Get
         Set(value As Boolean)
-            AllowUserToAddRows = value
+            _AllowAddNew = value
+            AggiornaRighe()
         End Set
     End Property
+    Private _AllowAddNew As Boolean = True
 
     Public Property AllowDelete As Boolean
         Get
@@ -287,38 +293,87 @@ Public Class C1TrueDBGrid
         End Set
     End Property
 
-    Private ReadOnly Property Vista As DataView
+    'Vista associata e riga nuova non ancora entrata nella tabella
+    Private Vista As DataView
+    Private Nuova As DataRow
+
+    Public Shadows ReadOnly Property DataSource As Object
         Get
-            Return TryCast(DataSource, DataView)
+            Return Vista
         End Get
     End Property
 
+    'Righe della vista, la riga nuova in compilazione e la riga nuova vuota
+    Private Sub AggiornaRighe()
+        Dim n = If(Vista Is Nothing, 0, Vista.Count) + If(_AllowAddNew AndAlso Vista IsNot Nothing, 1, 0) + If(Nuova Is Nothing, 0, 1)
+        If RowCount <> n Then RowCount = n
+        Invalidate()
+    End Sub
+
+    Private Sub Vista_ListChanged(sender As Object, e As System.ComponentModel.ListChangedEventArgs)
+        AggiornaRighe()
+    End Sub
+
+    'La riga nuova entra nella tabella
+    Private Sub ConfermaNuova()
+        If Nuova Is Nothing Then Return
+        Dim r = Nuova
+        Nuova = Nothing
+        r.Table.Rows.Add(r)
+    End Sub
+
+    Private Function Valore(row As Integer, campo As String) As Object
+        If row < Vista.Count Then Return Vista(row)(campo)
+        Return If(Nuova Is Nothing OrElse row > Vista.Count, DBNull.Value, Nuova(campo))
+    End Function
+
+    Private Sub Scrivi(row As Integer, campo As String, value As Object)
+        If row < Vista.Count Then
+            Vista(row)(campo) = If(value, DBNull.Value)
+            Vista(row).EndEdit()
+        Else
+            If row > Vista.Count Then ConfermaNuova()
+            If Nuova Is Nothing Then
+                Nuova = Vista.Table.NewRow()
+                AggiornaRighe()
+            End If
+            Nuova(campo) = If(value, DBNull.Value)
+            InvalidateRow(Vista.Count)
+        End If
+    End Sub
+
+    Protected Overrides Sub OnCellValueNeeded(e As DataGridViewCellValueEventArgs)
+        MyBase.OnCellValueNeeded(e)
+        If Vista Is Nothing OrElse e.ColumnIndex >= Columns.Count OrElse Not Vista.Table.Columns.Contains(Columns(e.ColumnIndex).DataField) Then Return
+        e.Value = Valore(e.RowIndex, Columns(e.ColumnIndex).DataField)
+    End Sub
+
+    Protected Overrides Sub OnCellValuePushed(e As DataGridViewCellValueEventArgs)
+        MyBase.OnCellValuePushed(e)
+        If Vista Is Nothing OrElse e.ColumnIndex >= Columns.Count OrElse Not Vista.Table.Columns.Contains(Columns(e.ColumnIndex).DataField) Then Return
+        Scrivi(e.RowIndex, Columns(e.ColumnIndex).DataField, e.Value)
+    End Sub
+
+    'Lasciata la riga nuova, i suoi valori entrano nella tabella
+    Protected Overrides Sub OnCurrentCellChanged(e As EventArgs)
+        MyBase.OnCurrentCellChanged(e)
+        If Nuova IsNot Nothing AndAlso CurrentCellAddress.Y <> Vista.Count Then ConfermaNuova()
+    End Sub
+
     Default Public Shadows Property Item(row As Integer, col As Integer) As Object
         Get
-            Dim v = Vista
             Dim campo = Columns(col).DataField
-            If v IsNot Nothing AndAlso v.Table.Columns.Contains(campo) Then
-                Return If(row < v.Count, v(row)(campo), DBNull.Value)
-            End If
+            If Vista IsNot Nothing AndAlso Vista.Table.Columns.Contains(campo) Then Return Valore(row, campo)
             Return If(MyBase.Item(col, row).Value, DBNull.Value)
         End Get
         Set(value As Object)
-            Dim v = Vista
             Dim campo = Columns(col).DataField
-            If v Is Nothing OrElse Not v.Table.Columns.Contains(campo) Then
+            If Vista Is Nothing OrElse Not Vista.Table.Columns.Contains(campo) Then
                 MyBase.Item(col, row).Value = value
                 Return
             End If
             If IsCurrentCellInEditMode Then EndEdit()
-            If row < v.Count Then
-                v(row)(campo) = If(value, DBNull.Value)
-                v(row).EndEdit()
-            Else
-                'Riga nuova: la aggiungo alla vista
-                Dim r = v.Table.NewRow()
-                r(campo) = If(value, DBNull.Value)
-                v.Table.Rows.Add(r)
-            End If
+            Scrivi(row, campo, value)
             InvalidateRow(Math.Min(row, Rows.Count - 1))
         End Set
     End Property
@@ -343,14 +398,18 @@ Public Class C1TrueDBGrid
     Public Overridable Sub SetDataBinding(dataSource As Object, dataMember As String, holdFields As Boolean)
         If IsCurrentCellInEditMode Then CancelEdit()
         Dim v = TryCast(dataSource, DataView)
+        If Vista IsNot Nothing Then RemoveHandler Vista.ListChanged, AddressOf Vista_ListChanged
+        Vista = Nothing
+        Nuova = Nothing
+        RowCount = 0
         If Columns.Modificata OrElse MyBase.Columns.Count <> Columns.Count Then
-            MyBase.DataSource = Nothing
             MyBase.Columns.Clear()
             For Each c As C1DataColumn In Columns
                 Dim tipo As Type = If(v IsNot Nothing AndAlso v.Table.Columns.Contains(c.DataField), v.Table.Columns(c.DataField).DataType, GetType(String))
                 Dim dgc = CreaColonna(c, tipo)
                 Dim dc = c.Visualizzazione
                 dgc.DataPropertyName = c.DataField
+                If Not TypeOf dgc Is DataGridViewButtonColumn Then dgc.ValueType = tipo
                 dgc.HeaderText = c.Caption
                 dgc.Name = If(c.DataField.Length > 0, c.DataField, "Col" & MyBase.Columns.Count)
                 dgc.Width = dc.Width
@@ -364,8 +423,9 @@ Public Class C1TrueDBGrid
             Next
             Columns.Modificata = False
         End If
-        MyBase.DataMember = If(dataMember, "")
-        MyBase.DataSource = dataSource
+        Vista = v
+        If v IsNot Nothing Then AddHandler v.ListChanged, AddressOf Vista_ListChanged
+        AggiornaRighe()
     End Sub
 
     Private Function CreaColonna(c As C1DataColumn, tipo As Type) As DataGridViewColumn
@@ -387,9 +447,7 @@ Public Class C1TrueDBGrid
     'Conferma la cella in modifica e la riga corrente nella vista
     Public Sub UpdateData()
         If IsCurrentCellInEditMode Then EndEdit()
-        If DataSource IsNot Nothing AndAlso CurrentRow IsNot Nothing AndAlso Not CurrentRow.IsNewRow Then
-            CType(BindingContext(DataSource, DataMember), CurrencyManager).EndCurrentEdit()
-        End If
+        ConfermaNuova()
     End Sub
 
     Protected Overrides Sub OnColumnWidthChanged(e As DataGridViewColumnEventArgs)

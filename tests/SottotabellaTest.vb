@@ -1,0 +1,151 @@
+Imports Configurazioni
+
+Public Class SottotabellaTest
+
+    ' Lavoro 14: sottotabella "Prestiti" del record 1: righe aggiunte nella riga nuova, modificate ed eliminate;
+    ' file allegato e aperto dai pulsanti; valori della combo con i loro utilizzi; salvata col record e riletta
+    ' al riavvio, come la larghezza delle colonne.
+    <Fact>
+    Public Sub Sottotabella_RigheFileValoriLarghezze()
+        Dim a As New Automa()
+        Dim ricevuta = a.Cartella & "ricevuta.pdf"
+        File.WriteAllText(ricevuta, "pdf")
+        Dim registro = FintoXdgOpen()
+        Dim larghezza As Integer
+        a.Esegui(Sub()
+                     Dim g = ApriLibri(a)
+                     Dim grid As MyDataGrid = Nothing
+                     a.Interfaccia(Sub()
+                                       grid = CType(Automa.Campo(g, "gridCampi"), MyDataGrid())(1)
+                                       ' Colonne ristrette come col mouse, perché i pulsanti stiano in vista.
+                                       For Each c As DataGridViewColumn In CType(grid, DataGridView).Columns
+                                           If c.Name Like "C#" Then c.Width = If(c.Name = "C1", 80, 50)
+                                       Next
+                                       larghezza = CType(grid, DataGridView).Columns("C1").Width
+                                       CType(Automa.Campo(g, "txtCampi_Collection"), IEnumerable).Cast(Of MyTextBox).First(Function(t) t.DataField = "C2").Text = "Libro"
+                                       For Each r In {({"Mario", "Roma"}), ({"Anna", "Roma"}), ({"Luca", "Milano"})}
+                                           Dim nuova = CType(grid, DataGridView).Rows.Count - 1
+                                           Scrivi(grid, nuova, "C1", r(0))
+                                           Scrivi(grid, nuova, "C5", r(1))
+                                       Next
+                                       Scrivi(grid, 0, "C1", "Mario Rossi")
+                                   End Sub)
+                     Clic(a, grid, 0, GetType(MyDataGridFileSearchColumn))
+                     ScegliFile(a, ricevuta)
+                     Clic(a, grid, 0, GetType(MyDataGridFileOpenColumn))
+                     Assert.Equal(a.Cartella & "Archivi/Libri/Files/ricevuta.pdf", Aperto(registro))
+                     Premi(a, g, "tlbBtnSalva")
+                     Assert.Equal({"Mario Rossi|Roma|ricevuta.pdf", "Anna|Roma|", "Luca|Milano|"}, Righe(a))
+                     Assert.Equal({"Milano=1", "Roma=2"}, Valori(a))
+                     ' Eliminata l'ultima riga che lo usa, il valore esce dall'elenco e dalla combo.
+                     Clic(a, grid, 2, GetType(MyDataGridDeleteRowColumn))
+                     Premi(a, g, "tlbBtnSalva")
+                     Assert.Equal({"Mario Rossi|Roma|ricevuta.pdf", "Anna|Roma|"}, Righe(a))
+                     Assert.Equal({"Roma=2"}, Valori(a))
+                     a.Interfaccia(Sub()
+                                       Assert.Equal({"Roma"}, grid.Columns.First(Function(c) c.DataField = "C5").ValueItems.Values.Select(Function(v) v.Value).ToArray())
+                                   End Sub)
+                 End Sub)
+        Assert.Equal("pdf", File.ReadAllText(a.Cartella & "Archivi/Libri/Files/ricevuta.pdf"))
+
+        ' Al riavvio il record 1 mostra le sue righe, i valori della combo e la larghezza salvata.
+        Dim b As New Automa(a.Cartella)
+        b.Esegui(Sub()
+                     Dim g = ApriLibri(b)
+                     b.Interfaccia(Sub()
+                                       Dim grid = CType(Automa.Campo(g, "gridCampi"), MyDataGrid())(1)
+                                       Assert.Equal({"Mario Rossi", "Anna", ""}, CType(grid, DataGridView).Rows.Cast(Of DataGridViewRow).Select(Function(r) CStr(r.Cells("C1").FormattedValue)).ToArray())
+                                       Assert.Equal({"Roma"}, grid.Columns.First(Function(c) c.DataField = "C5").ValueItems.Values.Select(Function(v) v.Value).ToArray())
+                                       Assert.InRange(CType(grid, DataGridView).Columns("C1").Width, larghezza - g.Width \ 100, larghezza + g.Width \ 100)
+                                   End Sub)
+                 End Sub)
+    End Sub
+
+    ' Scrive nella cella come l'utente: la rende corrente, la modifica e conferma.
+    Private Shared Sub Scrivi(grid As MyDataGrid, riga As Integer, campo As String, testo As String)
+        Dim dgv As DataGridView = grid
+        dgv.CurrentCell = dgv.Rows(riga).Cells(campo)
+        dgv.BeginEdit(True)
+        dgv.EditingControl.Text = testo
+        dgv.EndEdit()
+    End Sub
+
+    ' Clic vero del mouse (xdotool) sul pulsante della colonna del tipo dato nella riga data.
+    Private Shared Sub Clic(a As Automa, grid As MyDataGrid, riga As Integer, tipo As Type)
+        Dim punto As Point
+        a.Interfaccia(Sub()
+                          Dim dgv As DataGridView = grid
+                          Dim cella = dgv.GetCellDisplayRectangle(grid.Columns.IndexOf(grid.Columns.First(Function(c) c.GetType() Is tipo)), riga, True)
+                          punto = dgv.PointToScreen(New Point(cella.X + cella.Width \ 2, cella.Y + cella.Height \ 2))
+                      End Sub)
+        Process.Start("xdotool", String.Format("mousemove {0} {1} click 1", punto.X, punto.Y)).WaitForExit()
+        Threading.Thread.Sleep(300)
+    End Sub
+
+    ' Righe del file della sottotabella del record 1: persona, luogo, ricevuta.
+    Private Shared Function Righe(a As Automa) As String()
+        Dim ds As New DataSet
+        ds.ReadXml(a.Cartella & "Archivi/Libri/Tabelle/T14_C1.xml")
+        Return ds.Tables(0).Rows.Cast(Of DataRow).Select(Function(r) String.Join("|", r("C1"), r("C5"), r("C7"))).ToArray()
+    End Function
+
+    ' Valori della combo "Luogo" con i loro utilizzi.
+    Private Shared Function Valori(a As Automa) As String()
+        Dim ds As New DataSet
+        ds.ReadXml(a.Cartella & "Archivi/Libri/Valori/14@5.xml")
+        Return ds.Tables(0).Rows.Cast(Of DataRow).Select(Function(r) CStr(r("Valore")) & "=" & CStr(r("Utilizzi"))).OrderBy(Function(s) s).ToArray()
+    End Function
+
+    Private Shared Sub Premi(a As Automa, g As Gestione, pulsante As String)
+        a.Interfaccia(Sub() CType(Automa.Campo(g.FindForm(), pulsante), Telerik.WinControls.UI.CommandBarButton).PerformClick())
+    End Sub
+
+    ' Apre "Libri" nella disposizione proposta e restituisce il pannello di modifica.
+    Private Shared Function ApriLibri(a As Automa) As Gestione
+        Dim scelta = a.Attendi(Of SceltaCollezione)()
+        a.Interfaccia(Sub() CType(Automa.Campo(scelta, "cmbCollezione"), MyComboBox).SelectedValue = "Libri")
+        a.Avvia(Sub() CType(Automa.Campo(scelta, "btnOK"), MyButton).PerformClick())
+        Return CType(Automa.Campo(a.Attendi(Of GestioneForm)(), "EditingForm"), Gestione)
+    End Function
+
+    ' Nella finestra di scelta file di Mono scrive il percorso nel nome del file e preme "Open".
+    Private Shared Sub ScegliFile(a As Automa, percorso As String)
+        Dim d As Form
+        Dim limite = Date.Now.AddSeconds(20)
+        Do
+            d = a.Attendi(Of Form)()
+            Threading.Thread.Sleep(100)
+            If Date.Now > limite Then Throw New TimeoutException("Nessuna scelta file")
+        Loop Until d.GetType().Name = "DialogForm"
+        a.Interfaccia(Sub()
+                          Dim figli = Automa.Discendenti(d).ToList()
+                          Dim etichetta = figli.First(Function(c) c.Text = "File name:")
+                          figli.OfType(Of ComboBox).First(Function(c) Math.Abs(c.Top - etichetta.Top) < 10).Text = percorso
+                          CType(figli.First(Function(c) TypeOf c Is Button AndAlso c.Text = "Open"), Button).PerformClick()
+                      End Sub)
+        Threading.Thread.Sleep(300)
+    End Sub
+
+    ' Mette in testa al PATH un finto xdg-open che annota il suo argomento nel file restituito.
+    Private Shared Function FintoXdgOpen() As String
+        Dim cartella = Path.Combine(Path.GetTempPath(), "collezioni_xdg")
+        Directory.CreateDirectory(cartella)
+        Dim script = Path.Combine(cartella, "xdg-open")
+        File.WriteAllText(script, "#!/bin/sh" & vbLf & "echo ""$1"" >> ""$COLLEZIONI_APERTI""" & vbLf)
+        Process.Start("chmod", "+x " & script).WaitForExit()
+        Dim registro = Path.GetTempFileName()
+        Environment.SetEnvironmentVariable("COLLEZIONI_APERTI", registro)
+        Dim percorso = Environment.GetEnvironmentVariable("PATH")
+        If Not percorso.StartsWith(cartella & ":") Then Environment.SetEnvironmentVariable("PATH", cartella & ":" & percorso)
+        Return registro
+    End Function
+
+    ' L'argomento dell'unica apertura annotata.
+    Private Shared Function Aperto(registro As String) As String
+        Dim limite = Date.Now.AddSeconds(10)
+        Do While New FileInfo(registro).Length = 0 AndAlso Date.Now < limite
+            Threading.Thread.Sleep(100)
+        Loop
+        Return File.ReadAllLines(registro).Single()
+    End Function
+End Class
