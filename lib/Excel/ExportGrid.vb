@@ -89,7 +89,7 @@ Public Class ExportGrid
         Using pck As New ExcelPackage
             Dim ws = pck.Workbook.Worksheets.Add("Dati")
             For c = 0 To colonne.Count - 1
-                ws.Cells(1, c + 1).Value = If(String.IsNullOrEmpty(colonne(c).Caption), colonne(c).DataField, colonne(c).Caption)
+                ws.Cells(1, c + 1).Value = If(String.IsNullOrEmpty(colonne(c).Caption) AndAlso dv.Table.Columns(colonne(c).DataField).DataType IsNot GetType(Image), colonne(c).DataField, colonne(c).Caption)
                 ws.Cells(1, c + 1).Style.Font.Bold = True
             Next
 
@@ -97,23 +97,27 @@ Public Class ExportGrid
             For Each drv As DataRowView In dv
                 For c = 0 To colonne.Count - 1
                     Dim valore = drv(colonne(c).DataField)
-                    If colonne(c).DataField.ToUpper = "FOTO" AndAlso Not IsDBNull(valore) AndAlso CStr(valore).Length > 0 Then
+                    Dim foto As Bitmap = Nothing
+                    If TypeOf valore Is Image Then
+                        ' Miniatura già in memoria (colonne Foto_Image dell'elenco di ricerca)
+                        foto = New Bitmap(DirectCast(valore, Image))
+                    ElseIf colonne(c).DataField.ToUpper = "FOTO" AndAlso Not IsDBNull(valore) AndAlso CStr(valore).Length > 0 Then
                         ' Con un percorso per ogni articolo la foto sta nella sua sottocartella
                         Dim cartella = ImagePathDefault
                         If hasPath AndAlso Not IsDBNull(drv("Foto_Path")) AndAlso CStr(drv("Foto_Path")).Length > 0 Then
                             cartella &= CStr(drv("Foto_Path"))
                             If Not cartella.EndsWith("\") Then cartella &= "\"
                         End If
-                        If File.Exists(cartella & CStr(valore)) Then
-                            Dim foto = DirectCast(New FunzioniComuni.ImageClass(cartella & CStr(valore), AltezzaFoto, Nothing).Image, Bitmap)
-                            ' Con risoluzione nulla (Mono) EPPlus non sa dimensionare l'immagine
-                            foto.SetResolution(96, 96)
-                            Dim pic = ws.Drawings.AddPicture($"Foto_{r}_{c + 1}", foto)
-                            pic.SetPosition(r - 1, 2, c, 2)
-                            ws.Row(r).Height = (AltezzaFoto + 4) * 0.75
-                            ws.Column(c + 1).Width = Math.Max(ws.Column(c + 1).Width, foto.Width / 7 + 2)
-                            Continue For
-                        End If
+                        If File.Exists(cartella & CStr(valore)) Then foto = DirectCast(New FunzioniComuni.ImageClass(cartella & CStr(valore), AltezzaFoto, Nothing).Image, Bitmap)
+                    End If
+                    If foto IsNot Nothing Then
+                        ' Con risoluzione nulla (Mono) EPPlus non sa dimensionare l'immagine
+                        foto.SetResolution(96, 96)
+                        Dim pic = ws.Drawings.AddPicture($"Foto_{r}_{c + 1}", foto)
+                        pic.SetPosition(r - 1, 2, c, 2)
+                        ws.Row(r).Height = (AltezzaFoto + 4) * 0.75
+                        ws.Column(c + 1).Width = Math.Max(ws.Column(c + 1).Width, foto.Width / 7 + 2)
+                        Continue For
                     End If
                     ScriviValore(ws.Cells(r, c + 1), valore)
                 Next
