@@ -42,6 +42,13 @@ Public Class RicercaTest
     ' Sceglie Libri e il layout in "Scelta collezione" e preme OK
     Private Shared Sub Apri(a As Automa, layout As Enums.GestioneArchiviLayout)
         Dim scelta = a.Attendi(Of SceltaCollezione)()
+        ' Le collezioni sono legate alla combo dopo che la finestra è già visibile
+        Dim cmb = CType(Automa.Campo(scelta, "cmbCollezione"), MyComboBox)
+        Attendi(Function()
+                    Dim legata As Boolean
+                    a.Interfaccia(Sub() legata = cmb.DataSource IsNot Nothing)
+                    Return legata
+                End Function)
         a.Interfaccia(Sub()
                           CType(Automa.Campo(scelta, "cmbCollezione"), MyComboBox).SelectedValue = "Libri"
                           CType(Automa.Campo(scelta, "cmbLayout"), MyComboBox).SelectedValue = CInt(layout)
@@ -53,9 +60,21 @@ Public Class RicercaTest
         a.Avvia(Sub() CType(Automa.Campo(f, pulsante), Object).PerformClick())
     End Sub
 
+    ' La maschera dei parametri, a caricamento finito (Annulla è aggiunto alla fine del Load;
+    ' sotto Mono la finestra risulta visibile già durante il Load)
+    Private Shared Function Parametri(a As Automa) As Ricerca.Parametri
+        Dim p = a.Attendi(Of Ricerca.Parametri)()
+        Attendi(Function()
+                    Dim pronta As Boolean
+                    a.Interfaccia(Sub() pronta = p.Controls.Contains(CType(Automa.Campo(p, "btnAnnulla"), Control)))
+                    Return pronta
+                End Function)
+        Return p
+    End Function
+
     ' Scrive i valori nelle caselle della maschera di ricerca e preme OK
     Private Shared Sub Cerca(a As Automa, valori As Dictionary(Of String, String))
-        Dim p = a.Attendi(Of Ricerca.Parametri)()
+        Dim p = Parametri(a)
         a.Interfaccia(Sub()
                           Dim caselle = CType(Automa.Campo(p, "txtValori"), Dictionary(Of String, MyTextBox))
                           For Each v In valori : caselle(v.Key).Text = v.Value : Next
@@ -93,6 +112,13 @@ Public Class RicercaTest
         Attendi(Function() File.Exists(nome))
     End Sub
 
+    ' Chiude la finestra e attende che il programma chiuda da sé "Scelta collezione" (se la chiudesse
+    ' anche Automa.Esegui nello stesso momento, il ciclo dei messaggi di Mono potrebbe non finire)
+    Private Shared Sub Chiudi(a As Automa, f As Form)
+        a.Interfaccia(Sub() f.Close())
+        Attendi(Function() Application.OpenForms.Count = 0)
+    End Sub
+
     Private Shared Sub Attendi(condizione As Func(Of Boolean))
         Dim limite = Date.Now.AddSeconds(20)
         Do Until condizione() OrElse Date.Now > limite
@@ -125,7 +151,7 @@ Public Class RicercaTest
                      a.Interfaccia(Sub() Assert.Equal(2, elenco.gridRicerca.RowCount))
 
                      Premi(a, g, "tlbBtnOpzioni")
-                     Dim p = a.Attendi(Of Ricerca.Parametri)()
+                     Dim p = Parametri(a)
                      a.Interfaccia(Sub()
                                        Dim lista = CType(Automa.Campo(p, "lstColonne"), CheckedListBox)
                                        For i = 0 To lista.Items.Count - 1
@@ -146,7 +172,7 @@ Public Class RicercaTest
                      Using pacchetto As New ExcelPackage(New FileInfo(nome))
                          Assert.Equal(1, pacchetto.Workbook.Worksheets(1).Drawings.Count)
                      End Using
-                     a.Interfaccia(Sub() g.Close())
+                     Chiudi(a, g)
                  End Sub)
         ' Dopo il riavvio la colonna resta nascosta
         a.Esegui(Sub()
@@ -157,6 +183,7 @@ Public Class RicercaTest
                                        Assert.False(elenco.gridRicerca.Splits(0).DisplayColumns("C4").Visible)
                                        Assert.True(elenco.gridRicerca.Splits(0).DisplayColumns("C2").Visible)
                                    End Sub)
+                     Chiudi(a, g)
                  End Sub)
     End Sub
 
@@ -171,9 +198,9 @@ Public Class RicercaTest
                      Dim g = a.Attendi(Of GestioneForm)()
                      Premi(a, g, "tlbBtnExcel")
                      SceltaExcel(a, True)
-                     Premi(a, a.Attendi(Of Ricerca.Parametri)(), "btnOK")
+                     Premi(a, Parametri(a), "btnOK")
                      SalvaCome(a, nome)
-                     a.Interfaccia(Sub() g.Close())
+                     Chiudi(a, g)
                  End Sub)
         Dim articoli = Foglio(nome)
         Assert.Equal({"Codice", "Titolo", "Autore", "Anno di pubblicazione"}, articoli(0).Take(4).ToArray)
@@ -232,7 +259,82 @@ Public Class RicercaTest
                      Using p As New ExcelPackage(New FileInfo(nome))
                          Assert.Equal(1, p.Workbook.Worksheets(1).Drawings.Count)
                      End Using
-                     a.Interfaccia(Sub() fe.Close())
+                     Chiudi(a, fe)
+                 End Sub)
+    End Sub
+
+    ' Filtri dell'elenco: testo parziale senza distinzione di maiuscole, ordine decrescente,
+    ' filtri riproposti alla ricerca successiva, ricerca nella sottotabella
+    <Fact>
+    Public Sub Ricerca_FiltriParzialiOrdineSottotabella()
+        Dim a As New Automa()
+        ScriviArchivio(a.Cartella)
+        a.Esegui(Sub()
+                     Apri(a, Enums.GestioneArchiviLayout.Standard)
+                     Dim g = a.Attendi(Of GestioneForm)()
+                     Dim elenco = CType(Automa.Campo(g, "SearchControl"), Ricerca.Articolo)
+                     ' Letti nel thread dell'interfaccia, a filtro e ordine applicati
+                     Dim codici = Function()
+                                      Dim elencoCodici As Integer() = Nothing
+                                      a.Interfaccia(Sub() elencoCodici = Enumerable.Range(0, elenco.dvRicerca.Count).Select(Function(i) CInt(elenco.dvRicerca(i)("Codice"))).ToArray)
+                                      Return elencoCodici
+                                  End Function
+                     Premi(a, g, "tlbBtnFiltra")
+                     Dim p = Parametri(a)
+                     a.Interfaccia(Sub()
+                                       CType(Automa.Campo(p, "cmbOrdine"), MyComboBox).SelectedValue = "C4"
+                                       CType(Automa.Campo(p, "chkDecrescente"), CheckBox).Checked = True
+                                   End Sub)
+                     Cerca(a, New Dictionary(Of String, String) From {{"C2", "IL"}})
+                     Attendi(Function() elenco.dvRicerca.Count = 3)
+                     Assert.Equal({1, 3, 2}, codici())
+
+                     Premi(a, g, "tlbBtnFiltra")
+                     p = Parametri(a)
+                     a.Interfaccia(Sub()
+                                       Assert.Equal("IL", CType(Automa.Campo(p, "txtValori"), Dictionary(Of String, MyTextBox))("C2").Text)
+                                       Assert.Equal("C4", CType(Automa.Campo(p, "cmbOrdine"), MyComboBox).SelectedValue)
+                                       Assert.True(CType(Automa.Campo(p, "chkDecrescente"), CheckBox).Checked)
+                                   End Sub)
+                     Cerca(a, New Dictionary(Of String, String) From {{"C14", "mario"}})
+                     Attendi(Function() elenco.dvRicerca.Count = 1)
+                     Assert.Equal({2}, codici())
+                     Chiudi(a, g)
+                 End Sub)
+    End Sub
+
+    ' FastEdit: numeri, date, caselle e valori fissi scritti nelle celle arrivano nell'archivio col loro tipo
+    <Fact>
+    Public Sub FastEdit_SalvaOgniTipoDiColonna()
+        Dim a As New Automa()
+        ScriviArchivio(a.Cartella)
+        a.Esegui(Sub()
+                     Apri(a, Enums.GestioneArchiviLayout.Custom)
+                     Dim fe = a.Attendi(Of FastEdit)()
+                     Dim griglia = CType(Automa.Campo(fe, "gridEdit"), MyDataGrid)
+                     Attendi(Function() griglia.RowCount = 4)
+                     a.Interfaccia(Sub()
+                                       For Each x In {New With {.Campo = "C4", .Testo = "1999"}, New With {.Campo = "C8", .Testo = New Date(2021, 3, 15).ToShortDateString}, New With {.Campo = "C7", .Testo = "Saggio"}}
+                                           griglia.CurrentCell = griglia.Rows(1).Cells(x.Campo)
+                                           griglia.BeginEdit(True)
+                                           griglia.EditingControl.Text = x.Testo
+                                           griglia.EndEdit()
+                                       Next
+                                       griglia.CurrentCell = griglia.Rows(1).Cells("C9")
+                                       griglia.CurrentCell.Value = True
+                                   End Sub)
+                     Premi(a, fe, "tlbBtnSalva")
+                     Dim dir = a.Cartella & "Archivi/Libri/"
+                     Attendi(Function() File.ReadAllText(dir & "Archivio_1.xml").Contains("Saggio"))
+                     Dim dt As New DataTable
+                     dt.ReadXml(dir & "Archivio_1.xml")
+                     Dim r = dt.Select("Codice = 2")(0)
+                     Assert.Equal(1999.0, r("C4"))
+                     Assert.Equal(New Date(2021, 3, 15), r("C8"))
+                     Assert.Equal(True, r("C9"))
+                     Assert.Equal("Saggio", r("C7"))
+                     Assert.Equal("Il barone rampante", r("C2"))
+                     Chiudi(a, fe)
                  End Sub)
     End Sub
 
