@@ -39,22 +39,34 @@ Public Class Automa
                                             Registra(ex)
                                         End Try
                                     End Sub)
+        ' Le finestre rimaste da prove precedenti (di thread finiti) non sono di questo avvio
+        Vecchie.Clear()
+        Vecchie.AddRange(Finestre())
         programma.SetApartmentState(ApartmentState.STA)
         AddHandler Application.ThreadException, Sub(s, e) Registra(e.Exception)
         programma.Start()
         Try
             script()
         Finally
-            For Each f In Finestre()
-                If Not programma.IsAlive Then Exit For
-                Interfaccia(Sub() f.Close())
-            Next
-            If Not programma.Join(5000) Then Interfaccia(Sub() Application.ExitThread())
-            programma.Join(15000)
+            ' Si chiude una finestra alla volta, dalla più recente, senza attese bloccanti:
+            ' una modale va chiusa prima della finestra che l'ha aperta
+            Dim limite = Date.Now.AddSeconds(15)
+            Do While programma.IsAlive AndAlso Date.Now < limite
+                Dim finestra = Finestre().FirstOrDefault(Function(f) Not f.IsDisposed)
+                If finestra Is Nothing Then Exit Do
+                finestra.BeginInvoke(New Action(Sub() finestra.Close()))
+                Dim attesa = Date.Now.AddSeconds(3)
+                Do While Finestre().Contains(finestra) AndAlso Not finestra.IsDisposed AndAlso Date.Now < attesa
+                    Thread.Sleep(100)
+                Loop
+            Loop
+            If Not programma.Join(5000) AndAlso Finestre().Count > 0 Then Finestre().Last().BeginInvoke(New Action(Sub() Application.ExitThread()))
             ' Sotto Mono le finestre di proprietà di una modale chiusa (SearchForm) restano nell'elenco
-            For Each f In Finestre()
-                f.Dispose()
-            Next
+            If programma.Join(10000) Then
+                For Each f In Finestre()
+                    f.Dispose()
+                Next
+            End If
         End Try
         If Errori.Count > 0 Then Throw New Exception("Errore nel programma", Errori(0))
     End Sub
@@ -65,10 +77,14 @@ Public Class Automa
         End SyncLock
     End Sub
 
+    Private ReadOnly Vecchie As New List(Of Form)
+
     Private Function Finestre() As List(Of Form)
         Dim elenco As New List(Of Form)
         Try
-            For Each f As Form In Application.OpenForms : elenco.Add(f) : Next
+            For Each f As Form In Application.OpenForms
+                If Not Vecchie.Contains(f) Then elenco.Add(f)
+            Next
         Catch ex As InvalidOperationException
         End Try
         elenco.Reverse()
@@ -159,4 +175,73 @@ Public Class Automa
     Public Sub New(cartella As String)
         Me.Cartella = cartella
     End Sub
+
+    ''' <summary>Attende che la condizione, letta nel thread dell'interfaccia, diventi vera.</summary>
+    Public Sub Aspetta(condizione As Func(Of Boolean))
+        Dim limite = Date.Now.AddSeconds(30)
+        Dim ok As Boolean
+        Do
+            Interfaccia(Sub() ok = condizione())
+            If ok Then Return
+            Thread.Sleep(100)
+        Loop While Date.Now < limite
+        Throw New TimeoutException("Condizione non verificata")
+    End Sub
+
+    ''' <summary>Apre "Libri" nella disposizione Standard e restituisce il pannello di modifica, a Load finito.</summary>
+    Public Function ApriLibri() As Gestione
+        Dim scelta = Attendi(Of SceltaCollezione)()
+        Aspetta(Function() CType(Campo(scelta, "cmbCollezione"), Configurazioni.MyComboBox).SelectedValue IsNot Nothing)
+        Interfaccia(Sub()
+                        CType(Campo(scelta, "cmbCollezione"), Configurazioni.MyComboBox).SelectedValue = "Libri"
+                        CType(Campo(scelta, "cmbLayout"), Configurazioni.MyComboBox).SelectedValue = CInt(Configurazioni.Enums.GestioneArchiviLayout.Standard)
+                    End Sub)
+        Avvia(Sub() CType(Campo(scelta, "btnOK"), Configurazioni.MyButton).PerformClick())
+        Dim gf = Attendi(Of GestioneForm)()
+        Dim g As Gestione = Nothing
+        Interfaccia(Sub() g = CType(Campo(gf, "EditingForm"), Gestione))
+        ' Fine del Load: OriginalWidth è impostato e il record nuovo iniziale è già caricato
+        Aspetta(Function() CInt(Campo(gf, "OriginalWidth")) > 0 AndAlso Not g.IsFirstArticolo)
+        Return g
+    End Function
+
+    ''' <summary>Nella finestra di scelta file di Mono scrive il percorso e preme "Open".</summary>
+    Public Sub ScegliFile(percorso As String)
+        Dim limite = Date.Now.AddSeconds(30)
+        Dim d = Attendi(Of Form)()
+        Do Until d.GetType().Name = "DialogForm"
+            If Date.Now > limite Then Throw New TimeoutException("Nessuna scelta file")
+            Thread.Sleep(100)
+            d = Attendi(Of Form)()
+        Loop
+        Interfaccia(Sub()
+                        Dim dialogo = Campo(d, "owner")
+                        CType(Campo(dialogo, "fileNameComboBox"), ComboBox).Text = percorso
+                        CType(Campo(dialogo, "openSaveButton"), Button).PerformClick()
+                    End Sub)
+        Thread.Sleep(300)
+    End Sub
+
+    ''' <summary>Mette in testa al PATH un finto xdg-open che annota il suo argomento nel file restituito.</summary>
+    Public Shared Function FintoXdgOpen() As String
+        Dim cartella = Path.Combine(Path.GetTempPath(), "collezioni_xdg")
+        Directory.CreateDirectory(cartella)
+        Dim script = Path.Combine(cartella, "xdg-open")
+        File.WriteAllText(script, "#!/bin/sh" & vbLf & "echo ""$1"" >> ""$COLLEZIONI_APERTI""" & vbLf)
+        Process.Start("chmod", "+x " & script).WaitForExit()
+        Dim registro = Path.GetTempFileName()
+        Environment.SetEnvironmentVariable("COLLEZIONI_APERTI", registro)
+        Dim percorso = Environment.GetEnvironmentVariable("PATH")
+        If Not percorso.StartsWith(cartella & ":") Then Environment.SetEnvironmentVariable("PATH", cartella & ":" & percorso)
+        Return registro
+    End Function
+
+    ''' <summary>L'argomento dell'unica apertura annotata dal finto xdg-open.</summary>
+    Public Shared Function Aperto(registro As String) As String
+        Dim limite = Date.Now.AddSeconds(10)
+        Do While New FileInfo(registro).Length = 0 AndAlso Date.Now < limite
+            Thread.Sleep(100)
+        Loop
+        Return File.ReadAllLines(registro).Single()
+    End Function
 End Class

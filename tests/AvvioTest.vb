@@ -32,3 +32,25 @@ Public Class SceltaTest
                  End Sub)
     End Sub
 End Class
+
+Public Class ImpaginazioneTest
+    ' Regole dell'impaginazione nel pannello dei campi: le righe non si sovrappongono e ogni
+    ' controllo della colonna 2 sta a destra dell'etichetta più larga della colonna 1.
+    <Fact>
+    Public Sub PannelloCampi_ColonneDopoLEtichettaPiuLarga_RigheSenzaSovrapposizioni()
+        Dim a As New Automa()
+        a.Esegui(Sub()
+                     Dim g = a.ApriLibri()
+                     a.Interfaccia(Sub()
+                                       Dim posti = g.panelCampi.Controls.Cast(Of Control)().Where(Function(c) c.Visible AndAlso c.GetType().GetProperty("PosizioneRiga") IsNot Nothing).
+                                           Select(Function(c) (c, Riga:=CInt(Automa.Campo(c, "PosizioneRiga")), Colonna:=CInt(Automa.Campo(c, "PosizioneColonna")))).Where(Function(p) p.Riga > 0).ToList()
+                                       Dim margine = posti.Where(Function(p) p.Colonna = 1 AndAlso TypeOf p.c Is Configurazioni.MyLabel).Max(Function(p) p.c.Right)
+                                       Assert.All(posti.Where(Function(p) p.Colonna = 2), Sub(p) Assert.True(p.c.Left >= margine, p.c.Name))
+                                       Dim righe = posti.GroupBy(Function(p) p.Riga).OrderBy(Function(r) r.Key).ToList()
+                                       For i = 1 To righe.Count - 1
+                                           Assert.True(righe(i - 1).Max(Function(p) p.c.Bottom) <= righe(i).Min(Function(p) p.c.Top), "riga " & righe(i).Key)
+                                       Next
+                                   End Sub)
+                 End Sub)
+    End Sub
+End Class

@@ -10,12 +10,12 @@ Public Class FotoTest
         Dim scansione = Immagine(a, "pagina.png", 40, 90, ImageFormat.Png)
         Environment.SetEnvironmentVariable("SCANNER_IMAGE", scansione)
         a.Esegui(Sub()
-                     Dim g = ApriLibri(a)
+                     Dim g = a.ApriLibri()
                      Dim archivio = a.Cartella & "Archivi/Libri/Foto/"
                      a.Interfaccia(Sub() Testo(g, "C2").Text = "Il nome della rosa")
                      ' Scelta della foto 1 dalla finestra di apertura file
                      a.Avvia(Sub() Bottone(g, "btnFoto").PerformClick())
-                     ScegliFile(a, Immagine(a, "copertina.jpg", 120, 60, ImageFormat.Jpeg))
+                     a.ScegliFile(Immagine(a, "copertina.jpg", 120, 60, ImageFormat.Jpeg))
                      a.Interfaccia(Sub()
                                        Assert.Equal("copertina.jpg", Testo(g, "txtFoto").Text)
                                        Assert.NotNull(Foto(g, "picFoto").Image)
@@ -29,7 +29,7 @@ Public Class FotoTest
                                        scan.FileName = "retro"
                                        CType(Automa.Discendenti(scan).First(Function(c) c.Name = "btnOK"), Button).PerformClick()
                                    End Sub)
-                     Aspetta(a, Function() g.Visible AndAlso Testo(g, "txtFoto2").Text = "retro.jpg")
+                     a.Aspetta(Function() g.Visible AndAlso Testo(g, "txtFoto2").Text = "retro.jpg")
                      Salva(a, g)
                      Using img = Leggi(archivio & "copertina.jpg")
                          ' Ruotata di 90° e specchiata (HorizontalFlip): larghezza e altezza scambiate,
@@ -69,19 +69,19 @@ Public Class FotoTest
     Public Sub AltreFoto_PagineAggiungiRuotaRimuoviIngrandisci_ContaSulPulsante()
         Dim a As New Automa()
         a.Esegui(Sub()
-                     Dim g = ApriLibri(a)
+                     Dim g = a.ApriLibri()
                      a.Interfaccia(Sub() Testo(g, "C2").Text = "Baudolino")
                      a.Avvia(Sub() Bottone(g, "btnFoto_Altre").PerformClick())
                      Dim f = a.Attendi(Of Foto)()
-                     Aspetta(a, Function() CType(Automa.Campo(f, "btnOK"), Button).Top > 0 AndAlso f.Visible)
+                     a.Aspetta(Function() CType(Automa.Campo(f, "btnOK"), Button).Top > 0 AndAlso f.Visible)
                      Dim scegli = CType(Automa.Campo(f, "btnFoto_Collection"), List(Of MyButton_GestioneFoto))
                      Dim immagini = CType(Automa.Campo(f, "picFoto_Collection"), List(Of Telerik.WinControls.UI.RadPictureBox))
                      Dim slot = scegli.Count
                      ' Pagina 1: due foto, la prima ruotata, la seconda rimossa
                      a.Avvia(Sub() scegli(0).PerformClick())
-                     ScegliFile(a, Immagine(a, "uno.jpg", 120, 60, ImageFormat.Jpeg))
+                     a.ScegliFile(Immagine(a, "uno.jpg", 120, 60, ImageFormat.Jpeg))
                      a.Avvia(Sub() scegli(1).PerformClick())
-                     ScegliFile(a, Immagine(a, "due.png", 50, 80, ImageFormat.Png))
+                     a.ScegliFile(Immagine(a, "due.png", 50, 80, ImageFormat.Png))
                      a.Interfaccia(Sub()
                                        Assert.NotNull(immagini(1).Image)
                                        CType(Automa.Campo(f, "btnFotoRuota_Collection"), List(Of Configurazioni.MyButton))(0).PerformClick()
@@ -93,7 +93,7 @@ Public Class FotoTest
                                    End Sub)
                      ' Pagina 2: una foto, poi di nuovo pagina 1 con la foto ruotata
                      a.Avvia(Sub() scegli(0).PerformClick())
-                     ScegliFile(a, Immagine(a, "tre.png", 30, 20, ImageFormat.Png))
+                     a.ScegliFile(Immagine(a, "tre.png", 30, 20, ImageFormat.Png))
                      a.Interfaccia(Sub()
                                        Bottone(f, "btnPreviousPage").PerformClick()
                                        Assert.Equal(New Size(60, 120), immagini(0).Image.Size)
@@ -102,7 +102,7 @@ Public Class FotoTest
                      Visualizzata(a, New Size(60, 120))
                      a.Interfaccia(Sub() Bottone(f, "btnOK").PerformClick())
                      ' OK consegna l'elenco della finestra al record
-                     Aspetta(a, Function() g.GestioneArchivi.dtFoto Is f.dtFoto)
+                     a.Aspetta(Function() g.GestioneArchivi.dtFoto Is f.dtFoto)
                      Salva(a, g)
                      ' L'elenco salvato con il record: uno.jpg al posto 1, tre.png al primo posto di pagina 2
                      Dim elenco As New DataTable
@@ -121,20 +121,20 @@ Public Class FotoTest
     Public Sub SceltaFoto_FileNonImmagine_NomeGiaInArchivio()
         Dim a As New Automa()
         a.Esegui(Sub()
-                     Dim g = ApriLibri(a)
+                     Dim g = a.ApriLibri()
                      Dim rotta = a.Cartella & "rotta.png"
                      File.WriteAllText(rotta, "non è un'immagine")
                      a.Avvia(Sub() Bottone(g, "btnFoto").PerformClick())
-                     ScegliFile(a, rotta)
+                     a.ScegliFile(rotta)
                      Assert.Contains("Impossibile caricare l'immagine", a.Messaggio())
                      a.Interfaccia(Sub() Assert.Equal("", Testo(g, "txtFoto").Text))
                      a.Avvia(Sub() Bottone(g, "btnFoto").PerformClick())
-                     ScegliFile(a, Immagine(a, "prima.png", 30, 40, ImageFormat.Png))
+                     a.ScegliFile(Immagine(a, "prima.png", 30, 40, ImageFormat.Png))
                      ' Un'altra "copertina.jpg" è già nella cartella Foto
                      Immagine(a, "Archivi/Libri/Foto/copertina.jpg", 20, 20, ImageFormat.Jpeg)
                      Directory.CreateDirectory(a.Cartella & "altra")
                      a.Avvia(Sub() Bottone(g, "btnFoto").PerformClick())
-                     ScegliFile(a, Immagine(a, "altra/copertina.jpg", 50, 20, ImageFormat.Jpeg))
+                     a.ScegliFile(Immagine(a, "altra/copertina.jpg", 50, 20, ImageFormat.Jpeg))
                      Assert.Contains("esiste già il file", a.Messaggio(DialogResult.No))
                      a.Interfaccia(Sub()
                                        Assert.Equal("prima.png", Testo(g, "txtFoto").Text)
@@ -142,23 +142,6 @@ Public Class FotoTest
                                    End Sub)
                  End Sub)
     End Sub
-
-    ' Avvia il programma su "Libri" (layout Standard) e restituisce il pannello di modifica
-    Private Shared Function ApriLibri(a As Automa) As Gestione
-        Dim scelta = a.Attendi(Of SceltaCollezione)()
-        Aspetta(a, Function() CType(Automa.Campo(scelta, "cmbCollezione"), Configurazioni.MyComboBox).SelectedValue IsNot Nothing)
-        a.Interfaccia(Sub()
-                          CType(Automa.Campo(scelta, "cmbCollezione"), Configurazioni.MyComboBox).SelectedValue = "Libri"
-                          CType(Automa.Campo(scelta, "cmbLayout"), Configurazioni.MyComboBox).SelectedValue = CInt(Configurazioni.Enums.GestioneArchiviLayout.Standard)
-                      End Sub)
-        a.Avvia(Sub() CType(Automa.Campo(scelta, "btnOK"), Configurazioni.MyButton).PerformClick())
-        Dim gf = a.Attendi(Of GestioneForm)()
-        Dim g As Gestione = Nothing
-        a.Interfaccia(Sub() g = CType(Automa.Campo(gf, "EditingForm"), Gestione))
-        ' Fine del Load: OriginalWidth è impostato e il record nuovo iniziale è già caricato
-        Aspetta(a, Function() CInt(Automa.Campo(gf, "OriginalWidth")) > 0 AndAlso Not g.IsFirstArticolo)
-        Return g
-    End Function
 
     Private Shared Sub Salva(a As Automa, g As Gestione)
         a.Interfaccia(Sub() CType(Automa.Campo(g.FindForm(), "tlbBtnSalva"), Telerik.WinControls.UI.CommandBarButton).PerformClick())
@@ -172,35 +155,7 @@ Public Class FotoTest
                           Assert.Equal(dimensioni, CType(Automa.Campo(vis, "picFoto"), PictureBox).Image.Size)
                           vis.Close()
                       End Sub)
-        Aspetta(a, Function() Not Application.OpenForms.Cast(Of Form).Contains(vis))
-    End Sub
-
-    ' Attende la finestra di apertura file di Mono, vi scrive il percorso e preme Apri
-    Private Shared Sub ScegliFile(a As Automa, percorso As String)
-        Dim limite = Date.Now.AddSeconds(30)
-        Dim f = a.Attendi(Of Form)()
-        Do Until f.GetType().Name = "DialogForm" OrElse Date.Now > limite
-            Thread.Sleep(100)
-            f = a.Attendi(Of Form)()
-        Loop
-        a.Interfaccia(Sub()
-                          Dim dialogo = Automa.Campo(f, "owner")
-                          CType(Automa.Campo(dialogo, "fileNameComboBox"), ComboBox).Text = percorso
-                          CType(Automa.Campo(dialogo, "openSaveButton"), Button).PerformClick()
-                      End Sub)
-        Thread.Sleep(300)
-    End Sub
-
-    ' Attende che la condizione, letta nel thread dell'interfaccia, diventi vera
-    Private Shared Sub Aspetta(a As Automa, condizione As Func(Of Boolean))
-        Dim limite = Date.Now.AddSeconds(30)
-        Dim ok As Boolean
-        Do
-            a.Interfaccia(Sub() ok = condizione())
-            If ok Then Return
-            Thread.Sleep(100)
-        Loop While Date.Now < limite
-        Throw New TimeoutException("Condizione non verificata")
+        a.Aspetta(Function() Not Application.OpenForms.Cast(Of Form).Contains(vis))
     End Sub
 
     ' Immagine di prova non quadrata, blu con l'angolo in alto a sinistra rosso, scritta tramite stream

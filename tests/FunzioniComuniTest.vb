@@ -34,9 +34,9 @@ Public Class FunzioniComuniTest
                      Assert.True(File.Exists(a.Cartella & "Archivi/Monete_Antiche/Tabelle/T03_C1.xml"))
                      a.Interfaccia(Sub()
                                        CType(Automa.Campo(finestra, "tlbBtnNuovo"), CommandBarButton).PerformClick()
-                                       Assert.Equal(0, griglia.Rows.Cast(Of DataGridViewRow).Count(Function(r) Not r.IsNewRow))
+                                       Assert.Equal(0, CType(griglia.DataSource, DataView).Count)
                                        CType(Automa.Campo(Automa.Campo(finestra, "tlbStandard"), "tlbBtnPrimo"), CommandBarButton).PerformClick()
-                                       Assert.Equal("8 g", griglia.Rows(0).Cells(0).Value)
+                                       Assert.Equal("8 g", griglia(0, "C1"))
                                    End Sub)
                  End Sub)
     End Sub

@@ -10,10 +10,10 @@ Public Class SottotabellaTest
         Dim a As New Automa()
         Dim ricevuta = a.Cartella & "ricevuta.pdf"
         File.WriteAllText(ricevuta, "pdf")
-        Dim registro = FintoXdgOpen()
+        Dim registro = Automa.FintoXdgOpen()
         Dim larghezza As Integer
         a.Esegui(Sub()
-                     Dim g = ApriLibri(a)
+                     Dim g = a.ApriLibri()
                      Dim grid As MyDataGrid = Nothing
                      a.Interfaccia(Sub()
                                        grid = CType(Automa.Campo(g, "gridCampi"), MyDataGrid())(1)
@@ -31,9 +31,9 @@ Public Class SottotabellaTest
                                        Scrivi(grid, 0, "C1", "Mario Rossi")
                                    End Sub)
                      Clic(a, grid, 0, GetType(MyDataGridFileSearchColumn))
-                     ScegliFile(a, ricevuta)
+                     a.ScegliFile(ricevuta)
                      Clic(a, grid, 0, GetType(MyDataGridFileOpenColumn))
-                     Assert.Equal(a.Cartella & "Archivi/Libri/Files/ricevuta.pdf", Aperto(registro))
+                     Assert.Equal(a.Cartella & "Archivi/Libri/Files/ricevuta.pdf", Automa.Aperto(registro))
                      Premi(a, g, "tlbBtnSalva")
                      Assert.Equal({"Mario Rossi|Roma|ricevuta.pdf", "Anna|Roma|", "Luca|Milano|"}, Righe(a))
                      Assert.Equal({"Milano=1", "Roma=2"}, Valori(a))
@@ -51,7 +51,7 @@ Public Class SottotabellaTest
         ' Al riavvio il record 1 mostra le sue righe, i valori della combo e la larghezza salvata.
         Dim b As New Automa(a.Cartella)
         b.Esegui(Sub()
-                     Dim g = ApriLibri(b)
+                     Dim g = b.ApriLibri()
                      b.Interfaccia(Sub()
                                        Dim grid = CType(Automa.Campo(g, "gridCampi"), MyDataGrid())(1)
                                        Assert.Equal({"Mario Rossi", "Anna", ""}, CType(grid, DataGridView).Rows.Cast(Of DataGridViewRow).Select(Function(r) CStr(r.Cells("C1").FormattedValue)).ToArray())
@@ -99,53 +99,4 @@ Public Class SottotabellaTest
     Private Shared Sub Premi(a As Automa, g As Gestione, pulsante As String)
         a.Interfaccia(Sub() CType(Automa.Campo(g.FindForm(), pulsante), Telerik.WinControls.UI.CommandBarButton).PerformClick())
     End Sub
-
-    ' Apre "Libri" nella disposizione proposta e restituisce il pannello di modifica.
-    Private Shared Function ApriLibri(a As Automa) As Gestione
-        Dim scelta = a.Attendi(Of SceltaCollezione)()
-        a.Interfaccia(Sub() CType(Automa.Campo(scelta, "cmbCollezione"), MyComboBox).SelectedValue = "Libri")
-        a.Avvia(Sub() CType(Automa.Campo(scelta, "btnOK"), MyButton).PerformClick())
-        Return CType(Automa.Campo(a.Attendi(Of GestioneForm)(), "EditingForm"), Gestione)
-    End Function
-
-    ' Nella finestra di scelta file di Mono scrive il percorso nel nome del file e preme "Open".
-    Private Shared Sub ScegliFile(a As Automa, percorso As String)
-        Dim d As Form
-        Dim limite = Date.Now.AddSeconds(20)
-        Do
-            d = a.Attendi(Of Form)()
-            Threading.Thread.Sleep(100)
-            If Date.Now > limite Then Throw New TimeoutException("Nessuna scelta file")
-        Loop Until d.GetType().Name = "DialogForm"
-        a.Interfaccia(Sub()
-                          Dim figli = Automa.Discendenti(d).ToList()
-                          Dim etichetta = figli.First(Function(c) c.Text = "File name:")
-                          figli.OfType(Of ComboBox).First(Function(c) Math.Abs(c.Top - etichetta.Top) < 10).Text = percorso
-                          CType(figli.First(Function(c) TypeOf c Is Button AndAlso c.Text = "Open"), Button).PerformClick()
-                      End Sub)
-        Threading.Thread.Sleep(300)
-    End Sub
-
-    ' Mette in testa al PATH un finto xdg-open che annota il suo argomento nel file restituito.
-    Private Shared Function FintoXdgOpen() As String
-        Dim cartella = Path.Combine(Path.GetTempPath(), "collezioni_xdg")
-        Directory.CreateDirectory(cartella)
-        Dim script = Path.Combine(cartella, "xdg-open")
-        File.WriteAllText(script, "#!/bin/sh" & vbLf & "echo ""$1"" >> ""$COLLEZIONI_APERTI""" & vbLf)
-        Process.Start("chmod", "+x " & script).WaitForExit()
-        Dim registro = Path.GetTempFileName()
-        Environment.SetEnvironmentVariable("COLLEZIONI_APERTI", registro)
-        Dim percorso = Environment.GetEnvironmentVariable("PATH")
-        If Not percorso.StartsWith(cartella & ":") Then Environment.SetEnvironmentVariable("PATH", cartella & ":" & percorso)
-        Return registro
-    End Function
-
-    ' L'argomento dell'unica apertura annotata.
-    Private Shared Function Aperto(registro As String) As String
-        Dim limite = Date.Now.AddSeconds(10)
-        Do While New FileInfo(registro).Length = 0 AndAlso Date.Now < limite
-            Threading.Thread.Sleep(100)
-        Loop
-        Return File.ReadAllLines(registro).Single()
-    End Function
 End Class
