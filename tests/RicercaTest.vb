@@ -229,6 +229,11 @@ Public Class RicercaTest
                      Dim griglia = CType(Automa.Campo(fe, "gridEdit"), MyDataGrid)
                      ' Miniatura della foto del libro 1 generata in Foto_Ricerca e mostrata nella cella
                      Attendi(Function() File.Exists(dir & "Foto_Ricerca/r1.jpg"))
+                     ' alta quanto una riga della griglia (ImageClass con l'altezza della riga)
+                     Threading.Thread.Sleep(300)
+                     Using fs = File.OpenRead(dir & "Foto_Ricerca/r1.jpg"), img = Image.FromStream(fs)
+                         Assert.Equal(griglia.RowHeight, img.Height)
+                     End Using
 
                      a.Interfaccia(Sub()
                                        CType(Automa.Campo(fe, "cmbRecordSort"), MyComboBox).SelectedValue = "C2"
