@@ -100,6 +100,8 @@ Public Class FotoTest
                                    End Sub)
                      a.Avvia(Sub() CType(Automa.Campo(f, "btnFotoIngrandisci_Collection"), List(Of MyButton_FotoIngrandisci))(0).PerformClick())
                      Visualizzata(a, New Size(60, 120))
+                     ' la ShowDialog del visualizzatore deve essere uscita prima di OK
+                     Thread.Sleep(500)
                      a.Interfaccia(Sub() Bottone(f, "btnOK").PerformClick())
                      ' OK consegna l'elenco della finestra al record
                      a.Aspetta(Function() g.GestioneArchivi.dtFoto Is f.dtFoto)
