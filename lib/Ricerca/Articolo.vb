@@ -125,6 +125,19 @@ Public Class Articolo
         Next
     End Sub
 
+    ' Finestra dei parametri sui dati di questa collezione
+    Private Function NuoviParametri(maschera As String) As Parametri
+        Return New Parametri With {.MascheraDaAprire = maschera,
+                                   .ConfigurazioniSoftware = ConfigurazioniSoftware,
+                                   .collTitoli = collTitoli,
+                                   .dtArticoli = GestioneArchivi.dtGestioneGlobale,
+                                   .CatalogoSelezionato = CatalogoSelezionato,
+                                   .CatalogoStruttura = CatalogoStruttura,
+                                   .Collezione = NomeArchivio,
+                                   .GestioneArchivi = GestioneArchivi,
+                                   .frmChiamante = frmChiamante}
+    End Function
+
     Public Sub FunzioniToolbar(ByVal Funzione As String)
 
         Select Case Funzione
@@ -140,19 +153,11 @@ Public Class Articolo
                 ApriRiga(riga)
 
             Case "FILTRA"
-                Dim frm As New Parametri With {.MascheraDaAprire = "RICERCA",
-                                               .ConfigurazioniSoftware = ConfigurazioniSoftware,
-                                               .collTitoli = collTitoli,
-                                               .dtArticoli = GestioneArchivi.dtGestioneGlobale,
-                                               .CatalogoSelezionato = CatalogoSelezionato,
-                                               .CatalogoStruttura = CatalogoStruttura,
-                                               .Collezione = NomeArchivio,
-                                               .GestioneArchivi = GestioneArchivi,
-                                               .frmChiamante = frmChiamante,
-                                               .SearchSort = SearchSort,
-                                               .collFiltri_Esatti = collFiltri_Esatti,
-                                               .collFiltri_Parziali = collFiltri_Parziali,
-                                               .collFiltri_GridCombo = collFiltri_GridCombo}
+                Dim frm = NuoviParametri("RICERCA")
+                frm.SearchSort = SearchSort
+                frm.collFiltri_Esatti = collFiltri_Esatti
+                frm.collFiltri_Parziali = collFiltri_Parziali
+                frm.collFiltri_GridCombo = collFiltri_GridCombo
                 frm.ShowDialog()
                 If frm.bSeleziona Then
                     collFiltri_Esatti = frm.collFiltri_Esatti
@@ -164,15 +169,7 @@ Public Class Articolo
                 frm.Dispose()
 
             Case "OPZIONI"
-                Dim frm As New Parametri With {.MascheraDaAprire = "OPZIONI",
-                                               .ConfigurazioniSoftware = ConfigurazioniSoftware,
-                                               .collTitoli = collTitoli,
-                                               .dtArticoli = GestioneArchivi.dtGestioneGlobale,
-                                               .CatalogoSelezionato = CatalogoSelezionato,
-                                               .CatalogoStruttura = CatalogoStruttura,
-                                               .Collezione = NomeArchivio,
-                                               .GestioneArchivi = GestioneArchivi,
-                                               .frmChiamante = frmChiamante}
+                Dim frm = NuoviParametri("OPZIONI")
                 frm.ShowDialog()
                 frm.Dispose()
                 ApplicaOpzioni()
