@@ -22,7 +22,7 @@ Public Class ExportGrid
     Private Const AltezzaFoto As Integer = 80
 
     Private Sub ExportGrid_Load(sender As Object, e As EventArgs) Handles MyBase.Load
-        If ConfigurazioniSoftware IsNot Nothing Then ConfigurazioniSoftware.DefinizioneObjStd(Me, "")
+        ConfigurazioniSoftware.DefinizioneObjStd(Me, "")
         Text = "Excel"
         FormBorderStyle = FormBorderStyle.FixedDialog
         StartPosition = FormStartPosition.CenterScreen
@@ -38,13 +38,8 @@ Public Class ExportGrid
         btnOK.Name = "btnOK"
         btnAnnulla.SetBounds(385, 52, 85, 28)
         btnAnnulla.Name = "btnAnnulla"
-        If ConfigurazioniSoftware IsNot Nothing Then
-            btnOK.Text = ConfigurazioniSoftware.DescrizioniInLingua(Configurazioni.ConfigurazioniSoftware.Constants.StandardDescriptions.OK)
-            btnAnnulla.Text = ConfigurazioniSoftware.DescrizioniInLingua(Configurazioni.ConfigurazioniSoftware.Constants.StandardDescriptions.Annulla)
-        Else
-            btnOK.Text = "OK"
-            btnAnnulla.Text = "Annulla"
-        End If
+        btnOK.Text = ConfigurazioniSoftware.DescrizioniInLingua(Configurazioni.ConfigurazioniSoftware.Constants.StandardDescriptions.OK)
+        btnAnnulla.Text = ConfigurazioniSoftware.DescrizioniInLingua(Configurazioni.ConfigurazioniSoftware.Constants.StandardDescriptions.Annulla)
         Controls.AddRange({lblFile, txtFile, btnSfoglia, btnOK, btnAnnulla})
         AcceptButton = btnOK
         CancelButton = btnAnnulla

@@ -24,7 +24,7 @@ Public Class Visualizza
     Private Sub Visualizza_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         If bCaricato Then Return
         bCaricato = True
-        If ConfigurazioniSoftware IsNot Nothing Then ConfigurazioniSoftware.DefinizioneObjStd(Me, "")
+        ConfigurazioniSoftware.DefinizioneObjStd(Me, "")
 
         StartPosition = FormStartPosition.CenterScreen
         Dim area = Screen.PrimaryScreen.WorkingArea

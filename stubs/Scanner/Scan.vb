@@ -59,7 +59,7 @@ Public Class Scan
     Public Property ScannedImage As Image
 
     Private Sub Scan_Load(sender As Object, e As EventArgs) Handles MyBase.Load
-        If ConfigurazioniSoftware IsNot Nothing Then ConfigurazioniSoftware.DefinizioneObjStd(Me, "")
+        ConfigurazioniSoftware.DefinizioneObjStd(Me, "")
         Text = TextForm
         FormBorderStyle = FormBorderStyle.FixedDialog
         StartPosition = FormStartPosition.CenterScreen
@@ -81,13 +81,8 @@ Public Class Scan
         btnOK.Name = "btnOK"
         btnAnnulla.SetBounds(345, 360, 85, 28)
         btnAnnulla.Name = "btnAnnulla"
-        If ConfigurazioniSoftware IsNot Nothing Then
-            btnOK.Text = ConfigurazioniSoftware.DescrizioniInLingua(Configurazioni.ConfigurazioniSoftware.Constants.StandardDescriptions.OK)
-            btnAnnulla.Text = ConfigurazioniSoftware.DescrizioniInLingua(Configurazioni.ConfigurazioniSoftware.Constants.StandardDescriptions.Annulla)
-        Else
-            btnOK.Text = "OK"
-            btnAnnulla.Text = "Annulla"
-        End If
+        btnOK.Text = ConfigurazioniSoftware.DescrizioniInLingua(Configurazioni.ConfigurazioniSoftware.Constants.StandardDescriptions.OK)
+        btnAnnulla.Text = ConfigurazioniSoftware.DescrizioniInLingua(Configurazioni.ConfigurazioniSoftware.Constants.StandardDescriptions.Annulla)
         Controls.AddRange({lblSource, lblDevice, btnScan, picPreview, lblFileName, txtFileName, btnOK, btnAnnulla})
         AcceptButton = btnOK
         CancelButton = btnAnnulla
