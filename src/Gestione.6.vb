@@ -192,12 +192,12 @@ Partial Public Class Gestione
             NomeFileTemp = String.Format("{0}{1}_{2}{3}", ConfigurazioniSoftware.PercorsoFilesTemp, Path.GetFileNameWithoutExtension(CompleteFileName), (Rnd() * 439).ToString.Trim.Replace(",", ""), Path.GetExtension(CompleteFileName))
         Loop While FunzioniFiles.File.TestaEsistenza(NomeFileTemp)
         File.Copy(CompleteFileName, NomeFileTemp)
-        txtFoto.Tag = Path.GetFileName(NomeFileTemp)
         ' The loaded image is disposed once the new bitmap has been drawn from it, so the temp
         ' copy is not held open by the preview.
         Using Immagine As System.Drawing.Image = System.Drawing.Image.FromFile(NomeFileTemp)
             picFoto.Image = CreaImmagineQuadrataInAlto(Immagine)
         End Using
+        txtFoto.Tag = Path.GetFileName(NomeFileTemp)
     End Sub
     ''' <summary>
     ''' Pads to a square whose side is the longer dimension. The image is centred horizontally,

@@ -117,8 +117,8 @@ Public Class FotoTest
                  End Sub)
     End Sub
 
-    ' Scelta della foto: un file che non è un'immagine dà il messaggio 118; un nome già presente nella
-    ' cartella Foto dell'archivio chiede conferma e No lascia la foto attuale.
+    ' Scelta della foto: un file che non è un'immagine dà il messaggio 118 e il record si salva senza;
+    ' un nome già presente nella cartella Foto dell'archivio chiede conferma e No lascia la foto attuale.
     <Fact>
     Public Sub SceltaFoto_FileNonImmagine_NomeGiaInArchivio()
         Dim a As New Automa()
@@ -130,6 +130,19 @@ Public Class FotoTest
                      a.ScegliFile(rotta)
                      Assert.Contains("Impossibile caricare l'immagine", a.Messaggio())
                      a.Interfaccia(Sub() Assert.Equal("", Testo(g, "txtFoto").Text))
+                     a.Avvia(Sub() Bottone(g, "btnFoto2").PerformClick())
+                     a.ScegliFile(rotta)
+                     Assert.Contains("Impossibile caricare l'immagine", a.Messaggio())
+                     ' il salvataggio finisce, senza foto e senza copie nella cartella Foto
+                     a.Interfaccia(Sub() Testo(g, "C2").Text = "Libro Due")
+                     a.Avvia(Sub() Salva(a, g))
+                     Assert.True(g.BeginInvoke(New Action(Sub() Return)).AsyncWaitHandle.WaitOne(10000), "Salvataggio bloccato")
+                     a.Interfaccia(Sub()
+                                       Dim riga = g.GestioneArchivi.dtGestioneGlobale.Rows(0)
+                                       Assert.Equal("Libro Due", riga("C2"))
+                                       Assert.Equal("", riga("Foto") & riga("Foto2"))
+                                   End Sub)
+                     Assert.Empty(Directory.GetFiles(a.Cartella & "Archivi/Libri/Foto"))
                      a.Avvia(Sub() Bottone(g, "btnFoto").PerformClick())
                      a.ScegliFile(Immagine(a, "prima.png", 30, 40, ImageFormat.Png))
                      ' Un'altra "copertina.jpg" è già nella cartella Foto
