@@ -36,14 +36,8 @@ Public Class MyLink_OpenFile
         End If
         If Not strPercorsoFiles.EndsWith("\") Then strPercorsoFiles += "\"
         If Not FunzioniFiles.File.TestaEsistenza(String.Format("{0}{1}", strPercorsoFiles, txtFile.Text)) Then Exit Sub
-        ' UseShellExecute defaults to True in .NET Framework, so the file opens with its
-        ' associated application rather than being run as a program.
-        Dim Doc As Process = New Process()
-        With Doc
-            .StartInfo.WorkingDirectory = strPercorsoFiles
-            .StartInfo.FileName = txtFile.Text
-        End With
-        Doc.Start()
+        ' The file opens with its associated application rather than being run as a program.
+        ApriConSistema(String.Format("{0}{1}", strPercorsoFiles, txtFile.Text))
     End Sub
     ''' <summary>
     ''' Imposta o legge il nome dell'archivio di riferimento.

@@ -31,22 +31,32 @@ Public Class CampiTest
                  End Sub)
     End Sub
 
-    ' Lavoro 10: "..." di un campo file copia il file scelto in <archivio>/Files e ne scrive il nome.
+    ' Lavoro 10: "..." di un campo file copia il file scelto in <archivio>/Files e ne scrive il nome;
+    ' "Apri" lo apre con il programma del sistema, e con il campo vuoto non fa nulla.
     <Fact>
-    Public Sub File_AllegaCopiaInFiles()
+    Public Sub File_AllegaCopiaInFiles_Apri()
         Dim a As New Automa()
         Dim origine = a.Cartella & "scheda.txt"
         File.WriteAllText(origine, "prova")
+        Dim registro = Automa.FintoXdgOpen()
         a.Esegui(Sub()
                      Dim g = a.ApriLibri()
                      Dim btn As MyButton_FindFile = Nothing
-                     a.Interfaccia(Sub() btn = Elenco(Of MyButton_FindFile)(g, "btnFindFile_Collection").Single())
+                     Dim apri As MyLink_OpenFile = Nothing
+                     Dim clic = Sub() Automa.Chiama(apri, "OnLinkClicked", New LinkLabelLinkClickedEventArgs(apri.Links(0)))
+                     a.Interfaccia(Sub()
+                                       btn = Elenco(Of MyButton_FindFile)(g, "btnFindFile_Collection").Single()
+                                       apri = Elenco(Of MyLink_OpenFile)(g, "lnkOpenFile_Collection").Single()
+                                   End Sub)
+                     a.Interfaccia(clic)
                      a.Avvia(Sub() btn.PerformClick())
                      a.ScegliFile(origine)
                      Dim nome As String = Nothing
                      a.Interfaccia(Sub() nome = btn.txtFile.Text)
                      Assert.Equal("scheda.txt", nome)
                      Assert.Equal("prova", File.ReadAllText(a.Cartella & "Archivi/Libri/Files/scheda.txt"))
+                     a.Interfaccia(clic)
+                     Assert.Equal(a.Cartella & "Archivi/Libri/Files/scheda.txt", Automa.Aperto(registro))
                  End Sub)
     End Sub
 

@@ -8,7 +8,7 @@ Friend Interface IMyControl
     Property IndiceDescrizione As Integer
 End Interface
 
-Friend Module MisureControlli
+Public Module MisureControlli
     ' larghezza per n caratteri del carattere del controllo (da 4 a 60 caratteri)
     Friend Function LarghezzaCaratteri(ByVal ctrl As Control, ByVal n As Integer) As Integer
         Dim k As Integer = Math.Max(4, Math.Min(60, n))
@@ -16,9 +16,11 @@ Friend Module MisureControlli
     End Function
 
     ' apre un documento o un indirizzo con il programma del sistema; il runtime Mono trova
-    ' xdg-open ma non lo avvia, quindi sotto Mono lo si chiama direttamente
-    Friend Sub ApriConSistema(ByVal destinazione As String)
+    ' xdg-open ma non lo avvia, quindi sotto Mono lo si chiama direttamente (un file con il
+    ' percorso alla Windows che MONO_IOMAP trova gli arriva con i separatori del sistema)
+    Public Sub ApriConSistema(ByVal destinazione As String)
         If Type.GetType("Mono.Runtime") IsNot Nothing AndAlso Environment.OSVersion.Platform = PlatformID.Unix Then
+            If IO.File.Exists(destinazione) Then destinazione = destinazione.Replace("\"c, IO.Path.DirectorySeparatorChar)
             Process.Start(New ProcessStartInfo("xdg-open", """" & destinazione & """") With {.UseShellExecute = False})
         Else
             Process.Start(New ProcessStartInfo(destinazione) With {.UseShellExecute = True})
