@@ -354,6 +354,7 @@ Public Class GestioneForm
 
         AddHandler EditingForm.ImageChange, AddressOf SearchControl.GridRicerca_ImageChange
         AddHandler EditingForm.ItemSave, AddressOf ItemSave
+        AddHandler EditingForm.KeyDown, AddressOf EditingForm_KeyDown
 
         Select Case Me.LayoutType
 
@@ -612,6 +613,23 @@ Public Class GestioneForm
     Private Sub ItemSave(ByVal ItemID As Integer)
 
         SearchControl.RefreshDataSource(ItemID)
+
+    End Sub
+
+    ''' <summary>
+    ''' The edit panel hands on the keys of the toolbar buttons that live here: each runs its button's
+    ''' click, which does nothing in a layout where the button has no handler.
+    ''' </summary>
+    Private Sub EditingForm_KeyDown(ByVal sender As Object, ByVal e As KeyEventArgs)
+
+        Select Case e.KeyCode
+            Case ConfigurazioniSoftware.Constants.Key.Ricerca
+                tlbBtnTrova.PerformClick()
+            Case ConfigurazioniSoftware.Constants.Key.PreviousItem
+                tlbStandard.tlbBtnPrecedente.PerformClick()
+            Case ConfigurazioniSoftware.Constants.Key.NextItem
+                tlbStandard.tlbBtnSuccessivo.PerformClick()
+        End Select
 
     End Sub
 

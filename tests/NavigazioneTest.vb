@@ -281,7 +281,8 @@ Public Class NavigazioneTest
                  End Sub)
     End Sub
 
-    ' Lavoro 25: Invio passa al campo successivo; F2 nuovo, F5 salva.
+    ' Lavoro 25: Invio passa al campo successivo; PagGiù/PagSu record successivo/precedente, F2 nuovo,
+    ' F5 salva; F4 riapre la ricerca nella finestra unica.
     <Fact>
     Public Sub Tasti_InvioCampoSuccessivo_TastiFunzione()
         Dim a As New Automa()
@@ -289,7 +290,13 @@ Public Class NavigazioneTest
         a.Esegui(Sub()
                      Dim f = Apri(a, "Monete_Antiche", GestioneArchiviLayout.Standard)
                      Dim g = Modifica(f)
-                     a.Interfaccia(Sub() Automa.Discendenti(g).OfType(Of MyNumericBox)().First(Function(c) c.DataField = "C2").Focus())
+                     Dim numero = Sub() Automa.Discendenti(g).OfType(Of MyNumericBox)().First(Function(c) c.DataField = "C2").Focus()
+                     a.Interfaccia(numero)
+                     Premi(a, f, &HFF56)
+                     Assert.Equal("Denario", Valore(a, g, "C1"))
+                     Premi(a, f, &HFF55)
+                     Assert.Equal("Asse", Valore(a, g, "C1"))
+                     a.Interfaccia(numero)
                      Premi(a, f, &HFF0D)
                      a.Interfaccia(Sub() Assert.Equal("C3", CType(g.ActiveControl, MyComboBox).DataField))
                      Premi(a, f, &HFFBF)
@@ -301,6 +308,17 @@ Public Class NavigazioneTest
                          Thread.Sleep(100)
                      Loop
                      a.Interfaccia(Sub() Assert.Equal("qui", f.GestioneArchivi.dtGestioneGlobale.Rows(3)("C1")))
+                     Chiudi(a, f)
+                 End Sub)
+        a.Esegui(Sub()
+                     Dim f = Apri(a, "Monete_Antiche", GestioneArchiviLayout.FinestraSchedaStard)
+                     Dim ricerca = a.Attendi(Of SearchForm)()
+                     a.Interfaccia(Sub()
+                                       ricerca.Visible = False
+                                       Automa.Discendenti(Modifica(f)).OfType(Of MyTextBox)().First(Function(c) c.DataField = "C1").Focus()
+                                   End Sub)
+                     Premi(a, f, &HFFC1)
+                     a.Interfaccia(Sub() Assert.True(ricerca.Visible))
                      Chiudi(a, f)
                  End Sub)
     End Sub
