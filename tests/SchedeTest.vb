@@ -119,7 +119,7 @@ Public Class SchedeTest
                           Ed(f, "C4").Text = "1980"
                           Ed(f, "C5").Text = "Bompiani"
                           Ed(f, "C6").Text = "503"
-                          CType(Ed(f, "C7"), MyComboBox).SelectedValue = "Romanzo"
+                          CType(Ed(f, "C7"), MyComboBox).SelectedValue = "Altro"
                           CType(Ed(f, "C8"), MyDateBox).Value = New Date(2020, 5, 4)
                           CType(Ed(f, "C9"), MyCheckBox).Checked = True
                           Ed(f, "C10").Text = "12"
@@ -130,7 +130,7 @@ Public Class SchedeTest
     End Sub
 
     ' Lavoro 4: nuova scheda con ogni tipo di campo, salvata; 178 per un titolo già presente, 177 per un titolo
-    ' vuoto; al riavvio la scheda c'è.
+    ' vuoto; il combo fisso non toccato resta vuoto; al riavvio la scheda c'è.
     <Fact>
     Public Sub Nuovo_OgniTipoDiCampo_ControlliEDopoIlRiavvio()
         Dim a As New Automa()
@@ -140,6 +140,7 @@ Public Class SchedeTest
                      Premi(a, f, "tlbBtnSalva")
                      Assert.Equal({"Il nome della rosa"}, Elenco(a, f, "C2"))
                      Premi(a, f, "tlbBtnNuovo")
+                     Assert.Equal("", Testo(a, f, "C7"))
                      a.Interfaccia(Sub() Ed(f, "C2").Text = "Il nome della rosa ")
                      Premi(a, f, "tlbBtnSalva", False)
                      Assert.Contains("'Titolo' è già presente in un'altra scheda", Rispondi(a, DialogResult.OK))
@@ -147,6 +148,9 @@ Public Class SchedeTest
                      Premi(a, f, "tlbBtnSalva", False)
                      Assert.Contains("'Titolo' è un campo obbligatorio", Rispondi(a, DialogResult.OK))
                      Assert.Equal(1, Archivio(a).Rows.Count)
+                     a.Interfaccia(Sub() Ed(f, "C2").Text = "Lessico famigliare")
+                     Premi(a, f, "tlbBtnSalva")
+                     Assert.Equal("", Archivio(a).Select("Codice = 2")(0)("C7").ToString)
                  End Sub)
         Dim b As New Automa(a.Cartella)
         b.Esegui(Sub()
@@ -159,7 +163,7 @@ Public Class SchedeTest
                                        valori.Add(CType(Ed(f, "C9"), MyCheckBox).Checked)
                                    End Sub)
                      Assert.Equal(New Object() {"1", "Il nome della rosa", "Umberto Eco", "1980", "Bompiani", "503", "12", "Prima edizione", "scheda.pdf", "https://example.org/rosa",
-                                                "Romanzo", New Date(2020, 5, 4), True}, valori.ToArray())
+                                                "Altro", New Date(2020, 5, 4), True}, valori.ToArray())
                  End Sub)
     End Sub
 

@@ -34,6 +34,24 @@ Namespace Telerik.WinControls.UI
             End Set
         End Property
 
+        ' -1 toglie la selezione e il testo; con una lista legata Mono porta la posizione della lista
+        ' a 0 e questa selezionerebbe la prima voce: finche' dura il -1 la posizione non seleziona
+        Private Azzerando As Boolean
+        Public Overrides Property SelectedIndex As Integer
+            Get
+                Return MyBase.SelectedIndex
+            End Get
+            Set(value As Integer)
+                If Azzerando Then Return
+                Azzerando = value = -1
+                Try
+                    MyBase.SelectedIndex = value
+                Finally
+                    Azzerando = False
+                End Try
+            End Set
+        End Property
+
         ' in lettura e' il valore della voce mostrata (con DropDown quella il cui testo e' uguale al
         ' testo digitato, altrimenti Nothing); in scrittura seleziona la prima voce il cui valore e'
         ' uguale (come l'operatore = di VB, quindi un Enum trova l'Integer corrispondente) e nessuna
