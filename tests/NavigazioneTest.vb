@@ -99,11 +99,11 @@ Public Class NavigazioneTest
         Thread.Sleep(500)
     End Sub
 
-    ' Clic vero del mouse sulla cella (colonna, riga) della griglia
-    Private Shared Sub Clic(a As Automa, griglia As DataGridView, colonna As Integer, riga As Integer)
+    ' Clic vero del mouse al centro del controllo o, data la riga, della cella (colonna, riga) della griglia
+    Private Shared Sub Clic(a As Automa, c As Control, Optional colonna As Integer = 0, Optional riga As Integer? = Nothing)
         a.Interfaccia(Sub()
-                          Dim r = griglia.GetCellDisplayRectangle(colonna, riga, True)
-                          Dim p = griglia.PointToScreen(New Point(r.X + r.Width \ 2, r.Y + r.Height \ 2))
+                          Dim r = If(riga Is Nothing, c.ClientRectangle, CType(c, DataGridView).GetCellDisplayRectangle(colonna, riga.Value, True))
+                          Dim p = c.PointToScreen(New Point(r.X + r.Width \ 2, r.Y + r.Height \ 2))
                           Dim d = Display()
                           XTestFakeMotionEvent(d, -1, p.X, p.Y, UIntPtr.Zero)
                           XTestFakeButtonEvent(d, 1, True, UIntPtr.Zero)
@@ -194,7 +194,7 @@ Public Class NavigazioneTest
                  End Sub)
     End Sub
 
-    ' Lavoro 20: nella finestra unica la ricerca è una finestra a parte; la scelta torna alla scheda, Trova la riapre.
+    ' Lavoro 20: nella finestra unica la ricerca è una finestra a parte, con Filtra; la scelta torna alla scheda, Trova la riapre.
     <Fact>
     Public Sub FinestraUnica_SceltaTornaAllaScheda_TrovaRiapre()
         Dim a As New Automa()
@@ -202,14 +202,18 @@ Public Class NavigazioneTest
         a.Esegui(Sub()
                      Dim f = Apri(a, "Monete_Antiche", GestioneArchiviLayout.FinestraSchedaStard)
                      Dim ricerca = a.Attendi(Of SearchForm)()
-                     ' Mono disabilita le finestre aperte nel Load di una finestra modale (Windows no): il clic
-                     ' sulla riga arriva alla griglia come CellClick
-                     a.Interfaccia(Sub() Automa.Chiama(Griglia(f), "OnCellClick", New DataGridViewCellEventArgs(1, 1)))
+                     ' Filtra della finestra di ricerca apre i parametri del filtro
+                     Dim barra = Automa.Discendenti(ricerca).OfType(Of MyBubbleBar)().First()
+                     Clic(a, CType(Automa.Campo(barra, "pulsanti"), Dictionary(Of CommandBarButton, Button)).First(Function(p) p.Key.ToolTipText = "Filtra").Value)
+                     Dim parametri = a.Attendi(Of Ricerca.Parametri)()
+                     Assert.Equal("RICERCA", parametri.MascheraDaAprire)
+                     a.Interfaccia(Sub() parametri.Close())
+                     Clic(a, Griglia(f), 1, 1)
                      a.Interfaccia(Sub() Assert.False(ricerca.Visible))
                      Assert.Equal("Denario", Valore(a, Modifica(f), "C1"))
                      a.Interfaccia(Sub() Pulsante(f, "tlbBtnTrova").PerformClick())
                      a.Interfaccia(Sub() Assert.True(ricerca.Visible))
-                     a.Interfaccia(Sub() Automa.Chiama(Griglia(f), "OnCellClick", New DataGridViewCellEventArgs(1, 2)))
+                     Clic(a, Griglia(f), 1, 2)
                      Assert.Equal("Sesterzio", Valore(a, Modifica(f), "C1"))
                      Chiudi(a, f)
                  End Sub)

@@ -15,6 +15,16 @@ Public Class MyForm
         StartPosition = FormStartPosition.Manual
         Location = New Point(area.Left + (area.Width - Width) \ 2, area.Top + Math.Max(0, (area.Height - Height) \ 2))
     End Sub
+
+    ' Mono, all'avvio del ciclo di una finestra modale (dopo il suo Load), disabilita le finestre gia'
+    ' create, anche quelle sue aperte nel Load con Show(Me) (Windows no): appena il ciclo gira,
+    ' OnEnabledChanged riporta la finestra al suo stato Enabled
+    Protected Overrides Sub OnShown(ByVal e As EventArgs)
+        MyBase.OnShown(e)
+        If Type.GetType("Mono.Runtime") IsNot Nothing AndAlso Owner IsNot Nothing AndAlso Owner.Modal AndAlso Not Modal Then
+            BeginInvoke(New Action(Sub() OnEnabledChanged(EventArgs.Empty)))
+        End If
+    End Sub
 End Class
 
 ' i tasti premuti nei controlli contenuti arrivano anche a KeyDown/KeyPress di questo controllo,
