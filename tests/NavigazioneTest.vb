@@ -256,6 +256,43 @@ Public Class NavigazioneTest
         Assert.Equal(Enumerable.Repeat("Gestione_Archivio.html", 6).Concat({"index.html", "index.html"}), aperti)
     End Sub
 
+    ' Lavori 2 e 24: con l'elenco accanto, sopra o sotto la scheda sta nella finestra con le foto, anche dopo averla
+    ' rimpicciolita e riportata alla misura di prima, e la griglia della sottotabella torna grande come era.
+    ' Nei layout scorrevoli le due foto sono più alte della scheda già con le misure del primo commit: non si guardano.
+    <Theory>
+    <InlineData(GestioneArchiviLayout.TabellaFinestraAffiancato)>
+    <InlineData(GestioneArchiviLayout.FinestraAffiancatoTabella)>
+    <InlineData(GestioneArchiviLayout.TabellaScorrevoleFinestra)>
+    <InlineData(GestioneArchiviLayout.FinestraScorrevoleTabella)>
+    Public Sub Layout_SchedaEFotoNellaFinestra_AncheDopoRidimensionamento(layout As GestioneArchiviLayout)
+        Dim a As New Automa()
+        a.Esegui(Sub()
+                     Dim f = Apri(a, "Libri", layout)
+                     Dim g = Modifica(f)
+                     Dim controlla = Sub()
+                                         Assert.True(f.ClientRectangle.Contains(g.Bounds), g.Bounds.ToString())
+                                         If layout <= GestioneArchiviLayout.FinestraAffiancatoTabella Then
+                                             For Each foto In {"panelFoto", "panelFoto2"}
+                                                 Assert.True(g.ClientRectangle.Contains(CType(Automa.Campo(g, foto), Control).Bounds), foto)
+                                             Next
+                                         End If
+                                     End Sub
+                     a.Interfaccia(Sub()
+                                       controlla()
+                                       Dim griglia = Automa.Discendenti(g).OfType(Of MyDataGrid)().Single()
+                                       Dim prima = griglia.Size, misura = f.Size
+                                       For Each m In {New Size(1100, 650), misura}
+                                           f.Size = m
+                                           Automa.Chiama(f, "OnResizeEnd", EventArgs.Empty)
+                                       Next
+                                       controlla()
+                                       ' con l'elenco a destra Form_Resize dà alla scheda 2 pixel meno di Form_Load
+                                       Assert.True(griglia.Width >= prima.Width - 2 AndAlso griglia.Height >= prima.Height, griglia.Size.ToString())
+                                   End Sub)
+                     Chiudi(a, f)
+                 End Sub)
+    End Sub
+
     ' Lavoro 24: dopo un ridimensionamento più stretto elenco, scheda e foto stanno nella nuova larghezza.
     <Fact>
     Public Sub Ridimensiona_IPannelliStannoNellaNuovaLarghezza()

@@ -156,14 +156,19 @@ Partial Public Class ConfigurazioniSoftware
         If Not String.IsNullOrEmpty(s) Then frm.Text = s
     End Sub
 
-    ' testi e posizioni di tutti i controlli del contenitore (riquadri compresi)
+    ' testi e posizioni di tutti i controlli del contenitore (riquadri compresi); le misure le danno
+    ' questa impaginazione e i fattori dello schermo, quindi il carattere standard che il contenitore
+    ' riceve poi dalla finestra non lo riscala (AutoScaleMode.Font lo ingrandiva, figli compresi)
     Public Sub ConfigurazioneStandardOggetti(ByVal container As Control, ByVal opzioni As Object)
+        If TypeOf container Is ContainerControl Then DirectCast(container, ContainerControl).AutoScaleMode = AutoScaleMode.None
         ImpostaTesti(container, Me)
         Disponi(container, 0, False)
     End Sub
 
-    ' come sopra per un contenitore figlio; rate = percentuale di riduzione rispetto alla prima volta
+    ' come sopra per un contenitore figlio, che prima prende l'altezza lasciata dal padre;
+    ' rate = percentuale di riduzione rispetto alla prima volta
     Public Sub ConfigurazioneStandardOggettiChild(ByVal parent As Control, ByVal child As Control, ByVal opzioni As Object, ByVal rate As Integer)
+        child.Height = parent.ClientSize.Height - child.Top
         ImpostaTesti(child, Me)
         Disponi(child, rate, True)
     End Sub

@@ -326,12 +326,11 @@ End Class
 Public Class MyPanelScrollable
     Inherits Panel
 
-    ' le griglie impaginate restano entro la nuova larghezza
+    ' le griglie impaginate prendono la larghezza delle colonne entro la nuova larghezza
     Protected Overrides Sub OnResize(ByVal eventargs As EventArgs)
         MyBase.OnResize(eventargs)
-        Dim margine As Integer = CInt(10 * MyGlobalScreen_Width_FattoreMoltiplicativo)
         For Each g As MyDataGrid In Controls.OfType(Of MyDataGrid).Where(Function(x) x.PosizioneColonna > 0)
-            g.Width = Math.Max(100, Math.Min(g.Width, ClientSize.Width - g.Left - margine))
+            Impaginazione.Dimensiona(g, 0, True)
         Next
     End Sub
 End Class

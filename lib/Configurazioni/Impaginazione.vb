@@ -6,6 +6,8 @@ Friend Module Impaginazione
 
     ' larghezza di ogni editor alla prima impaginazione: base delle riduzioni percentuali
     Private ReadOnly LarghezzeOriginali As New ConditionalWeakTable(Of Control, StrongBox(Of Integer))
+    ' di ogni griglia in un pannello: l'altezza data dal chiamante e quella data qui l'ultima volta
+    Private ReadOnly AltezzeGriglie As New ConditionalWeakTable(Of Control, Integer())
 
     Friend Function Riga(ByVal c As Control) As Integer
         If TypeOf c Is IMyControl Then Return DirectCast(c, IMyControl).PosizioneRiga
@@ -43,10 +45,11 @@ Friend Module Impaginazione
     Friend Sub Disponi(ByVal container As Control, ByVal rate As Integer, ByVal scala As Boolean)
         Dim fw As Single = MyGlobalScreen_Width_FattoreMoltiplicativo
         Dim fh As Single = MyGlobalScreen_Height_FattoreMoltiplicativo
+        ' i riquadri "SPACEMIN" (righe di piu' controlli) hanno margini e distanze minimi
         Dim spazioMin As Boolean = TypeOf container Is MyPanel AndAlso TypeOf container.Tag Is String AndAlso CStr(container.Tag).Contains("SPACEMIN")
         Dim margineX As Integer = CInt(If(spazioMin, 2, 10) * fw)
         Dim margineY As Integer = CInt(If(spazioMin, 2, 10) * fh)
-        Dim gapX As Integer = CInt(8 * fw)
+        Dim gapX As Integer = CInt(If(spazioMin, 2, 8) * fw)
         Dim gapY As Integer = CInt(6 * fh)
         Dim figli As List(Of Control) = container.Controls.Cast(Of Control).ToList
 
@@ -99,11 +102,15 @@ Friend Module Impaginazione
                 If g.Splits(0).DisplayColumns(colonna).Visible Then larghezza += g.Splits(0).DisplayColumns(colonna).Width
             Next
             If larghezza > 0 Then g.Width = larghezza + If(g.RowHeadersVisible, g.RowHeadersWidth, 0) + SystemInformation.VerticalScrollBarWidth + 4
-            ' dentro un pannello la griglia non esce dall'area visibile
+            ' dentro un pannello la griglia non esce dall'area visibile, e quando il pannello torna
+            ' piu' grande torna all'altezza data dal chiamante
             If g.Parent IsNot Nothing AndAlso Not TypeOf g.Parent Is Form Then
                 Dim margine As Integer = CInt(10 * MyGlobalScreen_Width_FattoreMoltiplicativo)
                 g.Width = Math.Max(100, Math.Min(g.Width, g.Parent.ClientSize.Width - g.Left - margine))
-                g.Height = Math.Max(CInt(60 * MyGlobalScreen_Height_FattoreMoltiplicativo), Math.Min(g.Height, g.Parent.ClientSize.Height - g.Top - margine))
+                Dim altezze As Integer() = AltezzeGriglie.GetValue(g, Function(x) {x.Height, x.Height})
+                If g.Height <> altezze(1) Then altezze(0) = g.Height
+                g.Height = Math.Max(CInt(60 * MyGlobalScreen_Height_FattoreMoltiplicativo), Math.Min(altezze(0), g.Parent.ClientSize.Height - g.Top - margine))
+                altezze(1) = g.Height
             End If
         ElseIf TypeOf c Is TextBoxBase OrElse TypeOf c Is ComboBox OrElse TypeOf c Is DateTimePicker Then
             Dim originale As StrongBox(Of Integer) = Nothing
