@@ -1,4 +1,5 @@
 Imports System.Reflection
+Imports System.Runtime.InteropServices
 Imports System.Threading
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
@@ -170,6 +171,40 @@ Public Class Automa
     Public Shared Function Chiama(oggetto As Object, nome As String, ParamArray argomenti As Object()) As Object
         Return oggetto.GetType().GetMethod(nome, BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance).Invoke(oggetto, argomenti)
     End Function
+
+    <DllImport("libX11")> Private Shared Function XSetInputFocus(d As IntPtr, w As IntPtr, revert As Integer, tempo As IntPtr) As Integer
+    End Function
+    <DllImport("libX11")> Friend Shared Function XFlush(d As IntPtr) As Integer
+    End Function
+    <DllImport("libX11")> Private Shared Function XKeysymToKeycode(d As IntPtr, keysym As IntPtr) As Byte
+    End Function
+    <DllImport("libXtst.so.6")> Private Shared Function XTestFakeKeyEvent(d As IntPtr, codice As UInteger, premuto As Boolean, ritardo As UIntPtr) As Integer
+    End Function
+
+    Friend Shared Function Display() As IntPtr
+        Return CType(GetType(Form).Assembly.GetType("System.Windows.Forms.XplatUIX11").GetField("DisplayHandle", BindingFlags.NonPublic Or BindingFlags.Static).GetValue(Nothing), IntPtr)
+    End Function
+
+    ''' <summary>Tasti veri dal server X alla finestra f (keysym: Invio FF0D, F1 FFBE, F2 FFBF, F5 FFC2; lettere e
+    ''' cifre = ASCII, le maiuscole con Maiuscolo sinistro FFE1 premuto attorno). Xvfb non ha window manager:
+    ''' il fuoco alla finestra lo do io, come lui al clic.</summary>
+    Public Sub Tasti(f As Form, ParamArray keysym As Integer())
+        For Each k In keysym
+            Interfaccia(Sub()
+                            Dim d = Display()
+                            XSetInputFocus(d, f.Handle, 2, IntPtr.Zero)
+                            Dim maiuscolo = If(k < &H100 AndAlso Char.IsUpper(ChrW(k)), XKeysymToKeycode(d, New IntPtr(&HFFE1)), 0)
+                            Dim codice = XKeysymToKeycode(d, New IntPtr(k))
+                            If maiuscolo > 0 Then XTestFakeKeyEvent(d, maiuscolo, True, UIntPtr.Zero)
+                            XTestFakeKeyEvent(d, codice, True, UIntPtr.Zero)
+                            XTestFakeKeyEvent(d, codice, False, UIntPtr.Zero)
+                            If maiuscolo > 0 Then XTestFakeKeyEvent(d, maiuscolo, False, UIntPtr.Zero)
+                            XFlush(d)
+                        End Sub)
+            Thread.Sleep(300)
+        Next
+        Thread.Sleep(500)
+    End Sub
 
     ''' <summary>Riusa la cartella di un avvio precedente (riavvio sugli stessi dati).</summary>
     Public Sub New(cartella As String)

@@ -65,50 +65,21 @@ Public Class NavigazioneTest
         Loop
     End Sub
 
-    <DllImport("libX11")> Private Shared Function XSetInputFocus(d As IntPtr, w As IntPtr, revert As Integer, tempo As IntPtr) As Integer
-    End Function
-    <DllImport("libX11")> Private Shared Function XFlush(d As IntPtr) As Integer
-    End Function
-    <DllImport("libX11")> Private Shared Function XKeysymToKeycode(d As IntPtr, keysym As IntPtr) As Byte
-    End Function
-    <DllImport("libXtst.so.6")> Private Shared Function XTestFakeKeyEvent(d As IntPtr, codice As UInteger, premuto As Boolean, ritardo As UIntPtr) As Integer
-    End Function
     <DllImport("libXtst.so.6")> Private Shared Function XTestFakeMotionEvent(d As IntPtr, schermo As Integer, x As Integer, y As Integer, ritardo As UIntPtr) As Integer
     End Function
     <DllImport("libXtst.so.6")> Private Shared Function XTestFakeButtonEvent(d As IntPtr, pulsante As UInteger, premuto As Boolean, ritardo As UIntPtr) As Integer
     End Function
-
-    Private Shared Function Display() As IntPtr
-        Return CType(GetType(Form).Assembly.GetType("System.Windows.Forms.XplatUIX11").GetField("DisplayHandle", BindingFlags.NonPublic Or BindingFlags.Static).GetValue(Nothing), IntPtr)
-    End Function
-
-    ' Tasti veri dal server X alla finestra f (keysym: Invio FF0D, F1 FFBE, F2 FFBF, F5 FFC2; minuscole e
-    ' cifre = ASCII). Xvfb non ha window manager: il fuoco alla finestra lo do io, come lui al clic.
-    Private Shared Sub Premi(a As Automa, f As Form, ParamArray keysym As Integer())
-        For Each k In keysym
-            a.Interfaccia(Sub()
-                              Dim d = Display()
-                              XSetInputFocus(d, f.Handle, 2, IntPtr.Zero)
-                              Dim codice = XKeysymToKeycode(d, New IntPtr(k))
-                              XTestFakeKeyEvent(d, codice, True, UIntPtr.Zero)
-                              XTestFakeKeyEvent(d, codice, False, UIntPtr.Zero)
-                              XFlush(d)
-                          End Sub)
-            Thread.Sleep(300)
-        Next
-        Thread.Sleep(500)
-    End Sub
 
     ' Clic vero del mouse sulla cella (colonna, riga) della griglia
     Private Shared Sub Clic(a As Automa, griglia As DataGridView, colonna As Integer, riga As Integer)
         a.Interfaccia(Sub()
                           Dim r = griglia.GetCellDisplayRectangle(colonna, riga, True)
                           Dim p = griglia.PointToScreen(New Point(r.X + r.Width \ 2, r.Y + r.Height \ 2))
-                          Dim d = Display()
+                          Dim d = Automa.Display()
                           XTestFakeMotionEvent(d, -1, p.X, p.Y, UIntPtr.Zero)
                           XTestFakeButtonEvent(d, 1, True, UIntPtr.Zero)
                           XTestFakeButtonEvent(d, 1, False, UIntPtr.Zero)
-                          XFlush(d)
+                          Automa.XFlush(d)
                       End Sub)
         Thread.Sleep(800)
     End Sub
@@ -229,15 +200,15 @@ Public Class NavigazioneTest
         Try
             a.Esegui(Sub()
                          Dim scelta = a.Attendi(Of SceltaCollezione)()
-                         Premi(a, scelta, &HFFBE)
+                         a.Tasti(scelta, &HFFBE)
                          a.Interfaccia(Sub() CType(Automa.Campo(scelta, "tlbBtnHelp"), CommandBarButton).PerformClick())
                          Scegli(a, "Monete_Antiche", GestioneArchiviLayout.Standard)
                          Dim f = a.Attendi(Of GestioneForm)()
-                         Premi(a, f, &HFFBE)
+                         a.Tasti(f, &HFFBE)
                          a.Interfaccia(Sub() Pulsante(f, "tlbBtnHelp").PerformClick())
                          a.Avvia(Sub() Automa.Discendenti(Modifica(f)).OfType(Of MyButton)().First(Function(b) b.Text = "...").PerformClick())
                          Dim editor = a.Attendi(Of TextBoxEditing)()
-                         Premi(a, editor, &HFFBE)
+                         a.Tasti(editor, &HFFBE)
                          a.Interfaccia(Sub() CType(Automa.Campo(editor, "tlbBtnHelp"), CommandBarButton).PerformClick())
                          a.Interfaccia(Sub() editor.Close())
                          Chiudi(a, f)
@@ -245,7 +216,7 @@ Public Class NavigazioneTest
             a.Esegui(Sub()
                          Scegli(a, "Monete_Antiche", GestioneArchiviLayout.Custom)
                          Dim veloce = a.Attendi(Of FastEdit)()
-                         Premi(a, veloce, &HFFBE)
+                         a.Tasti(veloce, &HFFBE)
                          a.Interfaccia(Sub() CType(Automa.Campo(veloce, "tlbBtnHelp"), CommandBarButton).PerformClick())
                      End Sub)
         Finally
@@ -290,12 +261,12 @@ Public Class NavigazioneTest
                      Dim f = Apri(a, "Monete_Antiche", GestioneArchiviLayout.Standard)
                      Dim g = Modifica(f)
                      a.Interfaccia(Sub() Automa.Discendenti(g).OfType(Of MyNumericBox)().First(Function(c) c.DataField = "C2").Focus())
-                     Premi(a, f, &HFF0D)
+                     a.Tasti(f, &HFF0D)
                      a.Interfaccia(Sub() Assert.Equal("C3", CType(g.ActiveControl, MyComboBox).DataField))
-                     Premi(a, f, &HFFBF)
+                     a.Tasti(f, &HFFBF)
                      Assert.Equal("", Valore(a, g, "C1"))
                      a.Interfaccia(Sub() Assert.Equal("C1", CType(g.ActiveControl, MyTextBox).DataField))
-                     Premi(a, f, AscW("q"), AscW("u"), AscW("i"), &HFFC2)
+                     a.Tasti(f, AscW("q"), AscW("u"), AscW("i"), &HFFC2)
                      Dim limite = Date.Now.AddSeconds(10)
                      Do While f.GestioneArchivi.dtGestioneGlobale.Rows.Count < 4 AndAlso Date.Now < limite
                          Thread.Sleep(100)

@@ -238,6 +238,13 @@ Public Class RicercaTest
                      a.Interfaccia(Sub()
                                        CType(Automa.Campo(fe, "cmbRecordSort"), MyComboBox).SelectedValue = "C2"
                                        Assert.Equal({"Baudolino", "Il barone rampante", "Il nome della rosa", "Le città invisibili"}, Enumerable.Range(0, 4).Select(Function(i) CStr(griglia(i, "C2"))).ToArray)
+                                       griglia.CurrentCell = griglia.Rows(1).Cells("C5")
+                                       griglia.Focus()
+                                   End Sub)
+                     ' Editore battuto coi tasti veri: la B maiuscola (col Maiuscolo) apre la combo e ci entra
+                     a.Tasti(fe, "Bompiani".Select(Function(c) AscW(c)).ToArray())
+                     a.Aspetta(Function() griglia.EditingControl?.Text = "Bompiani")
+                     a.Interfaccia(Sub()
                                        ' Modifiche scritte nelle celle: la seconda resta in modifica fino al salvataggio
                                        For Each x In {New With {.Riga = 2, .Testo = "La rosa"}, New With {.Riga = 0, .Testo = "Baudolino!"}}
                                            griglia.CurrentCell = griglia.Rows(x.Riga).Cells("C2")
@@ -249,6 +256,7 @@ Public Class RicercaTest
                      Premi(a, fe, "tlbBtnSalva")
                      Attendi(Function() File.ReadAllText(dir & "Archivio_2.xml").Contains("Baudolino!"))
                      Assert.Contains("La rosa", File.ReadAllText(dir & "Archivio_1.xml"))
+                     Assert.Contains("<C5>Bompiani</C5>", File.ReadAllText(dir & "Archivio_1.xml"))
                      Assert.DoesNotContain("Baudolino", File.ReadAllText(dir & "Archivio_1.xml"))
 
                      Premi(a, fe, "btnFiltri")

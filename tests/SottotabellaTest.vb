@@ -17,19 +17,23 @@ Public Class SottotabellaTest
                      Dim grid As MyDataGrid = Nothing
                      a.Interfaccia(Sub()
                                        grid = CType(Automa.Campo(g, "gridCampi"), MyDataGrid())(1)
-                                       ' Colonne ristrette come col mouse, perché i pulsanti stiano in vista.
-                                       For Each c As DataGridViewColumn In CType(grid, DataGridView).Columns
-                                           If c.Name Like "C#" Then c.Width = If(c.Name = "C1", 80, 50)
-                                       Next
+                                       ' Colonna ristretta come col mouse.
+                                       CType(grid, DataGridView).Columns("C1").Width = 80
                                        larghezza = CType(grid, DataGridView).Columns("C1").Width
                                        CType(Automa.Campo(g, "txtCampi_Collection"), IEnumerable).Cast(Of MyTextBox).First(Function(t) t.DataField = "C2").Text = "Libro"
-                                       For Each r In {({"Mario", "Roma"}), ({"Anna", "Roma"}), ({"Luca", "Milano"})}
+                                       For Each r In {({"Mario", "Roma"}), ({"Anna", "Roma"})}
                                            Dim nuova = CType(grid, DataGridView).Rows.Count - 1
                                            Scrivi(grid, nuova, "C1", r(0))
                                            Scrivi(grid, nuova, "C5", r(1))
                                        Next
+                                       Scrivi(grid, 2, "C1", "Luca")
                                        Scrivi(grid, 0, "C1", "Mario Rossi")
+                                       CType(grid, DataGridView).CurrentCell = CType(grid, DataGridView).Rows(2).Cells("C5")
+                                       grid.Focus()
                                    End Sub)
+                     ' Luogo battuto coi tasti veri: la M maiuscola (col Maiuscolo) apre la combo e ci entra.
+                     a.Tasti(g.FindForm(), "Milano".Select(Function(c) AscW(c)).ToArray())
+                     a.Aspetta(Function() grid.EditingControl?.Text = "Milano")
                      Clic(a, grid, 0, GetType(MyDataGridFileSearchColumn))
                      a.ScegliFile(ricevuta)
                      Clic(a, grid, 0, GetType(MyDataGridFileOpenColumn))
@@ -70,15 +74,25 @@ Public Class SottotabellaTest
         dgv.EndEdit()
     End Sub
 
-    ' Clic vero del mouse (xdotool) sul pulsante della colonna del tipo dato nella riga data.
+    ' Clic vero del mouse (xdotool) sul pulsante della colonna del tipo dato nella riga data, portato in vista
+    ' (coi pulsanti, le ultime colonne) da un clic in fondo alla barra orizzontale.
     Private Shared Sub Clic(a As Automa, grid As MyDataGrid, riga As Integer, tipo As Type)
-        Dim punto As Point
-        a.Interfaccia(Sub()
-                          Dim dgv As DataGridView = grid
-                          Dim cella = dgv.GetCellDisplayRectangle(grid.Columns.IndexOf(grid.Columns.First(Function(c) c.GetType() Is tipo)), riga, True)
-                          punto = dgv.PointToScreen(New Point(cella.X + cella.Width \ 2, cella.Y + cella.Height \ 2))
-                      End Sub)
-        Process.Start("xdotool", String.Format("mousemove {0} {1} click 1", punto.X, punto.Y)).WaitForExit()
+        Clic(a, Function()
+                    Dim barra = CType(Automa.Campo(grid, "HorizontalScrollBar"), ScrollBar)
+                    Return barra.PointToScreen(New Point(barra.Width - 30, barra.Height \ 2))
+                End Function)
+        Clic(a, Function()
+                    Dim dgv As DataGridView = grid
+                    Dim cella = dgv.GetCellDisplayRectangle(grid.Columns.IndexOf(grid.Columns.First(Function(c) c.GetType() Is tipo)), riga, True)
+                    Return dgv.PointToScreen(New Point(cella.X + cella.Width \ 2, cella.Y + cella.Height \ 2))
+                End Function)
+    End Sub
+
+    ' Clic vero del mouse (xdotool) nel punto dello schermo calcolato nel thread dell'interfaccia.
+    Private Shared Sub Clic(a As Automa, punto As Func(Of Point))
+        Dim p As Point
+        a.Interfaccia(Sub() p = punto())
+        Process.Start("xdotool", String.Format("mousemove {0} {1} click 1", p.X, p.Y)).WaitForExit()
         Threading.Thread.Sleep(300)
     End Sub
 

@@ -247,6 +247,21 @@ Public Class C1TrueDBGrid
         MultiSelect = False
         RowHeadersWidth = 24
         BackgroundColor = SystemColors.Window
+        AddHandler HorizontalScrollBar.Scroll, AddressOf BarraOrizzontale_Scroll
+    End Sub
+
+    'Sotto Mono la griglia scorre per colonne intere e in fondo alla barra orizzontale si ferma sulla colonna che
+    'ne contiene il valore massimo, lasciando fuori vista le ultime (i pulsanti): in fondo alla barra la prima
+    'colonna diventa quella da cui le restanti stanno tutte in vista
+    Private Sub BarraOrizzontale_Scroll(sender As Object, e As ScrollEventArgs)
+        Dim prima = GetType(DataGridView).GetField("first_col_index", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+        If prima Is Nothing OrElse e.NewValue < HorizontalScrollBar.Maximum - HorizontalScrollBar.LargeChange + 1 Then Return
+        Dim i = CInt(prima.GetValue(Me))
+        Do While i < ColumnCount - 1 AndAlso i + DisplayedColumnCount(False) < ColumnCount
+            i += 1
+            prima.SetValue(Me, i)
+        Loop
+        Invalidate()
     End Sub
 
     Public Property AllowAddNew As Boolean
@@ -550,7 +565,10 @@ Friend Class CellaCombo
     End Property
 
     Public Overrides Function KeyEntersEditMode(e As KeyEventArgs) As Boolean
-        Return (Char.IsLetterOrDigit(ChrW(e.KeyValue)) OrElse e.KeyCode = Keys.F4) AndAlso Not e.Control AndAlso Not e.Alt
+        'KeyCode e non KeyValue, che sotto Mono porta anche i bit dei modificatori (Maiuscolo); i tasti funzione
+        'non sono lettere (F5 = "t")
+        Dim tasto = e.KeyCode
+        Return (tasto = Keys.F4 OrElse Char.IsLetterOrDigit(ChrW(tasto)) AndAlso (tasto < Keys.F1 OrElse tasto > Keys.F24)) AndAlso Not e.Control AndAlso Not e.Alt
     End Function
 
     Public Overrides Sub InitializeEditingControl(rowIndex As Integer, initialFormattedValue As Object, dataGridViewCellStyle As DataGridViewCellStyle)
