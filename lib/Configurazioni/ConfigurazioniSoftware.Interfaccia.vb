@@ -130,7 +130,7 @@ Partial Public Class ConfigurazioniSoftware
 #End Region
 
     ' apre la pagina di help dell'argomento (spazi come "_"; "" = indice) con il visualizzatore del
-    ' sistema; restituisce il file aperto
+    ' sistema
     Public Sub Help_Avvia(ByVal argomento As String)
         Dim cartella As String = $"{PercorsoDati}Help{Path.DirectorySeparatorChar}"
         Dim pagina As String = $"{cartella}{If(argomento.Trim = "", "index", argomento.Trim.Replace(" ", "_"))}.html"

@@ -9,6 +9,9 @@ Friend Interface IMyControl
 End Interface
 
 Public Module MisureControlli
+    ' il programma gira sotto Mono (dove alcuni comportamenti di Windows vanno ricreati)
+    Friend ReadOnly SuMono As Boolean = Type.GetType("Mono.Runtime") IsNot Nothing
+
     ' larghezza per n caratteri del carattere del controllo (da 4 a 60 caratteri)
     Friend Function LarghezzaCaratteri(ByVal ctrl As Control, ByVal n As Integer) As Integer
         Dim k As Integer = Math.Max(4, Math.Min(60, n))
@@ -19,7 +22,7 @@ Public Module MisureControlli
     ' xdg-open ma non lo avvia, quindi sotto Mono lo si chiama direttamente (un file con il
     ' percorso alla Windows che MONO_IOMAP trova gli arriva con i separatori del sistema)
     Public Sub ApriConSistema(ByVal destinazione As String)
-        If Type.GetType("Mono.Runtime") IsNot Nothing AndAlso Environment.OSVersion.Platform = PlatformID.Unix Then
+        If SuMono AndAlso Environment.OSVersion.Platform = PlatformID.Unix Then
             If IO.File.Exists(destinazione) Then destinazione = destinazione.Replace("\"c, IO.Path.DirectorySeparatorChar)
             Process.Start(New ProcessStartInfo("xdg-open", """" & destinazione & """") With {.UseShellExecute = False})
         Else
@@ -43,8 +46,6 @@ Public Class MyButton
         Size = New Size(CInt(100 * MyGlobalScreen_Width_FattoreMoltiplicativo * fattore), CInt(HeightStd.Button * fattore))
         UseVisualStyleBackColor = True
     End Sub
-
-    Private Shared ReadOnly SuMono As Boolean = Type.GetType("Mono.Runtime") IsNot Nothing
 
     ' Mono non disegna il testo dei pulsanti piu' bassi del carattere con i suoi margini
     Protected Overrides Sub OnPaint(ByVal pevent As PaintEventArgs)

@@ -21,7 +21,7 @@ Public Class MyForm
     ' OnEnabledChanged riporta la finestra al suo stato Enabled
     Protected Overrides Sub OnShown(ByVal e As EventArgs)
         MyBase.OnShown(e)
-        If Type.GetType("Mono.Runtime") IsNot Nothing AndAlso Owner IsNot Nothing AndAlso Owner.Modal AndAlso Not Modal Then
+        If SuMono AndAlso Owner IsNot Nothing AndAlso Owner.Modal AndAlso Not Modal Then
             BeginInvoke(New Action(Sub() OnEnabledChanged(EventArgs.Empty)))
         End If
     End Sub
