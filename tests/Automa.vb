@@ -190,20 +190,26 @@ Public Class Automa
     ''' il fuoco alla finestra lo do io, come lui al clic.</summary>
     Public Sub Tasti(f As Form, ParamArray keysym As Integer())
         For Each k In keysym
-            Interfaccia(Sub()
-                            Dim d = Display()
-                            XSetInputFocus(d, f.Handle, 2, IntPtr.Zero)
-                            Dim maiuscolo = If(k < &H100 AndAlso Char.IsUpper(ChrW(k)), XKeysymToKeycode(d, New IntPtr(&HFFE1)), 0)
-                            Dim codice = XKeysymToKeycode(d, New IntPtr(k))
-                            If maiuscolo > 0 Then XTestFakeKeyEvent(d, maiuscolo, True, UIntPtr.Zero)
-                            XTestFakeKeyEvent(d, codice, True, UIntPtr.Zero)
-                            XTestFakeKeyEvent(d, codice, False, UIntPtr.Zero)
-                            If maiuscolo > 0 Then XTestFakeKeyEvent(d, maiuscolo, False, UIntPtr.Zero)
-                            XFlush(d)
-                        End Sub)
-            Thread.Sleep(300)
+            Dim maiuscolo = k < &H100 AndAlso Char.IsUpper(ChrW(k))
+            ' il Maiuscolo arriva al programma prima della lettera, in un giro a sé
+            If maiuscolo Then Premi(f, &HFFE1, True)
+            Premi(f, k, True)
+            Premi(f, k, False)
+            If maiuscolo Then Premi(f, &HFFE1, False)
+            Thread.Sleep(200)
         Next
         Thread.Sleep(500)
+    End Sub
+
+    ' Un tasto premuto o rilasciato nella finestra f, poi il tempo perché il programma lo riceva
+    Private Sub Premi(f As Form, keysym As Integer, premuto As Boolean)
+        Interfaccia(Sub()
+                        Dim d = Display()
+                        XSetInputFocus(d, f.Handle, 2, IntPtr.Zero)
+                        XTestFakeKeyEvent(d, XKeysymToKeycode(d, New IntPtr(keysym)), premuto, UIntPtr.Zero)
+                        XFlush(d)
+                    End Sub)
+        Thread.Sleep(50)
     End Sub
 
     ''' <summary>Riusa la cartella di un avvio precedente (riavvio sugli stessi dati).</summary>
