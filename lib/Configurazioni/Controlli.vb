@@ -47,10 +47,17 @@ Public Class MyButton
         UseVisualStyleBackColor = True
     End Sub
 
-    ' Mono non disegna il testo dei pulsanti piu' bassi del carattere con i suoi margini
+    ' Mono non disegna il testo dei pulsanti se la sua riga non sta intera nel rettangolo del testo
+    ' (l'area del pulsante meno 4 pixel per lato, alto almeno quanto il carattere): solo allora lo si disegna qui
     Protected Overrides Sub OnPaint(ByVal pevent As PaintEventArgs)
         MyBase.OnPaint(pevent)
-        If SuMono AndAlso Text <> "" AndAlso ClientSize.Height < Font.Height + 9 Then
+        If Not SuMono OrElse Text = "" Then Return
+        Dim righe As Integer
+        Using formato As New StringFormat(StringFormatFlags.LineLimit)
+            pevent.Graphics.MeasureString(Text, Font, New SizeF(ClientSize.Width - Padding.Horizontal - 8,
+                                          Math.Max(ClientSize.Height - Padding.Vertical - 8, Font.Height)), formato, 0, righe)
+        End Using
+        If righe = 0 Then
             TextRenderer.DrawText(pevent.Graphics, Text, Font, ClientRectangle, If(Enabled, ForeColor, SystemColors.GrayText),
                                   TextFormatFlags.HorizontalCenter Or TextFormatFlags.VerticalCenter Or TextFormatFlags.SingleLine)
         End If
