@@ -33,8 +33,11 @@ Public Class Automa
 
     ''' <summary>Esegue Avvio.Main e, mentre gira, lo script; alla fine il programma deve essere chiuso.</summary>
     Public Sub Esegui(script As Action)
+        ' Un controllo del thread del programma, per fermarne il ciclo dei messaggi (sotto)
+        Dim ancora As New Control()
         Dim programma As New Thread(Sub()
                                         Try
+                                            ancora.CreateControl()
                                             Avvio.Main({Cartella})
                                         Catch ex As Exception
                                             Registra(ex)
@@ -62,6 +65,13 @@ Public Class Automa
                 Loop
             Loop
             If Not programma.Join(5000) AndAlso Finestre().Count > 0 Then Finestre().Last().BeginInvoke(New Action(Sub() Application.ExitThread()))
+            ' Sotto Mono il WM_QUIT della finestra principale chiusa può andare alla sua finestra già distrutta e perdersi,
+            ' e il programma resta nel ciclo dei messaggi senza finestre: lo si manda alla finestra del thread
+            If Not programma.Join(5000) Then
+                Dim messaggi = GetType(Control).Assembly.GetType("System.Windows.Forms.Msg")
+                GetType(Control).Assembly.GetType("System.Windows.Forms.XplatUI").GetMethod("PostMessage", BindingFlags.NonPublic Or BindingFlags.Static, Nothing, {GetType(IntPtr), messaggi, GetType(IntPtr), GetType(IntPtr)}, Nothing).
+                    Invoke(Nothing, {ancora.Handle, [Enum].ToObject(messaggi, &H12), IntPtr.Zero, IntPtr.Zero})
+            End If
             ' Sotto Mono le finestre di proprietà di una modale chiusa (SearchForm) restano nell'elenco
             If programma.Join(10000) Then
                 For Each f In Finestre()
