@@ -185,7 +185,7 @@ Public Class Automa
         Return CType(GetType(Form).Assembly.GetType("System.Windows.Forms.XplatUIX11").GetField("DisplayHandle", BindingFlags.NonPublic Or BindingFlags.Static).GetValue(Nothing), IntPtr)
     End Function
 
-    ''' <summary>Tasti veri dal server X alla finestra f (keysym: Invio FF0D, F1 FFBE, F2 FFBF, F5 FFC2; lettere e
+    ''' <summary>Tasti veri dal server X alla finestra f (keysym: Invio FF0D, Tab FF09, Esc FF1B, F1 FFBE, F2 FFBF, F5 FFC2; lettere e
     ''' cifre = ASCII, le maiuscole con Maiuscolo sinistro FFE1 premuto attorno). Xvfb non ha window manager:
     ''' il fuoco alla finestra lo do io, come lui al clic.</summary>
     Public Sub Tasti(f As Form, ParamArray keysym As Integer())
@@ -210,6 +210,14 @@ Public Class Automa
                         XFlush(d)
                     End Sub)
         Thread.Sleep(50)
+    End Sub
+
+    ''' <summary>Clic vero del mouse (xdotool) nel punto dello schermo calcolato nel thread dell'interfaccia.</summary>
+    Public Sub Clic(punto As Func(Of Point))
+        Dim p As Point
+        Interfaccia(Sub() p = punto())
+        Process.Start("xdotool", String.Format("mousemove {0} {1} click 1", p.X, p.Y)).WaitForExit()
+        Thread.Sleep(300)
     End Sub
 
     ''' <summary>Riusa la cartella di un avvio precedente (riavvio sugli stessi dati).</summary>

@@ -34,6 +34,19 @@ Public Class SottotabellaTest
                      ' Luogo battuto coi tasti veri: la M maiuscola (col Maiuscolo) apre la combo e ci entra.
                      a.Tasti(g.FindForm(), "Milano".Select(Function(c) AscW(c)).ToArray())
                      a.Aspetta(Function() grid.EditingControl?.Text = "Milano")
+                     ' Tab passa alla cella accanto e la combo se ne va: un clic dov'era sceglie la cella lì sotto
+                     Dim combo As Point
+                     a.Interfaccia(Sub() combo = grid.EditingControl.PointToScreen(New Point(10, 10)))
+                     a.Tasti(g.FindForm(), &HFF09)
+                     a.Clic(Function() combo)
+                     a.Interfaccia(Sub() Assert.Equal(CType(grid, DataGridView).Rows(2).Cells("C5"), CType(grid, DataGridView).CurrentCell))
+                     ' Esc nella combo (col fuoco dato dal clic) la toglie e la griglia tiene la tastiera: le lettere battute
+                     ' modificano di nuovo la cella
+                     a.Tasti(g.FindForm(), AscW("X"))
+                     a.Clic(Function() combo)
+                     a.Tasti(g.FindForm(), &HFF1B)
+                     a.Tasti(g.FindForm(), "Milano".Select(Function(c) AscW(c)).ToArray())
+                     a.Aspetta(Function() grid.EditingControl?.Text = "Milano")
                      Clic(a, grid, 0, GetType(MyDataGridFileSearchColumn))
                      a.ScegliFile(ricevuta)
                      Clic(a, grid, 0, GetType(MyDataGridFileOpenColumn))
@@ -77,23 +90,15 @@ Public Class SottotabellaTest
     ' Clic vero del mouse (xdotool) sul pulsante della colonna del tipo dato nella riga data, portato in vista
     ' (coi pulsanti, le ultime colonne) da un clic in fondo alla barra orizzontale.
     Private Shared Sub Clic(a As Automa, grid As MyDataGrid, riga As Integer, tipo As Type)
-        Clic(a, Function()
-                    Dim barra = CType(Automa.Campo(grid, "HorizontalScrollBar"), ScrollBar)
-                    Return barra.PointToScreen(New Point(barra.Width - 30, barra.Height \ 2))
-                End Function)
-        Clic(a, Function()
-                    Dim dgv As DataGridView = grid
-                    Dim cella = dgv.GetCellDisplayRectangle(grid.Columns.IndexOf(grid.Columns.First(Function(c) c.GetType() Is tipo)), riga, True)
-                    Return dgv.PointToScreen(New Point(cella.X + cella.Width \ 2, cella.Y + cella.Height \ 2))
-                End Function)
-    End Sub
-
-    ' Clic vero del mouse (xdotool) nel punto dello schermo calcolato nel thread dell'interfaccia.
-    Private Shared Sub Clic(a As Automa, punto As Func(Of Point))
-        Dim p As Point
-        a.Interfaccia(Sub() p = punto())
-        Process.Start("xdotool", String.Format("mousemove {0} {1} click 1", p.X, p.Y)).WaitForExit()
-        Threading.Thread.Sleep(300)
+        a.Clic(Function()
+                   Dim barra = CType(Automa.Campo(grid, "HorizontalScrollBar"), ScrollBar)
+                   Return barra.PointToScreen(New Point(barra.Width - 30, barra.Height \ 2))
+               End Function)
+        a.Clic(Function()
+                   Dim dgv As DataGridView = grid
+                   Dim cella = dgv.GetCellDisplayRectangle(grid.Columns.IndexOf(grid.Columns.First(Function(c) c.GetType() Is tipo)), riga, True)
+                   Return dgv.PointToScreen(New Point(cella.X + cella.Width \ 2, cella.Y + cella.Height \ 2))
+               End Function)
     End Sub
 
     ' Righe del file della sottotabella del record 1: persona, luogo, ricevuta.

@@ -541,6 +541,20 @@ Public Class C1TrueDBGrid
         g.DrawImage(img, area.X + (area.Width - w) \ 2, area.Y + (area.Height - h) \ 2, w, h)
     End Sub
 
+    'Sotto Mono il controllo di modifica non segue lo scorrimento: la modifica finisce
+    Protected Overrides Sub OnScroll(e As ScrollEventArgs)
+        If IsCurrentCellInEditMode Then EndEdit()
+        MyBase.OnScroll(e)
+    End Sub
+
+    'Esc: sotto Mono CancelEdit toglie il controllo di modifica, che poteva avere il fuoco, e non lo ridà alla griglia
+    '(EndEdit sì)
+    Protected Overrides Function ProcessDataGridViewKey(e As KeyEventArgs) As Boolean
+        Dim gestito = MyBase.ProcessDataGridViewKey(e)
+        If e.KeyCode = Keys.Escape AndAlso gestito Then Focus()
+        Return gestito
+    End Function
+
     'Nessuna finestra di errore: la cella resta in modifica finché il valore non è valido
     Protected Overrides Sub OnDataError(displayErrorDialogIfNoHandler As Boolean, e As DataGridViewDataErrorEventArgs)
         e.ThrowException = False
@@ -593,6 +607,18 @@ Friend Class CellaCombo
         combo.ApriSubito = c.Visualizzazione.AutoDropDown
         combo.EditingControlValueChanged = False
         combo.Inizializzando = False
+    End Sub
+
+    'Sotto Mono DataGridViewCell.DetachEditingControl è vuoto: solo le celle di testo e combo di Mono staccano dalla griglia
+    'ed eliminano il loro controllo di modifica (EditingControlInternal = Nothing), e finita la modifica la combo e il suo
+    'elenco resterebbero visibili e attivi. Lo si fa anche qui, chiuso l'elenco
+    Public Overrides Sub DetachEditingControl()
+        MyBase.DetachEditingControl()
+        Dim interno = GetType(DataGridView).GetProperty("EditingControlInternal", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+        Dim combo = TryCast(DataGridView?.EditingControl, ComboBox)
+        If interno Is Nothing OrElse combo Is Nothing Then Return
+        combo.DroppedDown = False
+        interno.SetValue(DataGridView, Nothing)
     End Sub
 
     'Sfondo, bordo e testo come una cella di testo
@@ -654,7 +680,9 @@ Friend Class ComboInModifica
         Return Text
     End Function
 
+    'Il tasto che avvia la modifica sostituisce il valore, come nelle celle di testo
     Public Sub PrepareEditingControlForEdit(selectAll As Boolean) Implements IDataGridViewEditingControl.PrepareEditingControlForEdit
+        If selectAll Then Me.SelectAll()
         If ApriSubito Then DroppedDown = True
     End Sub
 
