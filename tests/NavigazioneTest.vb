@@ -179,7 +179,9 @@ Public Class NavigazioneTest
                      Dim parametri = a.Attendi(Of Ricerca.Parametri)()
                      Assert.Equal("RICERCA", parametri.MascheraDaAprire)
                      a.Interfaccia(Sub() parametri.Close())
-                     Clic(a, Griglia(f), 1, 1)
+                     ' chiusa Filtra la ricerca riprende i tasti (clic nel vuoto, Q, Giù, Invio); la lettera non va alla scheda nascosta
+                     Clic(a, Griglia(f))
+                     a.Tasti(ricerca, &H51, &HFF54, &HFF0D)
                      a.Interfaccia(Sub() Assert.False(ricerca.Visible))
                      Assert.Equal("Denario", Valore(a, Modifica(f), "C1"))
                      a.Interfaccia(Sub() Pulsante(f, "tlbBtnTrova").PerformClick())

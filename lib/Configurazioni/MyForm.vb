@@ -25,6 +25,21 @@ Public Class MyForm
             BeginInvoke(New Action(Sub() OnEnabledChanged(EventArgs.Empty)))
         End If
     End Sub
+
+    ' Mono, finito il ciclo di una finestra modale aperta sopra questa, toglie il context all'ultima
+    ' finestra che riabilita, spesso questa: con il context uguale a quello della ricerca (Nothing),
+    ' Mono a ogni attivazione della ricerca riattiva questa. Distrutta la modale di sopra (a ciclo
+    ' finito), le si rende il suo
+    Private Contesto As Object
+    Protected Overrides Sub OnEnabledChanged(ByVal e As EventArgs)
+        MyBase.OnEnabledChanged(e)
+        If SuMono AndAlso Modal AndAlso Enabled Then
+            Dim campo = GetType(Form).GetField("context", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+            If Contesto Is Nothing Then Contesto = campo.GetValue(Me)
+            Dim modali = CType(GetType(Form).GetField("modal_dialogs", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing), ArrayList)
+            AddHandler CType(modali(modali.Count - 1), Form).HandleDestroyed, Sub() campo.SetValue(Me, Contesto)
+        End If
+    End Sub
 End Class
 
 ' i tasti premuti nei controlli contenuti arrivano anche a KeyDown/KeyPress di questo controllo,
