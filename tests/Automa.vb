@@ -230,6 +230,30 @@ Public Class Automa
         Thread.Sleep(300)
     End Sub
 
+    ''' <summary>Batte il valore coi tasti veri nella cella corrente (una combo) della griglia della finestra f.
+    ''' Poi Tab passa alla cella accanto e la combo se ne va: un clic dov'era sceglie di nuovo la cella lì sotto.
+    ''' Poi Esc nella combo (col fuoco dato dal clic) la toglie e la griglia tiene la tastiera: le lettere battute
+    ''' modificano di nuovo la cella.</summary>
+    Public Sub BattiNellaCombo(f As Form, griglia As DataGridView, valore As String)
+        Dim lettere = valore.Select(Function(c) AscW(c)).ToArray()
+        Tasti(f, lettere)
+        Aspetta(Function() griglia.EditingControl?.Text = valore)
+        Dim cella As DataGridViewCell = Nothing
+        Dim combo As Point
+        Interfaccia(Sub()
+                        cella = griglia.CurrentCell
+                        combo = griglia.EditingControl.PointToScreen(New Point(10, 10))
+                    End Sub)
+        Tasti(f, &HFF09)
+        Clic(Function() combo)
+        Interfaccia(Sub() Assert.Equal(cella, griglia.CurrentCell))
+        Tasti(f, AscW("X"))
+        Clic(Function() combo)
+        Tasti(f, &HFF1B)
+        Tasti(f, lettere)
+        Aspetta(Function() griglia.EditingControl?.Text = valore)
+    End Sub
+
     ''' <summary>Riusa la cartella di un avvio precedente (riavvio sugli stessi dati).</summary>
     Public Sub New(cartella As String)
         Me.Cartella = cartella

@@ -242,21 +242,7 @@ Public Class RicercaTest
                                        griglia.Focus()
                                    End Sub)
                      ' Editore battuto coi tasti veri: la B maiuscola (col Maiuscolo) apre la combo e ci entra
-                     a.Tasti(fe, "Bompiani".Select(Function(c) AscW(c)).ToArray())
-                     a.Aspetta(Function() griglia.EditingControl?.Text = "Bompiani")
-                     ' Tab passa alla cella accanto e la combo se ne va: un clic dov'era sceglie la cella lì sotto
-                     Dim combo As Point
-                     a.Interfaccia(Sub() combo = griglia.EditingControl.PointToScreen(New Point(10, 10)))
-                     a.Tasti(fe, &HFF09)
-                     a.Clic(Function() combo)
-                     a.Interfaccia(Sub() Assert.Equal(griglia.Rows(1).Cells("C5"), griglia.CurrentCell))
-                     ' Esc nella combo (col fuoco dato dal clic) la toglie e la griglia tiene la tastiera: le lettere battute
-                     ' modificano di nuovo la cella
-                     a.Tasti(fe, AscW("X"))
-                     a.Clic(Function() combo)
-                     a.Tasti(fe, &HFF1B)
-                     a.Tasti(fe, "Bompiani".Select(Function(c) AscW(c)).ToArray())
-                     a.Aspetta(Function() griglia.EditingControl?.Text = "Bompiani")
+                     a.BattiNellaCombo(fe, griglia, "Bompiani")
                      a.Interfaccia(Sub()
                                        ' Modifiche scritte nelle celle: la seconda resta in modifica fino al salvataggio
                                        For Each x In {New With {.Riga = 2, .Testo = "La rosa"}, New With {.Riga = 0, .Testo = "Baudolino!"}}

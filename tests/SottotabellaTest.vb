@@ -32,21 +32,7 @@ Public Class SottotabellaTest
                                        grid.Focus()
                                    End Sub)
                      ' Luogo battuto coi tasti veri: la M maiuscola (col Maiuscolo) apre la combo e ci entra.
-                     a.Tasti(g.FindForm(), "Milano".Select(Function(c) AscW(c)).ToArray())
-                     a.Aspetta(Function() grid.EditingControl?.Text = "Milano")
-                     ' Tab passa alla cella accanto e la combo se ne va: un clic dov'era sceglie la cella lì sotto
-                     Dim combo As Point
-                     a.Interfaccia(Sub() combo = grid.EditingControl.PointToScreen(New Point(10, 10)))
-                     a.Tasti(g.FindForm(), &HFF09)
-                     a.Clic(Function() combo)
-                     a.Interfaccia(Sub() Assert.Equal(CType(grid, DataGridView).Rows(2).Cells("C5"), CType(grid, DataGridView).CurrentCell))
-                     ' Esc nella combo (col fuoco dato dal clic) la toglie e la griglia tiene la tastiera: le lettere battute
-                     ' modificano di nuovo la cella
-                     a.Tasti(g.FindForm(), AscW("X"))
-                     a.Clic(Function() combo)
-                     a.Tasti(g.FindForm(), &HFF1B)
-                     a.Tasti(g.FindForm(), "Milano".Select(Function(c) AscW(c)).ToArray())
-                     a.Aspetta(Function() grid.EditingControl?.Text = "Milano")
+                     a.BattiNellaCombo(g.FindForm(), grid, "Milano")
                      Clic(a, grid, 0, GetType(MyDataGridFileSearchColumn))
                      a.ScegliFile(ricevuta)
                      Clic(a, grid, 0, GetType(MyDataGridFileOpenColumn))
