@@ -179,8 +179,9 @@ Public Class NavigazioneTest
                      Dim parametri = a.Attendi(Of Ricerca.Parametri)()
                      Assert.Equal("RICERCA", parametri.MascheraDaAprire)
                      a.Interfaccia(Sub() parametri.Close())
-                     ' chiusa Filtra la ricerca riprende i tasti (clic nel vuoto, Q, Giù, Invio); la lettera non va alla scheda nascosta
-                     Clic(a, Griglia(f))
+                     a.Aspetta(Function() parametri.IsDisposed)
+                     ' chiusa Filtra la ricerca riprende i tasti (Q, Giù, Invio) senza un clic: il pulsante non
+                     ' ha tolto il fuoco alla griglia e la lettera non va alla scheda nascosta
                      a.Tasti(ricerca, &H51, &HFF54, &HFF0D)
                      a.Interfaccia(Sub() Assert.False(ricerca.Visible))
                      Assert.Equal("Denario", Valore(a, Modifica(f), "C1"))

@@ -34,9 +34,11 @@ Namespace Telerik.WinControls.UI
         Private ReadOnly pulsanti As New Dictionary(Of CommandBarButton, Button)
         Private ReadOnly suggerimenti As New ToolTip
 
-        ' con AutoSize (predefinito) l'altezza segue le righe visibili
+        ' con AutoSize (predefinito) l'altezza segue le righe visibili; la barra, come i suoi
+        ' pulsanti, non prende il fuoco
         Public Sub New()
             AutoSize = True
+            SetStyle(ControlStyles.Selectable, False)
             AddHandler Strips.Changed, Sub(s, e) Disponi()
         End Sub
 
@@ -82,7 +84,7 @@ Namespace Telerik.WinControls.UI
         Private Function Pulsante(ByVal item As CommandBarButton) As Button
             Dim b As Button = Nothing
             If Not pulsanti.TryGetValue(item, b) Then
-                b = New Button With {.FlatStyle = FlatStyle.Flat, .TabStop = False, .ImageAlign = ContentAlignment.MiddleCenter}
+                b = New PulsanteBarra With {.FlatStyle = FlatStyle.Flat, .TabStop = False, .ImageAlign = ContentAlignment.MiddleCenter}
                 b.FlatAppearance.BorderSize = 0
                 AddHandler b.Click, Sub(s, e) item.PerformClick()
                 pulsanti.Add(item, b)
@@ -98,6 +100,14 @@ Namespace Telerik.WinControls.UI
             Dim t As Size = TextRenderer.MeasureText(item.Text, Font)
             Return New Size(t.Width + 16, Math.Max(32, t.Height + 10))
         End Function
+
+        ' il pulsante non prende il fuoco al clic: la tastiera resta al controllo che l'aveva
+        Private Class PulsanteBarra
+            Inherits Button
+            Public Sub New()
+                SetStyle(ControlStyles.Selectable, False)
+            End Sub
+        End Class
     End Class
 
 End Namespace
