@@ -29,7 +29,10 @@ Public Class MyForm
     ' Mono, finito il ciclo di una finestra modale aperta sopra questa, toglie il context all'ultima
     ' finestra che riabilita, spesso questa: con il context uguale a quello della ricerca (Nothing),
     ' Mono a ogni attivazione della ricerca riattiva questa. Distrutta la modale di sopra (a ciclo
-    ' finito), le si rende il suo
+    ' finito), le si rende il suo.
+    ' Distrutta la modale, Mono resta senza controllo col fuoco e attiva la finestra a cui X da' il
+    ' fuoco anche dopo quella che il window manager ha poi attivato (la ricerca restava senza tasti):
+    ' qui, come Windows, si attiva subito la proprietaria della modale
     Private Contesto As Object
     Protected Overrides Sub OnEnabledChanged(ByVal e As EventArgs)
         MyBase.OnEnabledChanged(e)
@@ -37,7 +40,17 @@ Public Class MyForm
             Dim campo = GetType(Form).GetField("context", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
             If Contesto Is Nothing Then Contesto = campo.GetValue(Me)
             Dim modali = CType(GetType(Form).GetField("modal_dialogs", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing), ArrayList)
-            AddHandler CType(modali(modali.Count - 1), Form).HandleDestroyed, Sub() campo.SetValue(Me, Contesto)
+            Dim modale = CType(modali(modali.Count - 1), Form)
+            AddHandler modale.HandleDestroyed, Sub()
+                                                   campo.SetValue(Me, Contesto)
+                                                   Dim proprietaria = modale.Owner
+                                                   If proprietaria Is Nothing OrElse Not proprietaria.Visible OrElse Not proprietaria.Enabled Then Return
+                                                   Dim x11 = GetType(Form).Assembly.GetType("System.Windows.Forms.XplatUIX11")
+                                                   x11.GetField("ActiveWindow", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, proprietaria.Handle)
+                                                   Dim messaggio = GetType(Form).Assembly.GetType("System.Windows.Forms.Msg")
+                                                   Dim invia = GetType(Form).Assembly.GetType("System.Windows.Forms.XplatUI").GetMethod("SendMessage", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static, Nothing, {GetType(IntPtr), messaggio, GetType(IntPtr), GetType(IntPtr)}, Nothing)
+                                                   invia.Invoke(Nothing, {proprietaria.Handle, [Enum].ToObject(messaggio, 6), New IntPtr(1), IntPtr.Zero})
+                                               End Sub
         End If
     End Sub
 End Class
