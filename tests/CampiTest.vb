@@ -76,7 +76,7 @@ Public Class CampiTest
                  End Sub)
     End Sub
 
-    ' Lavoro 12: la data scelta si salva; "Nessuna data" la toglie: salvata come DBNull, ricaricata senza data.
+    ' Lavoro 12: la data scelta o battuta si salva; "Nessuna data" la toglie: salvata come DBNull, ricaricata senza data.
     <Fact>
     Public Sub Data_ImpostaEToglie()
         Dim a As New Automa()
@@ -90,6 +90,15 @@ Public Class CampiTest
                                    End Sub)
                      Premi(a, g, "tlbBtnSalva")
                      Assert.Equal(New Date(2021, 3, 14), Registrato(a)("C8"))
+                     ' Un giorno di una cifra battuto coi tasti veri conta subito: F5 col fuoco ancora nella data lo salva.
+                     ' (la data appena presa non ha parti scelte: Destra sceglie il mese, poi il giorno)
+                     Dim f As Form = Nothing
+                     a.Interfaccia(Sub()
+                                       f = g.FindForm()
+                                       nessuna.txtControlData.Focus()
+                                   End Sub)
+                     a.Tasti(f, &HFF53, &HFF53, AscW("4"), &HFFC2)
+                     Assert.Equal(New Date(2021, 3, 4), Registrato(a)("C8"))
                      a.Interfaccia(Sub() Automa.Chiama(nessuna, "OnLinkClicked", New LinkLabelLinkClickedEventArgs(nessuna.Links(0))))
                      Premi(a, g, "tlbBtnSalva")
                      Assert.Equal(DBNull.Value, Registrato(a)("C8"))

@@ -229,6 +229,21 @@ Public Class MyDateBox
         Attiva(Me)
         MyBase.OnEnter(e)
     End Sub
+
+    ' sotto Mono il numero battuto in una parte della data resta in sospeso, fuori da Value, finche' la
+    ' parte non e' piena: lo si mette subito in Value, come Windows; resta anche in sospeso, cosi' "1" e
+    ' "8" danno 18, e un anno non ancora intero (fuori da MinDate-MaxDate) la parte lo ignora
+    Protected Overrides Sub OnKeyPress(ByVal e As KeyPressEventArgs)
+        MyBase.OnKeyPress(e)
+        If Not SuMono Then Return
+        Const Interni = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
+        Dim tipo As Type = GetType(DateTimePicker)
+        Dim indice As Integer = tipo.GetField("editing_part_index", Interni).GetValue(Me)
+        If indice < 0 Then Return
+        Dim parte As Object = CType(tipo.GetField("part_data", Interni).GetValue(Me), Array).GetValue(indice)
+        Dim qualeParte As Object = parte.GetType.GetField("date_time_part", Interni).GetValue(parte)
+        tipo.GetMethod("SetPart", Interni, Nothing, {GetType(Integer), qualeParte.GetType}, Nothing).Invoke(Me, {tipo.GetField("editing_number", Interni).GetValue(Me), qualeParte})
+    End Sub
 End Class
 
 Public Class MyCheckBox
