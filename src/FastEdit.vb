@@ -159,7 +159,7 @@ Partial Public Class FastEdit
         'Solo se la collezione lo prevede creo la colonna con eventuale immagine
         If CatalogoSelezionato.HasFoto = True Then
             'Definisco il percorso delle immagini
-            Dim PathImageDefault As String = $"{ConfigurazioniSoftware.PercorsoFilesDB}" & CatalogoSelezionato.Codice & "\Foto_Ricerca\"
+            Dim PathImageDefault As String = $"{ConfigurazioniSoftware.PercorsoFilesDB}" & NomeArchivio & "\Foto_Ricerca\"
             ' The preview folder must exist before FetchCellStyle writes reduced images into it.
             FunzioniFiles.Directory.Create(PathImageDefault)
 
@@ -408,8 +408,8 @@ Partial Public Class FastEdit
         ' Only the Foto column with a non-null, non-empty file name gets an image.
         If Microsoft.VisualBasic.UCase(gridEdit.Columns(e.Col).DataField) = "FOTO" AndAlso gridEdit(e.Row, e.Col) IsNot System.DBNull.Value AndAlso CStr(gridEdit(e.Row, e.Col)).ToString.Length > 0 Then
 
-            Dim PathImagesList As String = $"{ConfigurazioniSoftware.PercorsoFilesDB}" & CatalogoSelezionato.Codice & "\Foto\"
-            Dim PathImagesPreview As String = $"{ConfigurazioniSoftware.PercorsoFilesDB}" & CatalogoSelezionato.Codice & "\Foto_Ricerca\"
+            Dim PathImagesList As String = $"{ConfigurazioniSoftware.PercorsoFilesDB}" & NomeArchivio & "\Foto\"
+            Dim PathImagesPreview As String = $"{ConfigurazioniSoftware.PercorsoFilesDB}" & NomeArchivio & "\Foto_Ricerca\"
 
             If ConfigurazioniSoftware.CurrentOptions.HasDifferentPathForEachItem = True Then
                 PathImagesList &= CStr(gridEdit(e.Row, gridEdit_colImagePath.DataField)).ToString
@@ -428,8 +428,8 @@ Partial Public Class FastEdit
                 End If
             End If
 
-            If FunzioniFiles.File.TestaEsistenza(PathImagesPreview & gridEdit(e.Row, e.Col)) = True Then
-                Dim ImageMINI As New FunzioniComuni.ImageClass(PathImagesPreview & gridEdit(e.Row, e.Col), 0, Nothing)
+            If FunzioniFiles.File.TestaEsistenza(PathImagesPreview & CStr(gridEdit(e.Row, e.Col)).ToString.Replace("'", "")) = True Then
+                Dim ImageMINI As New FunzioniComuni.ImageClass(PathImagesPreview & CStr(gridEdit(e.Row, e.Col)).ToString.Replace("'", ""), 0, Nothing)
                 e.CellStyle.ForegroundImage = ImageMINI.Image
                 e.CellStyle.ForeGroundPicturePosition = C1.Win.C1TrueDBGrid.ForeGroundPicturePositionEnum.PictureOnly
             End If
@@ -630,7 +630,7 @@ Partial Public Class FastEdit
                 Dim frmExport As New Excel.ExportGrid With {
                     .ConfigurazioniSoftware = ConfigurazioniSoftware,
                     .GridToExport = gridEdit,
-                    .ImagePathDefault = $"{ConfigurazioniSoftware.PercorsoFilesDB}" & CatalogoSelezionato.Codice & "\Foto\"
+                    .ImagePathDefault = $"{ConfigurazioniSoftware.PercorsoFilesDB}" & NomeArchivio & "\Foto\"
                 }
                 frmExport.ShowDialog()
                 Visible = True

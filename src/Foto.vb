@@ -380,6 +380,8 @@ Public Class Foto
 
     Private Sub RuotaImmagine(ByVal sender As Object, ByVal e As EventArgs)
         Dim IndiceImmagine As Integer = Integer.Parse(DirectCast(sender, MyButton).Tag.ToString)
+        ' A slot with no photo has nothing to rotate.
+        If txtFoto_Nome_Collection(IndiceImmagine).Text.Trim.Length = 0 Then Return
 
         Dim fName As String = txtFoto_Nome_Collection(IndiceImmagine).Text.Trim.Split("#"c).Last
 

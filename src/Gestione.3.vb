@@ -173,7 +173,7 @@ Partial Public Class Gestione
 
 #Region " Ricalcolo il Top Max "
         ' Se esiste un oggetto sotto il Top del foglio lo prendo come piede pagina iniziale
-        If LastObj IsNot Nothing Then TopMax = LastObj.Top + LastObj.Height
+        If LastObj IsNot Nothing AndAlso LastObj.Top + LastObj.Height > TopMax Then TopMax = LastObj.Top + LastObj.Height
 #End Region
 
 
@@ -336,6 +336,7 @@ Partial Public Class Gestione
         ' references and opens modally.
         oForm.txtCampoEditing = CType(sender, Configurazioni.MyButton).txtControlReference
         oForm.ShowDialog()
+        oForm.Dispose()
     End Sub
 
 #End Region

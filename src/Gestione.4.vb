@@ -229,8 +229,8 @@ Partial Public Class Gestione
                     myTxt.Text = fileName
                 End If
 
-                ' The last path is saved even when replacing a file is declined.
-                ConfigurazioniSoftware.CurrentOptions.LastImagePath = Path.GetFullPath(Dialog.FileName)
+                ' The last folder is saved even when replacing a file is declined.
+                ConfigurazioniSoftware.CurrentOptions.LastImagePath = Path.GetDirectoryName(Dialog.FileName)
                 ConfigurazioniSoftware.CurrentOptions.Save()
 
                 bModifica = True
@@ -266,7 +266,7 @@ Partial Public Class Gestione
             NewImage = String.Format("{0}{1}_{2}{3}", ConfigurazioniSoftware.PercorsoFilesTemp, Path.GetFileNameWithoutExtension(myTxt.Tag.ToString), Path.GetRandomFileName, Path.GetExtension(myTxt.Tag.ToString))
         Loop While FunzioniFiles.File.TestaEsistenza(NewImage)
 
-        FunzioniImmagini.Rotate($"{ConfigurazioniSoftware.PercorsoFilesTemp}{myTxt.Tag}", FunzioniComuni.RotationTypeEnum.HorizontalFlip, NewImage)
+        FunzioniImmagini.Rotate($"{ConfigurazioniSoftware.PercorsoFilesTemp}{myTxt.Tag}", FunzioniComuni.RotationTypeEnum.FLIP_NONE, NewImage)
         SaveTemporaryImage(NewImage, myTxt, myPic)
 
         Me.Cursor = Cursors.Default

@@ -276,7 +276,7 @@ Partial Public Class Gestione
                     ' skipped.
                     If TargetRow Is Nothing Then
                         Dim cRow As DataRow = GestioneArchivi.Gestione_List(Chiave).NewRow
-                        For y As Integer = 0 To GestioneArchivi.Gestione_List(Chiave).Columns.Count - 1
+                        For y As Integer = 0 To rowCatalogo.Table.Columns.Count - 1
                             If cRow.Table.Columns.Contains(rowCatalogo.Table.Columns(y).ColumnName) Then
                                 cRow(rowCatalogo.Table.Columns(y).ColumnName) = rowCatalogo(y)
                             End If
@@ -372,10 +372,9 @@ Partial Public Class Gestione
                                             Dim dvTmp As New DataView(GestioneArchivi.Valori_List(tmp), String.Format("Valore = '{0}'", drTemp(nmCampo).ToString.Replace("'", "''")), String.Empty, DataViewRowState.CurrentRows)
                                             If dvTmp.Count > 0 Then
                                                 If CInt(dvTmp(0).Row.Item("Utilizzi")) <= 1 Then
-                                                    ' Delete only marks the row, and the CurrentRows
-                                                    ' views used here no longer see it, so a value added
-                                                    ' back later gets a new row.
-                                                    dvTmp(0).Row.Delete()
+                                                    ' The row leaves the list, so a value added back
+                                                    ' later gets a new row.
+                                                    GestioneArchivi.Valori_List(tmp).Rows.Remove(dvTmp(0).Row)
                                                 Else
                                                     dvTmp(0).Row.Item("Utilizzi") = CInt(dvTmp(0).Row.Item("Utilizzi")) - 1
                                                 End If
@@ -455,7 +454,7 @@ Partial Public Class Gestione
                                 ' The old files are removed from both the Foto folder and
                                 ' Foto_Ricerca before the new photo is copied.
                                 GestioneFiles.File.Delete(String.Format("{0}{1}", fotoPath, rowCatalogo.Item("Foto")))
-                                GestioneFiles.File.Delete(String.Format("{0}{1}\Foto_Ricerca\{2}", ConfigurazioniSoftware.PercorsoFilesDB, NomeArchivio, rowCatalogo.Item("Foto")))
+                                GestioneFiles.File.Delete(String.Format("{0}{1}\Foto_Ricerca\{2}", ConfigurazioniSoftware.PercorsoFilesDB, NomeArchivio, rowCatalogo.Item("Foto").ToString.Replace("'", "")))
                             End If
                             If txtFoto.Tag.ToString <> "#DELETE#" Then
                                 FunzioniFiles.Directory.Create(fotoPath)
@@ -481,7 +480,7 @@ Partial Public Class Gestione
                             'se è stata modificata occorre rimuovere i file eventualmente precedenti
                             If Not rowCatalogo.Item("Foto2") Is DBNull.Value AndAlso rowCatalogo.Item("Foto2").ToString.Length > 0 Then        'occorre vedere se i files precedenti sono presenti
                                 GestioneFiles.File.Delete(String.Format("{0}{1}", fotoPath, rowCatalogo.Item("Foto2")))
-                                GestioneFiles.File.Delete(String.Format("{0}{1}\Foto_Ricerca\{2}", ConfigurazioniSoftware.PercorsoFilesDB, NomeArchivio, rowCatalogo.Item("Foto2")))
+                                GestioneFiles.File.Delete(String.Format("{0}{1}\Foto_Ricerca\{2}", ConfigurazioniSoftware.PercorsoFilesDB, NomeArchivio, rowCatalogo.Item("Foto2").ToString.Replace("'", "")))
                             End If
                             If txtFoto2.Tag.ToString <> "#DELETE#" Then
                                 FunzioniFiles.Directory.Create(fotoPath)
@@ -594,7 +593,7 @@ Partial Public Class Gestione
                                             Dim dvTmp As New DataView(GestioneArchivi.Valori_List(tmp), String.Format("Valore = '{0}'", drTemp(nmCampo).ToString.Replace("'", "''")), String.Empty, DataViewRowState.CurrentRows)
                                             If dvTmp.Count > 0 Then
                                                 If CInt(dvTmp(0).Row.Item("Utilizzi")) <= 1 Then
-                                                    dvTmp(0).Row.Delete()
+                                                    GestioneArchivi.Valori_List(tmp).Rows.Remove(dvTmp(0).Row)
                                                 Else
                                                     dvTmp(0).Row.Item("Utilizzi") = CInt(dvTmp(0).Row.Item("Utilizzi")) - 1
                                                 End If

@@ -403,7 +403,7 @@ Public Class MyButton_FindFile
                     txtFile.Text = strNomeFile
                     FormChiamante.DefinisciItemInModifica()
                 Catch ex As Exception
-
+                    MessageBox.Show(ex.Message, ConfigurazioniSoftware.DescrizioniInLingua(ConfigurazioniSoftware.Constants.Messages.Attenzione), MessageBoxButtons.OK, MessageBoxIcon.Error)
                 End Try
             End If
             ' Runs even when the copy throws, because the exception is caught above.

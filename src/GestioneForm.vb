@@ -649,7 +649,7 @@ Public Class GestioneForm
                 Case Else
                     EditingForm.Left = SearchControl.Left + SearchControl.Width
                     EditingForm.Top = SearchControl.Top
-                    EditingForm.Width += SearchControl.Width
+                    EditingForm.Width -= SearchControl.Width
                     SearchControl.Visible = True
                     .Image = ConfigurazioniSoftware.ToolbarImageList("CLOSETAB")
                     .Tag = "CLOSE"

@@ -45,10 +45,11 @@ Public Class MyButton_FotoIngrandisci
 
         Dim PercorsoFile As String = objFoto.NomeImmagine
 
-        ' Drops the "#" and random part added when the photo was copied, so
-        ' "cane#ab12cd34.x5y.jpg" becomes "cane.jpg". Names without "#" are used as they are.
+        ' Drops the last "#" and the random part added when the photo was copied, so
+        ' "cane#ab12cd34.x5y.jpg" becomes "cane.jpg" and "a#b#ab12cd34.x5y.jpg" becomes "a#b.jpg".
+        ' Names without "#" are used as they are.
         If PercorsoFile.Contains("#") Then
-            PercorsoFile = PercorsoFile.Split("#"c)(0) & Path.GetExtension(PercorsoFile)
+            PercorsoFile = PercorsoFile.Substring(0, PercorsoFile.LastIndexOf("#"c)) & Path.GetExtension(PercorsoFile)
         End If
 
         ' PercorsoFoto is joined without a separator, so it must end with one.

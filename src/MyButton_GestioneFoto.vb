@@ -69,6 +69,7 @@ Public Class MyButton_GestioneFoto
                 ' Loading the file first rejects non-image files before anything is copied. A
                 ' failure here or in the copy shows message 118 and leaves NomeImmagine unchanged.
                 tmpImage = Image.FromFile(_Dialog.FileName)
+                tmpImage.Dispose()
 
                 Dim NuovoNome As String
 
@@ -92,6 +93,7 @@ Public Class MyButton_GestioneFoto
             End Try
 
 Esci:
+            _Dialog.Dispose()
             _Dialog = Nothing
             FormPrincipale.VisualizzaImmagine(IndiceImmagine, NomeImmagine)
         Else

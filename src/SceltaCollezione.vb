@@ -227,7 +227,7 @@ Public Class SceltaCollezione
     ''' </summary>
     Private Sub btnOK_Click(sender As Object, e As EventArgs)
 
-        Dim NomeArchivio = CStr(cmbCollezione.SelectedValue)
+        Dim NomeArchivio = CStr(cmbCollezione.SelectedValue).Replace(" ", "_")
         Dim sDirectory As String = GestioneCataloghi.GetPath(NomeArchivio)
 
         GestioneArchivi.GeneraStrutturaTabella(NomeArchivio)
@@ -256,7 +256,7 @@ Public Class SceltaCollezione
 
     ''' <summary>
     ''' Hides this dialog, shows the chosen view modally with this form as owner, then releases the
-    ''' archives and closes.
+    ''' view and the archives and closes.
     ''' </summary>
     Public Sub Thread_Termina()
 
@@ -302,6 +302,8 @@ Public Class SceltaCollezione
                 .frmGestione = frmGestione
             }
             frmFastEdit.ShowDialog(Me)
+            frmFastEdit.Dispose()
+            frmGestione.Dispose()
 
         Else
 
@@ -315,6 +317,7 @@ Public Class SceltaCollezione
                 .LayoutType = CType(cmbLayout.SelectedValue, GestioneArchiviLayout)
             }
             frmGestione.ShowDialog(Me)
+            frmGestione.Dispose()
 
         End If
 

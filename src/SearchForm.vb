@@ -30,11 +30,11 @@ Public Class SearchForm
         End If
     End Sub
     ''' <summary>
-    ''' Cancelling the close keeps this instance and its state so it can be shown again; it is only
-    ''' hidden.
+    ''' Cancelling a close by the user keeps this instance and its state so it can be shown again; it
+    ''' is only hidden. Any other close, such as the application's exit, goes ahead.
     ''' </summary>
     Private Sub Form_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
         Visible = False
-        e.Cancel = True
+        e.Cancel = (e.CloseReason = CloseReason.UserClosing)
     End Sub
 End Class

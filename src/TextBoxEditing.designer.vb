@@ -9,6 +9,7 @@ Partial Class TextBoxEditing
             If disposing AndAlso components IsNot Nothing Then
                 components.Dispose()
             End If
+            If disposing AndAlso BackgroundImage IsNot Nothing Then BackgroundImage.Dispose()
         Finally
             MyBase.Dispose(disposing)
         End Try

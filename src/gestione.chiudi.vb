@@ -664,10 +664,9 @@ Partial Public Class Gestione
                     IndiceRiga += 1
 
                     Dim pnl As New Configurazioni.MyPanel
-                    ' The panel and everything inside it use row 1, with consecutive columns:
-                    ' label 1, search type 2, text 3, button 4. IndiceRiga still advances for this
-                    ' field.
-                    pnl.PosizioneRiga = 1
+                    ' The panel takes the field's row. Everything inside it uses row 1 of the
+                    ' panel, with consecutive columns: label 1, search type 2, text 3, button 4.
+                    pnl.PosizioneRiga = IndiceRiga
                     With pnl
                         .GroupBoxElement.Visibility = Telerik.WinControls.ElementVisibility.Hidden
                         .Tag = ("NOBORDER-SPACEMIN")

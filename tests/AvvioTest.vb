@@ -53,4 +53,22 @@ Public Class ImpaginazioneTest
                                    End Sub)
                  End Sub)
     End Sub
+
+    ' Il campo Open Library messo dopo Autore ha la sua riga, tra Autore e Anno di pubblicazione.
+    <Fact>
+    Public Sub PannelloCampi_OpenLibraryDopoAltriCampi_NellaSuaRiga()
+        Dim a As New Automa()
+        Dim struttura As New Xml.XmlDocument
+        struttura.Load(a.Cartella & "Strutture/Libri.xml")
+        struttura.DocumentElement.InsertAfter(struttura.SelectSingleNode("//Campo[@Tipo='OpenLibrary_Codice']"), struttura.SelectSingleNode("//Campo[@Codice='3' and not(@Padre)]"))
+        struttura.Save(a.Cartella & "Strutture/Libri.xml")
+        a.Esegui(Sub()
+                     Dim g = a.ApriLibri()
+                     a.Interfaccia(Sub()
+                                       Dim campo = Function(nome As String) g.panelCampi.Controls.Cast(Of Control)().First(Function(c) CStr(c.GetType().GetProperty("DataField")?.GetValue(c)) = nome)
+                                       Dim pannello = g.panelCampi.Controls.OfType(Of Configurazioni.MyPanel)().Single()
+                                       Assert.True(campo("C3").Bottom <= pannello.Top AndAlso pannello.Bottom <= campo("C4").Top, pannello.Bounds.ToString())
+                                   End Sub)
+                 End Sub)
+    End Sub
 End Class

@@ -19,6 +19,8 @@ Public Class FotoTest
                      a.Interfaccia(Sub()
                                        Assert.Equal("copertina.jpg", Testo(g, "txtFoto").Text)
                                        Assert.NotNull(Foto(g, "picFoto").Image)
+                                       ' la prossima scelta riparte dalla cartella della foto
+                                       Assert.Equal(a.Cartella.TrimEnd(Path.DirectorySeparatorChar), g.ConfigurazioniSoftware.CurrentOptions.LastImagePath)
                                        Bottone(g, "btnFotoRuota").PerformClick()
                                    End Sub)
 
@@ -32,10 +34,10 @@ Public Class FotoTest
                      a.Aspetta(Function() g.Visible AndAlso Testo(g, "txtFoto2").Text = "retro.jpg")
                      Salva(a, g)
                      Using img = Leggi(archivio & "copertina.jpg")
-                         ' Ruotata di 90° e specchiata (HorizontalFlip): larghezza e altezza scambiate,
-                         ' l'angolo rosso torna in alto a sinistra
+                         ' Ruotata di 90° in senso orario: larghezza e altezza scambiate,
+                         ' l'angolo rosso passa in alto a destra
                          Assert.Equal(New Size(60, 120), img.Size)
-                         Assert.True(img.GetPixel(4, 4).R > 200 AndAlso img.GetPixel(55, 4).R < 100)
+                         Assert.True(img.GetPixel(55, 4).R > 200 AndAlso img.GetPixel(4, 4).R < 100)
                      End Using
                      Using img = Leggi(archivio & "retro.jpg")
                          Assert.Equal(New Size(40, 90), img.Size)
@@ -85,6 +87,8 @@ Public Class FotoTest
                      a.Interfaccia(Sub()
                                        Assert.NotNull(immagini(1).Image)
                                        CType(Automa.Campo(f, "btnFotoRuota_Collection"), List(Of Configurazioni.MyButton))(0).PerformClick()
+                                       ' Ruota su un posto senza foto non fa nulla
+                                       CType(Automa.Campo(f, "btnFotoRuota_Collection"), List(Of Configurazioni.MyButton))(2).PerformClick()
                                        CType(Automa.Campo(f, "btnNoFoto_Collection"), List(Of MyButton_GestioneFoto))(1).PerformClick()
                                        Assert.Null(immagini(1).Image)
                                        Bottone(f, "btnNextPage").PerformClick()

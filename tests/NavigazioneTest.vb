@@ -129,6 +129,21 @@ Public Class NavigazioneTest
                  End Sub)
     End Sub
 
+    ' Lavoro 2: una collezione col codice con lo spazio ha le cartelle dell'archivio con il trattino basso,
+    ' il nome con cui l'archivio si apre.
+    <Fact>
+    Public Sub Ok_CodiceConSpazio_CartelleColTrattinoBasso()
+        Dim a As New Automa()
+        File.WriteAllText(a.Cartella & "Cataloghi.xml", File.ReadAllText(a.Cartella & "Cataloghi.xml").Replace("Codice=""Monete_Antiche""", "Codice=""Monete Antiche"""))
+        File.Move(a.Cartella & "Strutture/Monete_Antiche.xml", a.Cartella & "Strutture/Monete Antiche.xml")
+        a.Esegui(Sub()
+                     Dim f = Apri(a, "Monete Antiche", GestioneArchiviLayout.Standard)
+                     Assert.True(Directory.Exists(a.Cartella & "Archivi/Monete_Antiche/Tabelle"))
+                     Assert.False(Directory.Exists(a.Cartella & "Archivi/Monete Antiche"))
+                     Chiudi(a, f)
+                 End Sub)
+    End Sub
+
     ' Lavoro 2: Custom con dei record apre FastEdit e non diventa il layout ricordato.
     <Fact>
     Public Sub Custom_ConRecord_ApreFastEdit_NonRicordato()

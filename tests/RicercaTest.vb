@@ -223,6 +223,12 @@ Public Class RicercaTest
         Dim a As New Automa()
         ScriviArchivio(a.Cartella)
         Dim dir = a.Cartella & "Archivi/Libri/"
+        ' Il libro 501 ha una foto con l'apostrofo nel nome
+        Dim archivio2 As New DataTable
+        archivio2.ReadXml(dir & "Archivio_2.xml")
+        archivio2.Rows(0)("Foto") = "l'isola.jpg"
+        archivio2.WriteXml(dir & "Archivio_2.xml", XmlWriteMode.WriteSchema)
+        File.Copy(dir & "Foto/r1.jpg", dir & "Foto/l'isola.jpg")
         a.Esegui(Sub()
                      Apri(a, Enums.GestioneArchiviLayout.Custom)
                      Dim fe = a.Attendi(Of FastEdit)()
@@ -238,6 +244,11 @@ Public Class RicercaTest
                      a.Interfaccia(Sub()
                                        CType(Automa.Campo(fe, "cmbRecordSort"), MyComboBox).SelectedValue = "C2"
                                        Assert.Equal({"Baudolino", "Il barone rampante", "Il nome della rosa", "Le città invisibili"}, Enumerable.Range(0, 4).Select(Function(i) CStr(griglia(i, "C2"))).ToArray)
+                                       ' la cella di Baudolino mostra la miniatura della foto con l'apostrofo
+                                       Dim foto = griglia.Columns.First(Function(c) c.DataField = "Foto")
+                                       Dim stile As New C1.Win.C1TrueDBGrid.Style
+                                       Automa.Chiama(fe, "gridEdit_FetchCellStyle", griglia, New C1.Win.C1TrueDBGrid.FetchCellStyleEventArgs(0, griglia.Columns.IndexOf(foto), griglia.Splits(0).DisplayColumns(foto), stile))
+                                       Assert.NotNull(stile.ForegroundImage)
                                        griglia.CurrentCell = griglia.Rows(1).Cells("C5")
                                        griglia.Focus()
                                    End Sub)
@@ -269,7 +280,7 @@ Public Class RicercaTest
                      Assert.Equal(3, righe.Count)
                      Assert.Equal({"1", "", "La rosa"}, righe(1).Take(3).ToArray)
                      Using p As New ExcelPackage(New FileInfo(nome))
-                         Assert.Equal(1, p.Workbook.Worksheets(1).Drawings.Count)
+                         Assert.Equal(2, p.Workbook.Worksheets(1).Drawings.Count)
                      End Using
                      Chiudi(a, fe)
                  End Sub)

@@ -29,10 +29,10 @@ Public Class Cataloghi
         Return lista
     End Function
 
-    ' Gli spazi diventano underscore (es. "Monete Antiche" -> "Monete_Antiche")
+    ' Gli spazi diventano underscore (es. "Monete Antiche" -> "Monete_Antiche"), nel nome come nel codice
     Public Function GetCatalogo(nome As String) As CatalogoClass
         Dim codice As String = nome.Replace(" ", "_")
-        Return Load().FirstOrDefault(Function(c) String.Equals(c.Codice, codice, StringComparison.OrdinalIgnoreCase))
+        Return Load().FirstOrDefault(Function(c) String.Equals(c.Codice.Replace(" ", "_"), codice, StringComparison.OrdinalIgnoreCase))
     End Function
 
     Public Function GetPath(nome As String) As String

@@ -196,9 +196,9 @@ Partial Public Class ConfigurazioniSoftware
         Return sb.ToString.Replace("'", "''")
     End Function
 
-    ' Sottotabella del record: <Archivi>\<catalogo>\Tabelle\T<nn>_C<codice>.xml
+    ' Sottotabella del record: <Archivi>\<catalogo, spazi come underscore>\Tabelle\T<nn>_C<codice>.xml
     Private Function SottotabellaContiene(catalogo As String, campo As Integer, codice As String, testo As String) As Boolean
-        Dim nomeFile As String = String.Format("{0}{1}{2}Tabelle{2}T{3}_C{4}.xml", PercorsoFilesDB, catalogo, Path.DirectorySeparatorChar, campo.ToString.PadLeft(2, "0"c), codice)
+        Dim nomeFile As String = String.Format("{0}{1}{2}Tabelle{2}T{3}_C{4}.xml", PercorsoFilesDB, catalogo.Replace(" ", "_"), Path.DirectorySeparatorChar, campo.ToString.PadLeft(2, "0"c), codice)
         If Not File.Exists(nomeFile) Then Return False
         Using ds As New DataSet
             ds.ReadXml(nomeFile)
