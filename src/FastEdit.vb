@@ -633,6 +633,7 @@ Partial Public Class FastEdit
                     .ImagePathDefault = $"{ConfigurazioniSoftware.PercorsoFilesDB}" & NomeArchivio & "\Foto\"
                 }
                 frmExport.ShowDialog()
+                frmExport.Dispose()
                 Visible = True
         End Select
     End Sub

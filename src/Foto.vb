@@ -495,6 +495,7 @@ Public Class Foto
             ' Every slot is emptied here because ShowFoto only fills slots that have a row.
             ' Without this, the next page would keep images from this one.
             txtFoto_Nome_Collection(IndiceImmagine).Text = String.Empty
+            If picFoto_Collection(IndiceImmagine).Image IsNot Nothing Then picFoto_Collection(IndiceImmagine).Image.Dispose()
             picFoto_Collection(IndiceImmagine).Image = Nothing
         Next
     End Sub

@@ -353,13 +353,13 @@ Partial Public Class Gestione
 
             ' Carico tabella grid
             Dim IndiceGrid As Integer = Integer.Parse(gridCampi(i).Tag.ToString.Substring(1))
-            ' The file name uses the last two digits of "0" plus the index, so 3 gives T03 and 12
-            ' gives T12. An empty code or a missing file leaves the grid with its previous columns
+            ' The field number is padded to two digits, as when the file is saved, so 3 gives T03,
+            ' 12 gives T12 and 123 gives T123. An empty code or a missing file leaves the grid with its previous columns
             ' and no rows.
-            If txtCodice.Text.Trim.Length = 0 OrElse FunzioniFiles.File.TestaEsistenza(String.Format("{0}{1}\Tabelle\T{2}_C{3}.xml", ConfigurazioniSoftware.PercorsoFilesDB, NomeArchivio, FunzioniStringhe.Stringa_Destra(String.Format("0{0}", IndiceGrid), 2), txtCodice.Text.Trim)) = False Then
+            If txtCodice.Text.Trim.Length = 0 OrElse FunzioniFiles.File.TestaEsistenza(String.Format("{0}{1}\Tabelle\T{2}_C{3}.xml", ConfigurazioniSoftware.PercorsoFilesDB, NomeArchivio, IndiceGrid.ToString.PadLeft(2, "0"c), txtCodice.Text.Trim)) = False Then
                 dsGridCampi(i).Tables.Add(dtGridCampi(i))
             Else
-                dsGridCampi(i).ReadXml(String.Format("{0}{1}\Tabelle\T{2}_C{3}.xml", ConfigurazioniSoftware.PercorsoFilesDB, NomeArchivio, FunzioniStringhe.Stringa_Destra(String.Format("0{0}", IndiceGrid), 2), txtCodice.Text.Trim))
+                dsGridCampi(i).ReadXml(String.Format("{0}{1}\Tabelle\T{2}_C{3}.xml", ConfigurazioniSoftware.PercorsoFilesDB, NomeArchivio, IndiceGrid.ToString.PadLeft(2, "0"c), txtCodice.Text.Trim))
                 ' Apro il file, ma deve essere solo il primo
                 dtGridCampi(i) = dsGridCampi(i).Tables(0)
             End If

@@ -140,7 +140,7 @@ Partial Public Class Gestione
         Next
 
         For Each myNoData As Configurazioni.MyLink_NoData In txtNoData_Collection
-            myNoData.Left = CInt(myNoData.txtControlData.Left + myNoData.txtControlData.Width + 5 * MyObjDefinition.MyGlobalScreen_Height_FattoreMoltiplicativo)
+            myNoData.Left = CInt(myNoData.txtControlData.Left + myNoData.txtControlData.Width + 5 * MyObjDefinition.MyGlobalScreen_Width_FattoreMoltiplicativo)
         Next
 
         For Each lnk In lnkCampi_Collection

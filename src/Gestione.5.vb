@@ -646,15 +646,16 @@ Partial Public Class Gestione
                         Dim ColDati As New StringCollection
                         Dim ColSort As New StringCollection
                         ' The control stays hidden while the modal export dialog is open and is
-                        ' shown again when it closes normally.
+                        ' shown again when it closes or when an error stops the export.
                         Me.Visible = False
                         Dim campo As Integer
                         For i As Integer = 1 To nGrid
                             campo = Integer.Parse(gridCampi(i).Tag.ToString.Substring(1))
 
-                            ' Each sub-table is passed by its T-number name, together with its
-                            ' sort field from CampoOrdine.
-                            ColDati.Add(String.Format("T{0}", FunzioniStringhe.Stringa_Destra(String.Format("0{0}", campo), 2)))
+                            ' Each sub-table is passed by its T-number name, the field number padded
+                            ' to two digits as in its files, together with its sort field from
+                            ' CampoOrdine.
+                            ColDati.Add(String.Format("T{0}", campo.ToString.PadLeft(2, "0"c)))
                             ColSort.Add(CampoOrdine(i))
                         Next
 
@@ -677,6 +678,7 @@ Partial Public Class Gestione
                         ColDati = Nothing
                         Me.Visible = True
                     Catch ex As Exception
+                        Me.Visible = True
                         MessageBox.Show(ex.Message, ConfigurazioniSoftware.DescrizioniInLingua(ConfigurazioniSoftware.Constants.Messages.Attenzione), MessageBoxButtons.OK, MessageBoxIcon.Error)
                     End Try
                 End If

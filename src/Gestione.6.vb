@@ -409,6 +409,7 @@ Public Class MyButton_FindFile
             ' Runs even when the copy throws, because the exception is caught above.
             Me.Cursor = Cursors.Default
         End If
+        theDialog.Dispose()
         theDialog = Nothing
     End Sub
 

@@ -10,6 +10,7 @@ Partial Class SceltaCollezione
         If disposing AndAlso components IsNot Nothing Then
             components.Dispose()
         End If
+        If disposing AndAlso BackgroundImage IsNot Nothing Then BackgroundImage.Dispose()
         MyBase.Dispose(disposing)
     End Sub
 

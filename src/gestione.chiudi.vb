@@ -795,7 +795,7 @@ Partial Public Class Gestione
                                         ' CInt throws if the saved Valore is not numeric.
                                         .Width = Me.panelCampi.Width / 100 * CInt(myView.Item(0).Item("Valore"))
                                     End If
-                                    collTitoli.Add(String.Format("T{0}@{1}", FunzioniStringhe.Stringa_Destra(String.Format("0{0}", objCampo.Codice), 2), .DataField), .Caption)
+                                    collTitoli.Add(String.Format("T{0}@{1}", objCampo.Codice.ToString.PadLeft(2, "0"c), .DataField), .Caption)
                                 End With
                                 gridCampi(nGrid).Columns.Add(C1txt_campo_nota)
 
@@ -808,7 +808,7 @@ Partial Public Class Gestione
                                     .DataField = String.Format("C{0}", campo.Codice)
                                     .Tag = objCampo.Ordine.ToString
                                     .Definisci_Limiti(campo.DefinizioneCampo.ValoreMax, 0, campo.DefinizioneCampo.DecimaliMax)
-                                    collTitoli.Add(String.Format("T{0}@{1}", FunzioniStringhe.Stringa_Destra(String.Format("0{0}", objCampo.Codice), 2), .DataField), .Caption)
+                                    collTitoli.Add(String.Format("T{0}@{1}", objCampo.Codice.ToString.PadLeft(2, "0"c), .DataField), .Caption)
                                     ' tentativo recupero larghezza colonna
                                     myView.RowFilter = String.Format("Colonna = '{0}'", .DataField)
                                     If myView.Count > 0 Then
@@ -850,7 +850,7 @@ Partial Public Class Gestione
                                     .Tag = objCampo.Ordine.ToString
                                     .NumberFormat = "Short Date"
                                     .EnableDateTimeEditor = True
-                                    collTitoli.Add(String.Format("T{0}@{1}", FunzioniStringhe.Stringa_Destra(String.Format("0{0}", objCampo.Codice), 2), .DataField), .Caption)
+                                    collTitoli.Add(String.Format("T{0}@{1}", objCampo.Codice.ToString.PadLeft(2, "0"c), .DataField), .Caption)
                                     ' The starting width is the caption length × 8 px, scaled. A
                                     ' saved width replaces it; otherwise it is clamped to 80–200
                                     ' px.
@@ -882,7 +882,7 @@ Partial Public Class Gestione
                                     .Tag = objCampo.Codice.ToString
                                     .Allineamento = Configurazioni.MyDataGridTextColumn.valAllineamento.SX
                                     .MaxLength = campo.DefinizioneCampo.CaratteriMax
-                                    collTitoli.Add(String.Format("T{0}@{1}", FunzioniStringhe.Stringa_Destra(String.Format("0{0}", objCampo.Codice), 2), .DataField), .Caption)
+                                    collTitoli.Add(String.Format("T{0}@{1}", objCampo.Codice.ToString.PadLeft(2, "0"c), .DataField), .Caption)
                                     'collezione dei valori
                                     If GestioneArchivi.Valori_List.ContainsKey(String.Format("{0}@{1}", objCampo.Codice, campo.Codice)) Then
                                         For Each dr As System.Data.DataRow In GestioneArchivi.Valori_List(String.Format("{0}@{1}", objCampo.Codice, campo.Codice)).Rows
@@ -914,7 +914,7 @@ Partial Public Class Gestione
                                     .DataField = String.Format("C{0}", campo.Codice)
                                     .Tag = objCampo.Ordine.ToString
                                     .Allineamento = Configurazioni.MyDataGridTextColumn.valAllineamento.SX
-                                    collTitoli.Add(String.Format("T{0}@{1}", FunzioniStringhe.Stringa_Destra(String.Format("0{0}", objCampo.Codice), 2), .DataField), .Caption)
+                                    collTitoli.Add(String.Format("T{0}@{1}", objCampo.Codice.ToString.PadLeft(2, "0"c), .DataField), .Caption)
                                     ' With Translate on, a stored value is shown through its
                                     ' matching ValueItem. Here value and display text are the same
                                     ' string.
@@ -955,7 +955,7 @@ Partial Public Class Gestione
                                     .Caption = campo.Descrizione
                                     .DataField = String.Format("C{0}", campo.Codice)
                                     .Tag = objCampo.Ordine.ToString
-                                    collTitoli.Add(String.Format("T{0}@{1}", FunzioniStringhe.Stringa_Destra(String.Format("0{0}", objCampo.Codice), 2), .DataField), .Caption)
+                                    collTitoli.Add(String.Format("T{0}@{1}", objCampo.Codice.ToString.PadLeft(2, "0"c), .DataField), .Caption)
 
                                     .ValueItems.Values.Add(item_vero)
                                     .ValueItems.Values.Add(item_falso)
