@@ -354,8 +354,8 @@ Partial Public Class Gestione
             ' Carico tabella grid
             Dim IndiceGrid As Integer = Integer.Parse(gridCampi(i).Tag.ToString.Substring(1))
             ' The field number is padded to two digits, as when the file is saved, so 3 gives T03,
-            ' 12 gives T12 and 123 gives T123. An empty code or a missing file leaves the grid with its previous columns
-            ' and no rows.
+            ' 12 gives T12 and 123 gives T123. An empty code or a missing file leaves the grid with
+            ' its previous columns and no rows.
             If txtCodice.Text.Trim.Length = 0 OrElse FunzioniFiles.File.TestaEsistenza(String.Format("{0}{1}\Tabelle\T{2}_C{3}.xml", ConfigurazioniSoftware.PercorsoFilesDB, NomeArchivio, IndiceGrid.ToString.PadLeft(2, "0"c), txtCodice.Text.Trim)) = False Then
                 dsGridCampi(i).Tables.Add(dtGridCampi(i))
             Else
