@@ -50,8 +50,7 @@ Public Class ExcelSelection
             Text = .DescrizioniInLingua(816)
         End With
 
-        Dim oRadioButton = optTabella
-        With oRadioButton
+        With optTabella
             .IndiceDescrizione = 817
             .PosizioneRiga = 1
             .PosizioneColonna = 1
@@ -59,8 +58,7 @@ Public Class ExcelSelection
         End With
         Controls.Add(optTabella)
 
-        oRadioButton = optCatalogo
-        With oRadioButton
+        With optCatalogo
             .IndiceDescrizione = 818
             .PosizioneRiga = optTabella.PosizioneRiga + 1
             .PosizioneColonna = 1
@@ -68,15 +66,13 @@ Public Class ExcelSelection
         End With
         Controls.Add(optCatalogo)
 
-        Dim oButton = btnOK
-        With oButton
+        With btnOK
             .IndiceDescrizione = 49
             .PosizioneRiga = optCatalogo.PosizioneRiga + 1
         End With
         Controls.Add(btnOK)
 
-        oButton = btnAnnulla
-        With oButton
+        With btnAnnulla
             .IndiceDescrizione = 50 'Annulla
             .PosizioneRiga = btnOK.PosizioneRiga
         End With

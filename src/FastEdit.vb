@@ -303,7 +303,6 @@ Partial Public Class FastEdit
                         collCampi.Add(objCampo)
                     End With
                     gridEdit.Columns.Add(gridEdit_colTMP)
-                    Dim CampoSelezionato = gridEdit_colTMP
                     ' Values come from the archive's value list for this field. A field with no
                     ' list gets an empty sorted combo.
                     If GestioneArchivi.Valori_List.ContainsKey(Campo.Codice.ToString) = True Then
@@ -311,10 +310,10 @@ Partial Public Class FastEdit
                             Dim Vi As New C1.Win.C1TrueDBGrid.ValueItem
                             Vi.Value = Riga("Valore").ToString
                             Vi.DisplayValue = Riga("Valore").ToString
-                            CampoSelezionato.ValueItems.Values.Add(Vi)
+                            gridEdit_colTMP.ValueItems.Values.Add(Vi)
                         Next
                     End If
-                    CampoSelezionato.ValueItems.Presentation = C1.Win.C1TrueDBGrid.PresentationEnum.SortedComboBox
+                    gridEdit_colTMP.ValueItems.Presentation = C1.Win.C1TrueDBGrid.PresentationEnum.SortedComboBox
                 Case CampiStandard.ComboDropDown_Codice
                     Dim gridEdit_colTMP As New MyDataGridTextColumn
                     With gridEdit_colTMP
@@ -329,17 +328,16 @@ Partial Public Class FastEdit
                         collCampi.Add(objCampo)
                     End With
                     gridEdit.Columns.Add(gridEdit_colTMP)
-                    Dim CampoSelezionato = gridEdit_colTMP
                     For Each voce As String In Campo.DefinizioneCampo.PossibiliValori
                         Dim Vi As New C1.Win.C1TrueDBGrid.ValueItem
                         Vi.Value = voce
                         Vi.DisplayValue = voce
-                        CampoSelezionato.ValueItems.Values.Add(Vi)
+                        gridEdit_colTMP.ValueItems.Values.Add(Vi)
                     Next
-                    CampoSelezionato.ValueItems.Presentation = C1.Win.C1TrueDBGrid.PresentationEnum.ComboBox
+                    gridEdit_colTMP.ValueItems.Presentation = C1.Win.C1TrueDBGrid.PresentationEnum.ComboBox
                     ' With Translate set, the cell shows the DisplayValue that matches the stored
                     ' value. The two are identical here.
-                    CampoSelezionato.ValueItems.Translate = True
+                    gridEdit_colTMP.ValueItems.Translate = True
             End Select
 
         Next

@@ -411,8 +411,6 @@ Public Class Foto
         picFoto_Collection(IndiceImmagine).Image = Image.FromFile(NomeFilesTemp)
         txtFoto_Nome_Collection(IndiceImmagine).Text = Path.GetFileName(NomeFilesTemp)
 
-        picFoto_Collection(IndiceImmagine).Image = Image.FromFile(NomeFilesTemp)
-
         btnFoto_Collection(IndiceImmagine).NomeImmagine = txtFoto_Nome_Collection(IndiceImmagine).Text
 
         bModifica = True

@@ -972,9 +972,6 @@ Partial Public Class Gestione
                             Case Configurazioni.CampiStandard.File_Codice  'FILE
                                 dtGridCampi(nGrid).Columns.Add(String.Format("C{0}", campo.Codice), GetType(String))
                                 Dim C1file_campo_nota As New Configurazioni.MyDataGridTextColumn
-                                ' miacolFile is the same object as C1file_campo_nota. The search
-                                ' column and the open column both read the file name through it.
-                                Dim miacolFile As Configurazioni.MyDataGridTextColumn = C1file_campo_nota
                                 With C1file_campo_nota
                                     .IndiceDescrizione = 0 ' da raddrizzare poi
                                     .Caption = campo.Descrizione
@@ -996,7 +993,7 @@ Partial Public Class Gestione
                                 'IMPORTANTE Assegno il percorso dei file
 
                                 Dim colFile_SearchFile As New Configurazioni.MyDataGridFileSearchColumn
-                                colFile_SearchFile.MyColFile = miacolFile
+                                colFile_SearchFile.MyColFile = C1file_campo_nota
                                 ' No separator is inserted between PercorsoFilesDB and
                                 ' NomeArchivio, so PercorsoFilesDB must already end with a
                                 ' backslash. For example, "X:\Data\" and "Arch" give
@@ -1008,7 +1005,7 @@ Partial Public Class Gestione
 
                                 'apri file
                                 Dim colFile_LinkFile As New Configurazioni.MyDataGridFileOpenColumn
-                                colFile_LinkFile.MyColFile = miacolFile
+                                colFile_LinkFile.MyColFile = C1file_campo_nota
                                 colFile_LinkFile.FilesPath = String.Format("{0}{1}\Files", ConfigurazioniSoftware.PercorsoFilesDB, Me.NomeArchivio)
                                 gridCampi(nGrid).Columns.Add(colFile_LinkFile)
                                 gridCampi(nGrid).Splits(0).DisplayColumns(colFile_LinkFile).ButtonAlways = True

@@ -7,22 +7,9 @@ Imports VisualizzatoreImmagini
 Partial Public Class Gestione
     Inherits Configurazioni.MyUserControl
 
-#Region " Dichiarazione controlli "
-
-#Region " Dati foto "
-
-#End Region
-
-#End Region
-
-#Region " Dichiarazione variabili "
-
-#End Region
-
 #Region " Gestione maschere "
 
     Private Sub ConfiguraOggetti()
-        Dim TopBorder As Integer
 #Region " Riposiziono i controlli "
 
         ' Grids are indexed from 1 to nGrid. The row index advances only when at least one grid
@@ -33,9 +20,6 @@ Partial Public Class Gestione
         End If
 
         ConfigurazioniSoftware.ConfigurazioneStandardOggetti(CType(Me, Control), Nothing)
-
-        TopBorder = 0
-        If lblCampi_Collection.Count > 0 Then TopBorder = 0
 
 #End Region
 
@@ -121,7 +105,7 @@ Partial Public Class Gestione
 
             ' Posizione verticale dei pannelli
             With panelFoto
-                .Top = TopBorder
+                .Top = 0
                 ' Height only ever grows: current height, content bottom and the 120 minimum are
                 ' combined with Max. Calling this again never shrinks the panel.
                 .Height = Math.Max(.Height, minHeight1)

@@ -380,9 +380,7 @@ Partial Public Class Gestione
             End If
         End With
 
-        With Me
-            .Visible = True
-        End With
+        Me.Visible = True
     End Sub
 
 End Class

@@ -56,16 +56,14 @@ Public Class SceltaCollezione
         AddHandler tlbBtnHelp.Click, AddressOf tlbBtnHelp_Click
         Controls.Add(tlbStandard)
 
-        Dim oLabel = lblCollezione
-        With oLabel
+        With lblCollezione
             .IndiceDescrizione = 54 'Collezione
             .PosizioneRiga = 1
             .PosizioneColonna = 1
             Controls.Add(lblCollezione)
         End With
 
-        Dim oComboBox = cmbCollezione
-        With oComboBox
+        With cmbCollezione
             .PosizioneRiga = lblCollezione.PosizioneRiga
             .PosizioneColonna = 2
             .DropDownStyle = Telerik.WinControls.RadDropDownStyle.DropDownList
@@ -82,16 +80,14 @@ Public Class SceltaCollezione
                             New GenericListClass With {.ID = CInt(GestioneArchiviLayout.Custom), .Descrizione = ConfigurazioniSoftware.DescrizioniInLingua(779)}
                                                 }
 
-        Dim oLabel1 = lblLayout
-        With oLabel1
+        With lblLayout
             .IndiceDescrizione = 821 'Come visualizzare la collezione
             .PosizioneRiga = lblCollezione.PosizioneRiga + 1
             .PosizioneColonna = lblCollezione.PosizioneColonna
             Controls.Add(lblLayout)
         End With
 
-        Dim oComboBox1 = cmbLayout
-        With oComboBox1
+        With cmbLayout
             .PosizioneRiga = lblLayout.PosizioneRiga
             .PosizioneColonna = cmbCollezione.PosizioneColonna
             .Width = CInt(250 * MyObjDefinition.MyGlobalScreen_Width_FattoreMoltiplicativo)
@@ -107,15 +103,13 @@ Public Class SceltaCollezione
             Controls.Add(cmbLayout)
         End With
 
-        Dim oButton = btnOK
-        With oButton
+        With btnOK
             .IndiceDescrizione = 49
             .PosizioneRiga = cmbLayout.PosizioneRiga + 1
             Controls.Add(btnOK)
         End With
 
-        oButton = btnAnnulla
-        With oButton
+        With btnAnnulla
             .IndiceDescrizione = 50 'Annulla
             .PosizioneRiga = btnOK.PosizioneRiga
             Controls.Add(btnAnnulla)
@@ -127,8 +121,7 @@ Public Class SceltaCollezione
 
         ' The SelectedIndexChanged handler is already attached, so binding and selecting index 0
         ' replace the Standard default with the first collection's LastLayout.
-        Dim oComboBox2 = cmbCollezione
-        With oComboBox2
+        With cmbCollezione
             .ValueMember = "Codice"
             .DisplayMember = "DescrizioneCompleta"
             .DataSource = GestioneCataloghi.Load
