@@ -404,13 +404,13 @@ Partial Public Class FastEdit
     Private Sub gridEdit_FetchCellStyle(sender As Object, e As C1.Win.C1TrueDBGrid.FetchCellStyleEventArgs)
 
         ' Only the Foto column with a non-null, non-empty file name gets an image.
-        If Microsoft.VisualBasic.UCase(gridEdit.Columns(e.Col).DataField) = "FOTO" AndAlso gridEdit(e.Row, e.Col) IsNot System.DBNull.Value AndAlso CStr(gridEdit(e.Row, e.Col)).ToString.Length > 0 Then
+        If Microsoft.VisualBasic.UCase(gridEdit.Columns(e.Col).DataField) = "FOTO" AndAlso gridEdit(e.Row, e.Col) IsNot System.DBNull.Value AndAlso CStr(gridEdit(e.Row, e.Col)).Length > 0 Then
 
             Dim PathImagesList As String = $"{ConfigurazioniSoftware.PercorsoFilesDB}" & NomeArchivio & "\Foto\"
             Dim PathImagesPreview As String = $"{ConfigurazioniSoftware.PercorsoFilesDB}" & NomeArchivio & "\Foto_Ricerca\"
 
             If ConfigurazioniSoftware.CurrentOptions.HasDifferentPathForEachItem = True Then
-                PathImagesList &= CStr(gridEdit(e.Row, gridEdit_colImagePath.DataField)).ToString
+                PathImagesList &= CStr(gridEdit(e.Row, gridEdit_colImagePath.DataField))
                 If PathImagesList.EndsWith("\") = False Then PathImagesList &= "\"
                 ' Preview and original share one folder here, so an existing original counts as
                 ' its own preview and no reduced copy is written.
@@ -419,15 +419,15 @@ Partial Public Class FastEdit
 
             ' Previews are generated once at the current row height and reused afterwards. The
             ' preview file name drops apostrophes.
-            If FunzioniFiles.File.TestaEsistenza(PathImagesPreview & CStr(gridEdit(e.Row, e.Col)).ToString.Replace("'", "")) = False Then
+            If FunzioniFiles.File.TestaEsistenza(PathImagesPreview & CStr(gridEdit(e.Row, e.Col)).Replace("'", "")) = False Then
                 If FunzioniFiles.File.TestaEsistenza(PathImagesList & gridEdit(e.Row, e.Col)) = True Then
                     Dim ImageMINI As New FunzioniComuni.ImageClass(PathImagesList & gridEdit(e.Row, e.Col), gridEdit.RowHeight, Nothing)
-                    ImageMINI.SaveToFile(PathImagesPreview & CStr(gridEdit(e.Row, e.Col)).ToString.Replace("'", ""))
+                    ImageMINI.SaveToFile(PathImagesPreview & CStr(gridEdit(e.Row, e.Col)).Replace("'", ""))
                 End If
             End If
 
-            If FunzioniFiles.File.TestaEsistenza(PathImagesPreview & CStr(gridEdit(e.Row, e.Col)).ToString.Replace("'", "")) = True Then
-                Dim ImageMINI As New FunzioniComuni.ImageClass(PathImagesPreview & CStr(gridEdit(e.Row, e.Col)).ToString.Replace("'", ""), 0, Nothing)
+            If FunzioniFiles.File.TestaEsistenza(PathImagesPreview & CStr(gridEdit(e.Row, e.Col)).Replace("'", "")) = True Then
+                Dim ImageMINI As New FunzioniComuni.ImageClass(PathImagesPreview & CStr(gridEdit(e.Row, e.Col)).Replace("'", ""), 0, Nothing)
                 e.CellStyle.ForegroundImage = ImageMINI.Image
                 e.CellStyle.ForeGroundPicturePosition = C1.Win.C1TrueDBGrid.ForeGroundPicturePositionEnum.PictureOnly
             End If

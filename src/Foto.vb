@@ -118,8 +118,8 @@ Public Class Foto
                     End If
                 End If
                 ' TopMax keeps the bottom of the lowest slot so that the page bar can go under it.
-                If .Visible AndAlso CInt(.Top + .Height) > TopMax Then
-                    TopMax = CInt(.Top + .Height)
+                If .Visible AndAlso .Top + .Height > TopMax Then
+                    TopMax = .Top + .Height
                 End If
                 .GroupBoxElement.Visibility = Telerik.WinControls.ElementVisibility.Visible
             End With

@@ -213,14 +213,14 @@ Partial Public Class Gestione
                     dtTemp.ImportRow(rowCatalogo)
                 End If
 
-                For Each column In GestioneArchivi.dtGestioneGlobale.Columns
+                For Each column As DataColumn In GestioneArchivi.dtGestioneGlobale.Columns
                     With rowCatalogo.Table.Columns
-                        If Not .Contains(CType(column, System.Data.DataColumn).ColumnName) Then
-                            Select Case CType(column, System.Data.DataColumn).ColumnName.ToLower
+                        If Not .Contains(column.ColumnName) Then
+                            Select Case column.ColumnName.ToLower
                                 Case "foto_image", "foto_image2"
                                     'saltali, non fanno parte della struttura della tabella
                                 Case Else
-                                    .Add(column.ToString, CType(column, System.Data.DataColumn).DataType)
+                                    .Add(column.ToString, column.DataType)
                             End Select
 
                         End If
@@ -241,14 +241,14 @@ Partial Public Class Gestione
 
                     ' The target table gets any columns it lacks, except the in-memory image
                     ' columns, so the name-based copy below finds every stored field.
-                    For Each column In GestioneArchivi.dtGestioneGlobale.Columns
+                    For Each column As DataColumn In GestioneArchivi.dtGestioneGlobale.Columns
                         With GestioneArchivi.Gestione_List(Chiave).Columns
-                            If Not .Contains(CType(column, System.Data.DataColumn).ColumnName) Then
-                                Select Case CType(column, System.Data.DataColumn).ColumnName.ToLower
+                            If Not .Contains(column.ColumnName) Then
+                                Select Case column.ColumnName.ToLower
                                     Case "foto_image", "foto_image2"
                                         'saltali, non fanno parte della struttura della tabella
                                     Case Else
-                                        .Add(column.ToString, CType(column, System.Data.DataColumn).DataType)
+                                        .Add(column.ToString, column.DataType)
                                 End Select
                             End If
                         End With
@@ -319,7 +319,7 @@ Partial Public Class Gestione
                                 ' the new one, ignoring case, and no record in the global table
                                 ' still holds it. The global table already contains the saved new
                                 ' value at this point.
-                                If dtTemp.Rows.Count > 0 AndAlso dtTemp.Rows(0).Item(cmbTemp.DataField).ToString.Trim.Length > 0 AndAlso dtTemp.Rows(0).Item(cmbTemp.DataField).ToString.Trim.ToLower <> cmbTemp.Text.Trim.Trim.ToLower Then
+                                If dtTemp.Rows.Count > 0 AndAlso dtTemp.Rows(0).Item(cmbTemp.DataField).ToString.Trim.Length > 0 AndAlso dtTemp.Rows(0).Item(cmbTemp.DataField).ToString.Trim.ToLower <> cmbTemp.Text.Trim.ToLower Then
                                     Dim OldValue As New DataView(GestioneArchivi.dtGestioneGlobale, String.Format("{0} = '{1}'", cmbTemp.DataField, dtTemp.Rows(0).Item(cmbTemp.DataField).ToString.Replace("'", "''")), String.Empty, DataViewRowState.CurrentRows)
                                     If OldValue.Count = 0 Then
                                         'devo eliminare il precedente valore selezionato

@@ -19,7 +19,7 @@ Partial Public Class Gestione
             gridCampi(1).PosizioneRiga = IndiceRiga
         End If
 
-        ConfigurazioniSoftware.ConfigurazioneStandardOggetti(CType(Me, Control), Nothing)
+        ConfigurazioniSoftware.ConfigurazioneStandardOggetti(Me, Nothing)
 
 #End Region
 

@@ -24,7 +24,7 @@ Partial Public Class Gestione
             ' The Tag of the search box must hold a MyComboBox. Its selected value is the query
             ' parameter name, giving a request of the form search.json?{field}={text}.
             Dim searchField As String = CType(txtISBN.Tag, MyComboBox).SelectedValue.ToString()
-            Dim WebRequest As HttpWebRequest = DirectCast(System.Net.WebRequest.Create(String.Format("{0}search.json?{1}={2}", System.Configuration.ConfigurationManager.AppSettings("OpenLibraryUrl"), searchField, txtISBN.Text.ToString())), System.Net.HttpWebRequest)
+            Dim WebRequest As HttpWebRequest = DirectCast(System.Net.WebRequest.Create(String.Format("{0}search.json?{1}={2}", System.Configuration.ConfigurationManager.AppSettings("OpenLibraryUrl"), searchField, txtISBN.Text)), System.Net.HttpWebRequest)
             WebRequest.ContentType = "application/json"
             WebRequest.Method = "GET"
             WebRequest.UserAgent = "CollezioniApp (info@collezioni.example)"

@@ -41,7 +41,7 @@ Public Class MyButton_FotoIngrandisci
         End If
 
         Dim objFormFoto As New VisualizzatoreImmagini.Visualizza
-        DirectCast(objFormFoto, MyForm).ConfigurazioniSoftware = ConfigurazioniSoftware
+        objFormFoto.ConfigurazioniSoftware = ConfigurazioniSoftware
 
         Dim PercorsoFile As String = objFoto.NomeImmagine
 
@@ -56,7 +56,7 @@ Public Class MyButton_FotoIngrandisci
         objFormFoto.PercorsoFoto = String.Format("{0}{1}",
                                                  Me.PercorsoFoto,
                                                  PercorsoFile)
-        DirectCast(objFormFoto, Form).ShowDialog()
+        objFormFoto.ShowDialog()
         objFormFoto = Nothing
     End Sub
 
