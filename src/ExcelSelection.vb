@@ -67,13 +67,13 @@ Public Class ExcelSelection
         Controls.Add(optCatalogo)
 
         With btnOK
-            .IndiceDescrizione = 49
+            .IndiceDescrizione = ConfigurazioniSoftware.Constants.StandardDescriptions.OK
             .PosizioneRiga = optCatalogo.PosizioneRiga + 1
         End With
         Controls.Add(btnOK)
 
         With btnAnnulla
-            .IndiceDescrizione = 50 'Annulla
+            .IndiceDescrizione = ConfigurazioniSoftware.Constants.StandardDescriptions.Annulla
             .PosizioneRiga = btnOK.PosizioneRiga
         End With
         Controls.Add(btnAnnulla)

@@ -252,7 +252,7 @@ Partial Public Class FastEdit
                         .IndiceDescrizione = 0
                         .DataField = "C" & Campo.Codice
                         .Caption = Campo.Descrizione
-                        .Allineamento = 1
+                        .Allineamento = MyDataGridTextColumn.valAllineamento.Center
                         .NumberFormat = "Short Date"
                         .EnableDateTimeEditor = True
                         collIntestazioni.Add(.DataField, .Caption)

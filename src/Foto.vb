@@ -264,7 +264,7 @@ Public Class Foto
     Private Sub Foto_KeyPress(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyPressEventArgs) Handles Me.KeyPress
 
         ' Enter moves focus on as Tab does, except in a multiline text box.
-        If e.KeyChar = ChrW(13) Then
+        If e.KeyChar = ChrW(Keys.Return) Then
             If TypeOf Me.ActiveControl Is MyTextBox Then
                 If CType(Me.ActiveControl, MyTextBox).Multiline Then
                     Exit Sub

@@ -50,7 +50,7 @@ Public Class SceltaCollezione
         GestioneArchivi.ConfigurazioniSoftware = ConfigurazioniSoftware
         GestioneCataloghi.ConfigurazioniSoftware = ConfigurazioniSoftware
 
-        tlbBtnHelp.ToolTipText = $"{ConfigurazioniSoftware.DescrizioniInLingua(3)} ({ConfigurazioniSoftware.Constants.Key.Help})"
+        tlbBtnHelp.ToolTipText = $"{ConfigurazioniSoftware.DescrizioniInLingua(ConfigurazioniSoftware.Constants.StandardDescriptions.Help)} ({ConfigurazioniSoftware.Constants.Key.Help})"
         tlbBtnHelp.Image = ConfigurazioniSoftware.ToolbarImageList("HELP")
         tlbStandard.MenuBarTab.Items.Add(tlbBtnHelp)
         AddHandler tlbBtnHelp.Click, AddressOf tlbBtnHelp_Click
@@ -104,13 +104,13 @@ Public Class SceltaCollezione
         End With
 
         With btnOK
-            .IndiceDescrizione = 49
+            .IndiceDescrizione = ConfigurazioniSoftware.Constants.StandardDescriptions.OK
             .PosizioneRiga = cmbLayout.PosizioneRiga + 1
             Controls.Add(btnOK)
         End With
 
         With btnAnnulla
-            .IndiceDescrizione = 50 'Annulla
+            .IndiceDescrizione = ConfigurazioniSoftware.Constants.StandardDescriptions.Annulla
             .PosizioneRiga = btnOK.PosizioneRiga
             Controls.Add(btnAnnulla)
         End With

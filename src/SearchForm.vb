@@ -25,7 +25,7 @@ Public Class SearchForm
     End Sub
     Private Sub Form_KeyPress(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyPressEventArgs) Handles Me.KeyPress
         ' Enter is sent on as Tab to move focus to the next field.
-        If e.KeyChar = ChrW(13) Then
+        If e.KeyChar = ChrW(Keys.Return) Then
             SendKeys.Send(vbTab)
         End If
     End Sub

@@ -36,7 +36,7 @@ Public Class TextBoxEditing
             Me.Text = .DescrizioniInLingua(807)
         End With
         tlbBtnHelp.ToolTipText = String.Format("{0} ({1})",
-                                           ConfigurazioniSoftware.DescrizioniInLingua(3),
+                                           ConfigurazioniSoftware.DescrizioniInLingua(ConfigurazioniSoftware.Constants.StandardDescriptions.Help),
                                            ConfigurazioniSoftware.Constants.Key.Help)
         tlbBtnHelp.Image = ConfigurazioniSoftware.ToolbarImageList("HELP")
         tlbStandard.MenuBarTab.Items.Add(tlbBtnHelp)
