@@ -179,17 +179,17 @@ Public Class Foto
             btnFotoIngrandisci_Collection.Add(btnFotoIngrandisci)
 
             Dim btnFotoRuota As New MyButton
-            Dim lImage As Image = Me.ConfigurazioniSoftware.imlStandard.Images("TROVA")
-            Dim Rotate As Image = Me.ConfigurazioniSoftware.ToolbarImageList("RUOTA90")
+            Dim iconaTrova As Image = Me.ConfigurazioniSoftware.imlStandard.Images("TROVA")
+            Dim iconaRuota As Image = Me.ConfigurazioniSoftware.ToolbarImageList("RUOTA90")
             With btnFotoRuota
                 .Height = CInt(18 * MyObjDefinition.MyGlobalScreen_Height_FattoreMoltiplicativo)
                 .Width = CInt(18 * MyObjDefinition.MyGlobalScreen_Width_FattoreMoltiplicativo)
-                If Rotate IsNot Nothing AndAlso lImage IsNot Nothing Then
+                If iconaRuota IsNot Nothing AndAlso iconaTrova IsNot Nothing Then
                     ' The rotate icon is resized to the size of the "TROVA" image so that it
                     ' matches the enlarge button.
-                    .Image = New Bitmap(Rotate, lImage.Size)
+                    .Image = New Bitmap(iconaRuota, iconaTrova.Size)
                 Else
-                    .Image = Rotate
+                    .Image = iconaRuota
                 End If
                 ' RuotaImmagine parses this Tag back into the slot index.
                 .Tag = (i - 1).ToString
@@ -464,7 +464,7 @@ Public Class Foto
             dtFoto.Rows.Remove(rigaVecchia)
         Next
 
-        Dim KeyOggi As Integer = OrdineBase
+        Dim UltimoOrdine As Integer = OrdineBase
         For IndiceImmagine As Integer = 0 To panelFoto_Collection.Count - 1
             If txtFoto_Nome_Collection(IndiceImmagine) IsNot Nothing AndAlso txtFoto_Nome_Collection(IndiceImmagine).Text.Trim.Length > 0 Then
                 ' A slot whose temp file no longer exists is skipped, so its row is lost.
@@ -483,10 +483,10 @@ Public Class Foto
                                            txtFoto_Nome_Collection(IndiceImmagine).Text.Trim),
                               String.Format("{0}{1}", Me.PercorsoFoto, fName), True)
 
-                    KeyOggi += 1
+                    UltimoOrdine += 1
                     Dim nuovaRigaFoto As DataRow = dtFoto.Rows.Add
 
-                    nuovaRigaFoto.Item("Ordine") = KeyOggi
+                    nuovaRigaFoto.Item("Ordine") = UltimoOrdine
                     nuovaRigaFoto.Item("Nome") = fName
                 End If
             End If

@@ -16,7 +16,7 @@ Partial Public Class Gestione
     ''' Fills the item fields from the first match of an Open Library search. An empty search text
     ''' does nothing. Fields already filled keep their value unless the response has a key for them.
     ''' </summary>
-    Private Sub SearcBookFrom_OpenLibrary(ByVal btnWeb As MyButton)
+    Private Sub SearchBookFrom_OpenLibrary(ByVal btnWeb As MyButton)
         Dim txtISBN As MyTextBox = btnWeb.txtControlReference
         If txtISBN.TextLength = 0 Then
             Exit Sub
@@ -65,16 +65,16 @@ Partial Public Class Gestione
                         End If
                     End If
                 Next
-                For Each txtCampo In cmbCampi_Collection
+                For Each cmbCampo In cmbCampi_Collection
                     ' Combos may have no label, so the reference is checked before its Tag is
                     ' read.
-                    If txtCampo.lblControlReference IsNot Nothing Then
-                        If txtCampo.lblControlReference.Tag IsNot Nothing AndAlso txtCampo.lblControlReference.Tag.ToString().Length > 0 Then
-                            If ContentJSON("docs")(0)(txtCampo.lblControlReference.Tag.ToString()) IsNot Nothing Then
-                                If ContentJSON("docs")(0)(txtCampo.lblControlReference.Tag.ToString()).HasValues Then
-                                    txtCampo.Text = ContentJSON("docs")(0)(txtCampo.lblControlReference.Tag.ToString())(0).ToString()
+                    If cmbCampo.lblControlReference IsNot Nothing Then
+                        If cmbCampo.lblControlReference.Tag IsNot Nothing AndAlso cmbCampo.lblControlReference.Tag.ToString().Length > 0 Then
+                            If ContentJSON("docs")(0)(cmbCampo.lblControlReference.Tag.ToString()) IsNot Nothing Then
+                                If ContentJSON("docs")(0)(cmbCampo.lblControlReference.Tag.ToString()).HasValues Then
+                                    cmbCampo.Text = ContentJSON("docs")(0)(cmbCampo.lblControlReference.Tag.ToString())(0).ToString()
                                 Else
-                                    txtCampo.Text = ContentJSON("docs")(0)(txtCampo.lblControlReference.Tag.ToString()).ToString()
+                                    cmbCampo.Text = ContentJSON("docs")(0)(cmbCampo.lblControlReference.Tag.ToString()).ToString()
                                 End If
                             End If
                         End If
@@ -168,14 +168,14 @@ Partial Public Class Gestione
     ''' Text boxes are compared against rowCatalogo instead.
     ''' </summary>
     Private Sub SetTag()
-        For Each txtCampo In cmbCampi_Collection
-            txtCampo.Tag = txtCampo.Text
+        For Each cmbCampo In cmbCampi_Collection
+            cmbCampo.Tag = cmbCampo.Text
         Next
-        For Each txtCampo In chkCampi_Collection
-            txtCampo.Tag = txtCampo.Checked
+        For Each chkCampo In chkCampi_Collection
+            chkCampo.Tag = chkCampo.Checked
         Next
-        For Each txtCampo In txtDateCampi_Collection
-            txtCampo.Tag = txtCampo.Value
+        For Each txtDate In txtDateCampi_Collection
+            txtDate.Tag = txtDate.Value
         Next
     End Sub
 #End Region
@@ -254,21 +254,21 @@ Partial Public Class Gestione
             End If
             gridItem = Nothing
         Next
-        For Each txtCampo In cmbCampi_Collection
-            If txtCampo.Tag IsNot Nothing AndAlso txtCampo.Visible AndAlso txtCampo.Text <> txtCampo.Tag.ToString() Then
+        For Each cmbCampo In cmbCampi_Collection
+            If cmbCampo.Tag IsNot Nothing AndAlso cmbCampo.Visible AndAlso cmbCampo.Text <> cmbCampo.Tag.ToString() Then
                 Return True
             End If
         Next
-        For Each txtCampo In chkCampi_Collection
-            If txtCampo.Visible AndAlso txtCampo.Checked <> DirectCast(txtCampo.Tag, Boolean) Then
+        For Each chkCampo In chkCampi_Collection
+            If chkCampo.Visible AndAlso chkCampo.Checked <> DirectCast(chkCampo.Tag, Boolean) Then
                 Return True
             End If
         Next
-        For Each txtCampo In txtDateCampi_Collection
+        For Each txtDate In txtDateCampi_Collection
             ' Fields that are DBNull in the record are skipped, so typing into them is not counted
             ' here.
-            If rowCatalogo IsNot Nothing AndAlso txtCampo.DataField IsNot Nothing AndAlso rowCatalogo(txtCampo.DataField) IsNot DBNull.Value AndAlso txtCampo.Visible Then
-                If Date.Compare(txtCampo.Value, DirectCast(rowCatalogo(txtCampo.DataField), Date)) <> 0 Then
+            If rowCatalogo IsNot Nothing AndAlso txtDate.DataField IsNot Nothing AndAlso rowCatalogo(txtDate.DataField) IsNot DBNull.Value AndAlso txtDate.Visible Then
+                If Date.Compare(txtDate.Value, DirectCast(rowCatalogo(txtDate.DataField), Date)) <> 0 Then
                     Return True
                 End If
             End If
@@ -324,7 +324,7 @@ Partial Public Class Gestione
         End Sub
 
         Public Sub btnFindInternet_Click(sender As Object, e As EventArgs)
-            FormChiamante.SearcBookFrom_OpenLibrary(btnFindInternet)
+            FormChiamante.SearchBookFrom_OpenLibrary(btnFindInternet)
         End Sub
     End Class
 

@@ -567,8 +567,8 @@ Public Class GestioneForm
 
         AddHandler SearchControl.ItemOpen, AddressOf ItemOpen
 
-        For Each cnt As CampoClass In catStruttura
-            If cnt.DefinizioneCampo.HasNoDigit Then
+        For Each campo As CampoClass In catStruttura
+            If campo.DefinizioneCampo.HasNoDigit Then
                 tlbBtnShowFields.Visibility = ElementVisibility.Visible
                 tlbBtnShowFields.Image = ConfigurazioniSoftware.ToolbarImageList("SHOW")
                 tlbBtnHideFields.Image = ConfigurazioniSoftware.ToolbarImageList("HIDE")

@@ -184,7 +184,7 @@ Public Class SceltaCollezione
 
     Private Sub cmbCollezione_SelectedIndexChanged(sender As Object, e As EventArgs)
         ' Spaces become underscores before the lookup, e.g. "Monete Antiche" → "Monete_Antiche",
-        ' as in Thread_Termina.
+        ' as in ApriCollezione.
         Dim oCatalogo = GestioneCataloghi.GetCatalogo(CType(cmbCollezione.SelectedValue, String).Replace(" ", "_"))
         cmbLayout.SelectedValue = CInt(oCatalogo.LastLayout)
     End Sub
@@ -243,7 +243,7 @@ Public Class SceltaCollezione
             End If
         End If
 
-        Thread_Termina()
+        ApriCollezione()
 
     End Sub
 
@@ -251,7 +251,7 @@ Public Class SceltaCollezione
     ''' Hides this dialog, shows the chosen view modally with this form as owner, then releases the
     ''' view and the archives and closes.
     ''' </summary>
-    Public Sub Thread_Termina()
+    Public Sub ApriCollezione()
 
         Visible = False
 
