@@ -524,7 +524,7 @@ Partial Public Class FastEdit
 
         End With
 
-        'Se l'utente ha cliccato sul pulsante Seleziona GEST063
+        'Se l'utente ha cliccato sul pulsante Seleziona
         If formDettagli.bSeleziona = True Then
 
             'Carico l'ordinamento da sessione (solo se richiesto dicriptandolo)

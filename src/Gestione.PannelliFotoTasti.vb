@@ -144,10 +144,10 @@ Partial Public Class Gestione
     Private Sub PosizionaBottoniFoto(ByVal panel As Configurazioni.MyPanel, _
                                      ByVal picBox As Telerik.WinControls.UI.RadPictureBox, _
                                      ByVal btnPrincipale As Configurazioni.MyButton, _
-                                     ByVal btnNoFoto As Configurazioni.MyButton, _
+                                     ByVal btnRimuovi As Configurazioni.MyButton, _
                                      ByVal btnRuota As Configurazioni.MyButton, _
                                      ByVal btnIngrandisci As Configurazioni.MyButton, _
-                                     ByVal btnScan As Configurazioni.MyButton, _
+                                     ByVal btnScansione As Configurazioni.MyButton, _
                                      ByVal btnAltre As Configurazioni.MyButton)
         Dim spazioV As Integer
         Dim spazioH As Integer
@@ -169,7 +169,7 @@ Partial Public Class Gestione
         picBox.Margin = New Padding(0)
         picBox.PictureBoxElement.Margin = New Padding(0)
         picBox.PictureBoxElement.Padding = New Padding(0)
-        Dim bottoni = New Configurazioni.MyButton() {btnPrincipale, btnNoFoto, btnRuota, btnIngrandisci, btnScan, btnAltre}
+        Dim bottoni = New Configurazioni.MyButton() {btnPrincipale, btnRimuovi, btnRuota, btnIngrandisci, btnScansione, btnAltre}
         For Each bottone2 In bottoni
             If Not bottone2 Is Nothing Then
                 bottone2.Visible = True
@@ -199,17 +199,17 @@ Partial Public Class Gestione
             btnPrincipale.Top = topFotoTemp
         End If
 
-        If Not btnNoFoto Is Nothing Then
-            btnNoFoto.Visible = True
-            btnNoFoto.Width = btnPrincipale.Width
-            btnNoFoto.Height = btnPrincipale.Height
-            btnNoFoto.Top = topFotoTemp
+        If Not btnRimuovi Is Nothing Then
+            btnRimuovi.Visible = True
+            btnRimuovi.Width = btnPrincipale.Width
+            btnRimuovi.Height = btnPrincipale.Height
+            btnRimuovi.Top = topFotoTemp
         End If
 
         Dim totW As Integer = 0
         If Not btnPrincipale Is Nothing Then totW += btnPrincipale.Width
-        If Not btnNoFoto Is Nothing Then totW += btnNoFoto.Width
-        If Not btnPrincipale Is Nothing AndAlso Not btnNoFoto Is Nothing Then totW += spazioH
+        If Not btnRimuovi Is Nothing Then totW += btnRimuovi.Width
+        If Not btnPrincipale Is Nothing AndAlso Not btnRimuovi Is Nothing Then totW += spazioH
         ' This centres the main-button pair. CInt rounds halves to even, so a free width of 33
         ' gives a left of 16, not 17. With a 200 px panel and two 80 px buttons plus a 6 px gap,
         ' the left is 17.
@@ -219,13 +219,13 @@ Partial Public Class Gestione
             btnPrincipale.Left = leftTemp
             leftTemp += btnPrincipale.Width + spazioH
         End If
-        If Not btnNoFoto Is Nothing Then btnNoFoto.Left = leftTemp
+        If Not btnRimuovi Is Nothing Then btnRimuovi.Left = leftTemp
 
         'SEZIONE BOTTONI PICCOLI IN BASSO
         lstSezBottoni = New List(Of Configurazioni.MyButton)
         If Not btnRuota Is Nothing Then lstSezBottoni.Add(btnRuota)
         If Not btnIngrandisci Is Nothing Then lstSezBottoni.Add(btnIngrandisci)
-        If Not btnScan Is Nothing Then lstSezBottoni.Add(btnScan)
+        If Not btnScansione Is Nothing Then lstSezBottoni.Add(btnScansione)
 
         dimBottoniPiccoli = CInt(15 * Configurazioni.MyObjDefinition.MyGlobalScreen_Width_FattoreMoltiplicativo)
         ' The small-button row sits one scaled gap below the main-button row, and it is measured
@@ -268,10 +268,10 @@ Partial Public Class Gestione
 
         maxBottomRow = picBox.Bottom
         If Not btnPrincipale Is Nothing Then maxBottomRow = Math.Max(maxBottomRow, btnPrincipale.Bottom)
-        If Not btnNoFoto Is Nothing Then maxBottomRow = Math.Max(maxBottomRow, btnNoFoto.Bottom)
+        If Not btnRimuovi Is Nothing Then maxBottomRow = Math.Max(maxBottomRow, btnRimuovi.Bottom)
         If Not btnRuota Is Nothing Then maxBottomRow = Math.Max(maxBottomRow, btnRuota.Bottom)
         If Not btnIngrandisci Is Nothing Then maxBottomRow = Math.Max(maxBottomRow, btnIngrandisci.Bottom)
-        If Not btnScan Is Nothing Then maxBottomRow = Math.Max(maxBottomRow, btnScan.Bottom)
+        If Not btnScansione Is Nothing Then maxBottomRow = Math.Max(maxBottomRow, btnScansione.Bottom)
         If Not btnAltre Is Nothing Then maxBottomRow = Math.Max(maxBottomRow, btnAltre.Bottom)
 
         spazioSezioni = CInt(52 * Configurazioni.MyObjDefinition.MyGlobalScreen_Height_FattoreMoltiplicativo)
