@@ -498,24 +498,24 @@ Partial Public Class Gestione
                     End If
                     bModifica = False
                     'qui devo rendere visibili i controlli
-                    For Each c0 As MyComboBox In cmbCampi_Collection
-                        c0.Visible = False
+                    For Each cmbCampo As MyComboBox In cmbCampi_Collection
+                        cmbCampo.Visible = False
                     Next
-                    For Each c0 As MyCheckBox In chkCampi_Collection
-                        c0.Visible = False
+                    For Each chkCampo As MyCheckBox In chkCampi_Collection
+                        chkCampo.Visible = False
                     Next
-                    For Each c0 As MyDateBox In txtDateCampi_Collection
-                        c0.Visible = False
+                    For Each txtDate As MyDateBox In txtDateCampi_Collection
+                        txtDate.Visible = False
                     Next
 
-                    For Each c0 As MyComboBox In cmbCampi_Collection
-                        c0.Visible = True
+                    For Each cmbCampo As MyComboBox In cmbCampi_Collection
+                        cmbCampo.Visible = True
                     Next
-                    For Each c0 As MyCheckBox In chkCampi_Collection
-                        c0.Visible = True
+                    For Each chkCampo As MyCheckBox In chkCampi_Collection
+                        chkCampo.Visible = True
                     Next
-                    For Each c0 As MyDateBox In txtDateCampi_Collection
-                        c0.Visible = True
+                    For Each txtDate As MyDateBox In txtDateCampi_Collection
+                        txtDate.Visible = True
                     Next
 
                     bModifica = False

@@ -170,11 +170,11 @@ Partial Public Class Gestione
         picBox.PictureBoxElement.Margin = New Padding(0)
         picBox.PictureBoxElement.Padding = New Padding(0)
         Dim bottoni = New Configurazioni.MyButton() {btnPrincipale, btnRimuovi, btnRuota, btnIngrandisci, btnScansione, btnAltre}
-        For Each bottone2 In bottoni
-            If Not bottone2 Is Nothing Then
-                bottone2.Visible = True
-                If bottone2.Width <= 0 Then bottone2.Width = CInt(88 * Configurazioni.MyObjDefinition.MyGlobalScreen_Width_FattoreMoltiplicativo)
-                If bottone2.Height <= 0 Then bottone2.Height = CInt(24 * Configurazioni.MyObjDefinition.MyGlobalScreen_Height_FattoreMoltiplicativo)
+        For Each bottone In bottoni
+            If Not bottone Is Nothing Then
+                bottone.Visible = True
+                If bottone.Width <= 0 Then bottone.Width = CInt(88 * Configurazioni.MyObjDefinition.MyGlobalScreen_Width_FattoreMoltiplicativo)
+                If bottone.Height <= 0 Then bottone.Height = CInt(24 * Configurazioni.MyObjDefinition.MyGlobalScreen_Height_FattoreMoltiplicativo)
             End If
         Next
 
