@@ -419,15 +419,16 @@ Partial Public Class FastEdit
 
             ' Previews are generated once at the current row height and reused afterwards. The
             ' preview file name drops apostrophes.
-            If FunzioniFiles.File.TestaEsistenza(PathImagesPreview & CStr(gridEdit(e.Row, e.Col)).Replace("'", "")) = False Then
+            Dim PreviewFile As String = PathImagesPreview & CStr(gridEdit(e.Row, e.Col)).Replace("'", "")
+            If FunzioniFiles.File.TestaEsistenza(PreviewFile) = False Then
                 If FunzioniFiles.File.TestaEsistenza(PathImagesList & gridEdit(e.Row, e.Col)) = True Then
                     Dim ImageMINI As New FunzioniComuni.ImageClass(PathImagesList & gridEdit(e.Row, e.Col), gridEdit.RowHeight, Nothing)
-                    ImageMINI.SaveToFile(PathImagesPreview & CStr(gridEdit(e.Row, e.Col)).Replace("'", ""))
+                    ImageMINI.SaveToFile(PreviewFile)
                 End If
             End If
 
-            If FunzioniFiles.File.TestaEsistenza(PathImagesPreview & CStr(gridEdit(e.Row, e.Col)).Replace("'", "")) = True Then
-                Dim ImageMINI As New FunzioniComuni.ImageClass(PathImagesPreview & CStr(gridEdit(e.Row, e.Col)).Replace("'", ""), 0, Nothing)
+            If FunzioniFiles.File.TestaEsistenza(PreviewFile) = True Then
+                Dim ImageMINI As New FunzioniComuni.ImageClass(PreviewFile, 0, Nothing)
                 e.CellStyle.ForegroundImage = ImageMINI.Image
                 e.CellStyle.ForeGroundPicturePosition = C1.Win.C1TrueDBGrid.ForeGroundPicturePositionEnum.PictureOnly
             End If
