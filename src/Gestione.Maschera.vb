@@ -340,10 +340,11 @@ Partial Public Class Gestione
             ' The field number is padded to two digits, as when the file is saved, so 3 gives T03,
             ' 12 gives T12 and 123 gives T123. An empty code or a missing file leaves the grid with
             ' its previous columns and no rows.
-            If txtCodice.Text.Trim.Length = 0 OrElse FunzioniFiles.File.TestaEsistenza(String.Format("{0}{1}\Tabelle\T{2}_C{3}.xml", ConfigurazioniSoftware.PercorsoFilesDB, NomeArchivio, IndiceGrid.ToString.PadLeft(2, "0"c), txtCodice.Text.Trim)) = False Then
+            Dim filterFile As String = String.Format("{0}{1}\Tabelle\T{2}_C{3}.xml", ConfigurazioniSoftware.PercorsoFilesDB, NomeArchivio, IndiceGrid.ToString.PadLeft(2, "0"c), txtCodice.Text.Trim)
+            If txtCodice.Text.Trim.Length = 0 OrElse FunzioniFiles.File.TestaEsistenza(filterFile) = False Then
                 dsGridCampi(i).Tables.Add(dtGridCampi(i))
             Else
-                dsGridCampi(i).ReadXml(String.Format("{0}{1}\Tabelle\T{2}_C{3}.xml", ConfigurazioniSoftware.PercorsoFilesDB, NomeArchivio, IndiceGrid.ToString.PadLeft(2, "0"c), txtCodice.Text.Trim))
+                dsGridCampi(i).ReadXml(filterFile)
                 ' Apro il file, ma deve essere solo il primo
                 dtGridCampi(i) = dsGridCampi(i).Tables(0)
             End If
